@@ -1,0 +1,15 @@
+Imports System.Data.SqlClient
+Public Class Main_Index
+    Inherits System.Web.UI.Page
+    Dim gc1 As New dbonet.GClass1
+    Protected Sub Main_Index_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim i As Integer = 17
+        Dim leix As String = gc1.method_32(Page, "Admin", "leix")
+        If leix = "1" Then
+        Else
+            Response.Redirect("../Login.aspx")
+            Response.End()
+        End If
+
+    End Sub
+End Class

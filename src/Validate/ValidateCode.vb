@@ -1,0 +1,119 @@
+Imports System.Drawing
+Imports System.Web
+
+Namespace Validate
+Public Class ValidateCode
+    Public Function CreateRandomCode(ByVal codeCount As Integer) As String
+        Dim num() As Integer
+        Dim num2() As Integer
+        Dim num5 As Integer
+        ReDim num(codeCount)
+        ReDim num2(codeCount)
+        Dim result As String = ""
+        Dim i As Integer
+        i = Now.Second
+        Dim r As New Random(i)
+        Dim long1 As Integer = Int(r.Next(0, Integer.MaxValue - (10000 * (codeCount))))
+        Dim num10(codeCount) As Integer
+        For num5 = 0 To codeCount - 1
+            long1 = long1 + 10000
+            num10(num5) = long1
+        Next
+        '构造codeCount个数字
+        For num5 = 0 To codeCount - 1
+            Dim ro As New Random(num10(num5))
+            Dim int1 As Integer = CInt(1 * Int(Math.Pow(10, CType(codeCount, Double))))
+            num(num5) = ro.Next(int1, Integer.MaxValue)
+        Next
+        ' Pick one random digit from each number
+        For num5 = 0 To codeCount - 1
+            Dim strro As String = num(num5).ToString
+            Dim len As Integer = strro.Length
+            Dim ro As New Random
+            Dim pos As Integer = ro.Next(0, len - 1)
+            num2(num5) = Integer.Parse(strro.Substring(pos, 1))
+        Next
+        For num5 = 0 To codeCount - 1
+            result = result & num2(num5).ToString()
+        Next
+        Return result
+    End Function
+    '生成图片
+    Public Sub CreateImage(ByVal checkCode As String)
+
+        '建立Bitmap对象。 
+
+        Dim Img As Bitmap = New Bitmap(CInt(Math.Ceiling(checkCode.Length * 12.5)), 20)
+
+        '建立Graphic对象。 
+
+        Dim g As Graphics = Graphics.FromImage(Img)
+
+
+        Try
+
+            '定义Random对象。 
+
+            Dim random As Random = New Random()
+
+            g.Clear(Color.White)
+
+            Dim i As Integer
+
+            For i = 0 To 24
+
+                Dim x1 As Integer = random.Next(Img.Width)
+
+                Dim x2 As Integer = random.Next(Img.Width)
+
+                Dim y1 As Integer = random.Next(Img.Height)
+
+                Dim y2 As Integer = random.Next(Img.Height)
+
+                g.DrawLine(New Pen(Color.Silver), x1, y1, x2, y2)
+
+            Next
+
+            Dim font12 As Font = New Font("Arial", 12, (FontStyle.Regular))
+
+            Dim rectangle As Rectangle = New Rectangle(0, 0, Img.Width, Img.Height)
+
+            Dim brush As System.Drawing.Drawing2D.LinearGradientBrush = New System.Drawing.Drawing2D.LinearGradientBrush(rectangle, Color.Blue, Color.DarkRed, 1.2F, True)
+
+            g.DrawString(checkCode, font12, brush, 3, 2)
+
+            For i = 0 To 24
+
+                Dim x As Integer = random.Next(Img.Width)
+
+                Dim y As Integer = random.Next(Img.Height)
+
+                Img.SetPixel(x, y, Color.FromArgb(random.Next()))
+
+            Next
+
+            g.DrawRectangle(New Pen(Color.Silver), 0, 0, Img.Width - 1, Img.Height - 1)
+
+            Dim ms As New System.IO.MemoryStream()
+
+            Img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+
+            HttpContext.Current.Response.Clear()
+
+            HttpContext.Current.Response.ContentType = "image/jpeg"
+
+            HttpContext.Current.Response.BinaryWrite(ms.ToArray())
+
+        Catch
+
+        Finally
+
+            g.Dispose()
+
+            Img.Dispose()
+
+        End Try
+
+    End Sub
+End Class
+End Namespace

@@ -1,0 +1,20 @@
+Imports System
+Imports System.Data.SqlClient
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports System.Web.UI.HtmlControls
+Imports System.Web.UI.Control
+Imports torvelin.dbonet
+
+Partial Class Main_top1
+    Inherits System.Web.UI.Page
+    Dim gfun As New GClass1
+
+    Protected Sub Main_top1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        If gfun.method_32(Page, "Admin", "leix") <> "2" Then
+            Response.Redirect("../Login.aspx")
+            Response.End()
+        End If
+    End Sub
+End Class
