@@ -3,5 +3,9 @@ Namespace dbonet
     Public Class GClass1
         Inherits DbCore
 
+        '---- the client API's names (UserApi)
+
+        '---- the console pages' names
+
     End Class
 End Namespace
