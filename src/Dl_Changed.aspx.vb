@@ -13,12 +13,12 @@ Public Partial Class Dl_Changed
         End If
         Dim gf3 As New torvelin.dbonet.GFunction
         gf3.DbConn()
-        If gf3.ExeScalar("select g_id from [glb] where g_zh='" & Replace(Zh, "'", "''") & "' and g_mm='" & gf3.FilterSql(TextBoxys.Text) & "'") = False Then
+        If gf3.ExeScalar("select g_id from [glb] where g_zh='" & Replace(Zh, "'", "''") & "' and g_mm='" & torvelin.dbonet.GFunction.CoreMD5(TextBoxys.Text) & "'") = False Then
             gf.showmsg(Page, "原始密码错误.")
             Exit Sub
         End If
         gf3.OpenDB()
-        Dim sql As String = "update glb set g_mm='" & gf3.FilterSql(TextBoxxs.Text) & "' where g_zh='" & Replace(Zh, "'", "''") & "'"
+        Dim sql As String = "update glb set g_mm='" & torvelin.dbonet.GFunction.CoreMD5(TextBoxxs.Text) & "' where g_zh='" & Replace(Zh, "'", "''") & "'"
         If gf3.ExeNonQuery(sql) > 0 Then
             gf.WriteJilu(Zh, "", "管理列表,修改自身密码成功")
             gf.showmsg(Page, "修改成功.")

@@ -125,8 +125,8 @@ Public Class EditUser
         _dbface.Jia("y_zx", _dboface.SqlString(RadioButtonListzx.SelectedValue))
         _dbface.Jia("y_zt", _dboface.SqlString(RadioButtonListzt.SelectedValue))
         _dbface.Jia("y_fjsx", _dboface.SqlString(TextBoxfjsx.Text))
-        _dbface.Jia("", y_ds)
-        _dbface.Jia("", y_jbcs)
+        _dbface.Jia("y_ds", y_ds)
+        _dbface.Jia("y_jbcs", y_jbcs)
         If _dbface.ExecuteNonQuery("update yhb set " & _dbface.Sqlstr & " where y_id=" & _dboface.SqlString(Request("id")) & rjtj) > 0 Then
             _dboface.AddBeizhu(c_myname, _dboface.SqlString(DropDownListrj.SelectedValue), "会员列表,编辑保存成功")
             _dboface.JsAlert(Page, "保存数据成功")

@@ -319,5 +319,19 @@ Namespace dbonet
             If codes.Count = 0 Then Return "(" & column & "='' and 1=0)"
             Return "(" & column & " in (" & String.Join(",", codes.ToArray()) & "))"
         End Function
+
+        '---------------- outside service
+        ''' <summary>HTTP POST of a form body (UTF-8); the answer's text, or "" on any failure (unreachable, error status, bad URL).</summary>
+        Public Function CorePost(ByVal url As String, ByVal body As String) As String
+            Try
+                Using wc As New System.Net.WebClient
+                    wc.Encoding = Encoding.UTF8
+                    wc.Headers(System.Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+                    Return wc.UploadString(url, "POST", If(body, ""))
+                End Using
+            Catch ex As Exception
+                Return ""
+            End Try
+        End Function
     End Class
 End Namespace

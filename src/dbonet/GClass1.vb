@@ -6,6 +6,431 @@ Namespace dbonet
         '---- the client API's names (UserApi)
 
         '---- the console pages' names
+        '-- connection: create (step 1), open (step 2), close
+        Public Sub method_8()
+            CoreCreate()
+        End Sub
+
+        Public Sub SetConfigConn()
+            CoreCreate()
+        End Sub
+
+        Public Sub GetCon()
+            CoreCreate()
+        End Sub
+
+        Public Sub pridebex_dim_open()
+            CoreCreate()
+        End Sub
+
+        Public Sub conn()
+            CoreCreate()
+        End Sub
+
+        Public Sub connect()
+            CoreCreate()
+        End Sub
+
+        Public Sub method_4()
+            CoreOpen()
+        End Sub
+
+        Public Sub InitConn()
+            CoreOpen()
+        End Sub
+
+        Public Sub ConnAcc1()
+            CoreOpen()
+        End Sub
+
+        Public Sub pridebex_cnn_open()
+            CoreOpen()
+        End Sub
+
+        Public Sub connbegin()
+            CoreOpen()
+        End Sub
+
+        Public Sub openall()
+            CoreOpen()
+        End Sub
+
+        Public Sub method_6()
+            CoreClose()
+        End Sub
+
+        Public Sub CloseConn()
+            CoreClose()
+        End Sub
+
+        Public Sub CloseConn1()
+            CoreClose()
+        End Sub
+
+        Public Sub pridebex_dim_close()
+            CoreClose()
+        End Sub
+
+        Public Sub connend()
+            CoreClose()
+        End Sub
+
+        Public Sub close()
+            CoreClose()
+        End Sub
+
+        '-- transaction (method_0/conncommit: commit a pending one, if any)
+        Public Sub method_12()
+            CoreBegin()
+        End Sub
+
+        Public Sub method_13()
+            CoreCommit()
+        End Sub
+
+        Public Sub method_14()
+            CoreRollback()
+        End Sub
+
+        Public Sub method_0()
+            CoreCommit()
+        End Sub
+
+        Public Sub conncommit()
+            CoreCommit()
+        End Sub
+
+        '-- commands
+        Public Function method_16(ByVal sql As String) As Boolean
+            Return CoreExists(sql)
+        End Function
+
+        Public Function method_17(ByVal sql As String) As Boolean
+            Return CoreExists(sql)
+        End Function
+
+        Public Function PridebexGetSqlExist(ByVal sql As String) As Boolean
+            Return CoreExists(sql)
+        End Function
+
+        Public Function readselect(ByVal sql As String) As Boolean
+            Return CoreExists(sql)
+        End Function
+
+        Public Function method_19(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        Public Function GetReader(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        Public Function GetRSdr(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        Public Function PridebexGetSqlReader(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        Public Function getsqldr(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        Public Function getrs(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        Public Function method_21(ByVal sql As String) As DataSet
+            Return CoreDataSet(sql)
+        End Function
+
+        Public Function GetDataSet(ByVal sql As String) As DataSet
+            Return CoreDataSet(sql)
+        End Function
+
+        Public Function GetSqlDs(ByVal sql As String) As DataSet
+            Return CoreDataSet(sql)
+        End Function
+
+        Public Function pridebex_dim_read(ByVal sql As String) As DataSet
+            Return CoreDataSet(sql)
+        End Function
+
+        Public Function getds(ByVal sql As String) As DataSet
+            Return CoreDataSet(sql)
+        End Function
+
+        Public Function method_11(ByVal sql As String) As Integer
+            Return CoreNonQuery(sql)
+        End Function
+
+        Public Function Execute(ByVal sql As String) As Integer
+            Return CoreNonQuery(sql)
+        End Function
+
+        Public Function PridebexUpdateMysqlSREXuserE(ByVal sql As String) As Integer
+            Return CoreNonQuery(sql)
+        End Function
+
+        Public Function runsql(ByVal sql As String) As Integer
+            Return CoreNonQuery(sql)
+        End Function
+
+        Public Function delete(ByVal sql As String) As Integer
+            Return CoreNonQuery(sql)
+        End Function
+
+        '-- SET list of an UPDATE
+        Public Sub pridebex_svar_start()
+            CoreSetClear()
+        End Sub
+
+        Public Sub pridebex_cmd_svar(ByVal field As String, ByVal value As String)
+            CoreSetAdd(field, value)
+        End Sub
+
+        Public Function pridebex_lvar() As String
+            Return CoreSetText()
+        End Function
+
+        '-- paging
+        Public Function method_23(ByVal table As String, ByVal where As String, ByVal key As String, ByVal pageSize As Integer, ByVal pageNo As Integer) As String
+            Return CorePageSql(table, where, key, pageSize, pageNo)
+        End Function
+
+        Public Function getTopNowPageRs(ByVal table As String, ByVal where As String, ByVal key As String, ByVal pageSize As Integer, ByVal pageNo As Integer) As String
+            Return CorePageSql(table, where, key, pageSize, pageNo)
+        End Function
+
+        Public Function GetSFSQL(ByVal table As String, ByVal where As String, ByVal key As String, ByVal pageSize As Integer, ByVal pageNo As Integer) As String
+            Return CorePageSql(table, where, key, pageSize, pageNo)
+        End Function
+
+        Public Function GetCommSql(ByVal table As String, ByVal where As String, ByVal key As String, ByVal pageSize As Integer, ByVal pageNo As Integer) As String
+            Return CorePageSql(table, where, key, pageSize, pageNo)
+        End Function
+
+        ''' <summary>Page count: the callers pass records / pageSize.</summary>
+        Public Function method_53(ByVal x As Double) As Integer
+            Return CorePageCount(x, 1)
+        End Function
+
+        Public Function GetCeiling(ByVal x As Double) As Integer
+            Return CorePageCount(x, 1)
+        End Function
+
+        Public Function NeiNumber(ByVal x As Double) As Integer
+            Return CorePageCount(x, 1)
+        End Function
+
+        Public Function CheckPage(ByVal x As Double) As Integer
+            Return CorePageCount(x, 1)
+        End Function
+
+        '-- settings
+        Public Function method_9(ByVal key As String) As String
+            Return CoreSetting(key)
+        End Function
+
+        Public Function PageSize(ByVal key As String) As String
+            Return CoreSetting(key)
+        End Function
+
+        Public Function GetMacConfig(ByVal key As String) As String
+            Return CoreSetting(key)
+        End Function
+
+        Public Function GetConfigString(ByVal key As String) As String
+            Return CoreSetting(key)
+        End Function
+
+        '-- text
+        Public Function method_33(ByVal s As Object) As String
+            Return CoreQuote(s)
+        End Function
+
+        Public Function CheckStr(ByVal s As Object) As String
+            Return CoreQuote(s)
+        End Function
+
+        Public Function convt(ByVal s As Object) As String
+            Return CoreQuote(s)
+        End Function
+
+        Public Function PridebexNosqlString(ByVal s As Object) As String
+            Return CoreQuote(s)
+        End Function
+
+        Public Function noinject(ByVal s As Object) As String
+            Return CoreQuote(s)
+        End Function
+
+        Public Function CheckSql(ByVal s As Object) As String
+            Return CoreQuote(s)
+        End Function
+
+        Public Function method_58(ByVal s As Object) As Boolean
+            Return CoreIsNumber(s)
+        End Function
+
+        Public Function Pridebex_isNumeric(ByVal s As Object) As Boolean
+            Return CoreIsNumber(s)
+        End Function
+
+        Public Function noisnumeric(ByVal s As Object) As Boolean
+            Return CoreIsNumber(s)
+        End Function
+
+        Public Function method_31(ByVal s As String) As String
+            Return CoreMD5(s)
+        End Function
+
+        '-- outside call (SignSoft)
+        Public Function method_49(ByVal url As String, ByVal body As String) As String
+            Return CorePost(url, body)
+        End Function
+
+        '-- cookie and the logged-in account
+        Public Function method_32(ByVal page As Page, ByVal cookie As String, ByVal key As String) As String
+            Return CoreCookie(page, cookie, key)
+        End Function
+
+        Public Function method_34(ByVal page As Page) As String
+            Return CoreAdminLogin(page)
+        End Function
+
+        Public Function CheckMMLogin(ByVal page As Page) As String
+            Return CoreAdminLogin(page)
+        End Function
+
+        Public Function PridebexChecksoftone(ByVal page As Page) As String
+            Return CoreAdminLogin(page)
+        End Function
+
+        Public Function getusers(ByVal page As Page) As String
+            Return CoreAdminLogin(page)
+        End Function
+
+        Public Function CheckManagerCookies(ByVal page As Page) As String
+            Return CoreAdminLogin(page)
+        End Function
+
+        Public Function Dlname(ByVal page As Page) As String
+            Return CoreAgentLogin(page)
+        End Function
+
+        ''' <summary>The account may add agents (glb.g_tjzd).</summary>
+        Public Function method_41() As Boolean
+            Dim v As Object = CoreField("g_tjzd")
+            Return Not IsDBNull(v) AndAlso CStr(v) <> "" AndAlso CBool(v)
+        End Function
+
+        Public Function method_42() As Integer
+            Return CoreIsAdmin()
+        End Function
+
+        Public Function RejurdeLogin() As Integer
+            Return CoreIsAdmin()
+        End Function
+
+        Public Function PridebexChecksoftlevel() As Integer
+            Return CoreIsAdmin()
+        End Function
+
+        Public Function getogrouplevel() As Integer
+            Return CoreIsAdmin()
+        End Function
+
+        Public Function LimitHost() As Integer
+            Return CoreIsAdmin()
+        End Function
+
+        Public Function method_43(ByVal column As String, ByVal selected As String) As String
+            Return CoreSoftWhere(column, selected)
+        End Function
+
+        Public Function SSRjWhere(ByVal column As String, ByVal selected As String) As String
+            Return CoreSoftWhere(column, selected)
+        End Function
+
+        Public Function PridebexGetClientSql(ByVal column As String, ByVal selected As String) As String
+            Return CoreSoftWhere(column, selected)
+        End Function
+
+        Public Function WhereSql(ByVal column As String, ByVal selected As String) As String
+            Return CoreSoftWhere(column, selected)
+        End Function
+
+        Public Function method_44(ByVal softCode As String) As Boolean
+            Return CoreMaySoft(softCode)
+        End Function
+
+        Public Function RjQuanxian(ByVal softCode As String) As Boolean
+            Return CoreMaySoft(softCode)
+        End Function
+
+        Public Function PridebexClientCheckpower(ByVal softCode As String) As Boolean
+            Return CoreMaySoft(softCode)
+        End Function
+
+        Public Function CheckHost(ByVal softCode As String) As Boolean
+            Return CoreMaySoft(softCode)
+        End Function
+
+        '-- admin log (adlog)
+        Public Sub method_47(ByVal user As String, ByVal softCode As String, ByVal text As String)
+            CoreAdminLog(user, softCode, text)
+        End Sub
+
+        Public Sub AdminsLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
+            CoreAdminLog(user, softCode, text)
+        End Sub
+
+        Public Sub PridebexWebsetDoing(ByVal user As String, ByVal softCode As String, ByVal text As String)
+            CoreAdminLog(user, softCode, text)
+        End Sub
+
+        Public Sub writebooklog(ByVal user As String, ByVal softCode As String, ByVal text As String)
+            CoreAdminLog(user, softCode, text)
+        End Sub
+
+        Public Sub CheckHostLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
+            CoreAdminLog(user, softCode, text)
+        End Sub
+
+        '-- alert, then the list page reloads (all callers are list pages)
+        Public Sub method_51(ByVal page As Page, ByVal message As String)
+            CoreAlert(page, message)
+        End Sub
+
+        Public Sub showmsg(ByVal page As Page, ByVal message As String)
+            CoreAlert(page, message)
+        End Sub
+
+        Public Sub PridebexMessage(ByVal page As Page, ByVal message As String)
+            CoreAlert(page, message)
+        End Sub
+
+        Public Sub SweetAlert(ByVal page As Page, ByVal message As String)
+            CoreAlert(page, message)
+        End Sub
+
+        Public Sub Free(ByVal page As Page, ByVal message As String)
+            CoreAlert(page, message)
+        End Sub
+
+        Public Sub method_52(ByVal page As Page)
+            CoreReload(page)
+        End Sub
+
+        Public Sub CloseWindow(ByVal page As Page)
+            CoreReload(page)
+        End Sub
+
+        Public Sub goback(ByVal page As Page)
+            CoreReload(page)
+        End Sub
 
     End Class
 End Namespace
