@@ -46,9 +46,13 @@ stop() {
 test() {
   start
   dotnet build "$ROOT/tests/tests.vbproj" -nologo -v q
+  set -o pipefail
   rc=0
-  mono "$ROOT/tests/bin/xunit.console.exe" "$ROOT/tests/bin/tests.dll" -noshadow -parallel none "$@" || rc=$?
+  mono "$ROOT/tests/bin/xunit.console.exe" "$ROOT/tests/bin/tests.dll" -noshadow -parallel none "$@" | tee "$RUN/tests.log" || rc=$?
   stop
+  # the plain closing line: N passed, N failed
+  sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$RUN/tests.log" |
+    awk '{print $1-$2-$3-$4 " passed, " $2+$3 " failed, " $4 " skipped"; if ($1 == 0) exit 1}' || rc=1
   return $rc
 }
 
