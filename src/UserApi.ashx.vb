@@ -11,11 +11,11 @@ Public Class UserApi
         Dim ActionName As String = Trim(HttpContext.Current.Request.QueryString("action"))
         Select Case ActionName
             Case "Validcode"
-                Dim VC As New Validate.GClass2
+                Dim VC As New Validate.ValidateCode
                 Dim Ustr As LocalVars = LocalVariable()
-                Dim vcode As String = VC.GetValidateCode(4)
+                Dim vcode As String = VC.CreateRandomCode(4)
                 HttpContext.Current.Session(Ustr.SessionID) = vcode
-                VC.CreateValidateGraphic(vcode)
+                VC.CreateImage(vcode)
                 Exit Select
             Case "GetInfo"
                 HttpContext.Current.Response.ContentType = "text/plain"

@@ -4,6 +4,143 @@ Namespace dbonet
         Inherits DbCore
 
         '---- the client API's names (UserApi)
+        '-- the reply document: UTF-8 XML, <?xml ...?><data><Name>value</Name>...</data>, one element per field in
+        '   call order, names kept as written, values XML-escaped (README "Client API")
+        Private ReplyDoc As New StringBuilder
+
+        Public Sub WriteUTFDataStart()
+            ReplyDoc.Clear()
+        End Sub
+
+        Public Sub WriteUTFData(ByVal name As String, ByVal value As Object)
+            Dim v As String = If(value Is Nothing OrElse IsDBNull(value), "", CStr(value))
+            ReplyDoc.Append("<" & name & ">" & System.Security.SecurityElement.Escape(v) & "</" & name & ">")
+        End Sub
+
+        Public Function WriteUTFDataEnd() As String
+            Dim doc As String = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & "<data>" & ReplyDoc.ToString() & "</data>"
+            ReplyDoc.Clear()
+            Return doc
+        End Function
+
+        Public Sub WriteUTFDataFlush()
+            Dim r As HttpResponse = HttpContext.Current.Response
+            r.ContentType = "text/plain"
+            r.ContentEncoding = Encoding.UTF8
+            r.Write(WriteUTFDataEnd())
+        End Sub
+
+        '-- connection: ConnOpen makes it (each command opens it when it runs), the log bracket opens and closes it
+        Public Sub ConnOpen()
+            CoreCreate()
+        End Sub
+
+        Public Sub WriteLog()
+            CoreOpen()
+        End Sub
+
+        Public Sub WriteLogEnd()
+            CoreClose()
+        End Sub
+
+        Public Function GetDataFromDB(ByVal sql As String) As SqlClient.SqlDataReader
+            Return CoreReader(sql)
+        End Function
+
+        ''' <summary>Rows written; 0 when the statement fails (the callers roll back and answer).</summary>
+        Public Function WriteDB(ByVal sql As String) As Integer
+            Try
+                Return CoreNonQuery(sql)
+            Catch ex As SqlClient.SqlException
+                Return 0
+            End Try
+        End Function
+
+        Public Function CheckDB(ByVal sql As String) As Boolean
+            Return CoreExists(sql)
+        End Function
+
+        Public Function CheckDBTrans(ByVal sql As String) As Boolean
+            Return CoreExists(sql)
+        End Function
+
+        Public Sub DBBeginTrans()
+            CoreBegin()
+        End Sub
+
+        Public Sub DBCommitTrans()
+            CoreCommit()
+        End Sub
+
+        Public Sub DBRollbackTrans()
+            CoreRollback()
+        End Sub
+
+        '-- request input: "" when it holds a quote, ";", "--" or an SQL keyword (as a word), else the value
+        Public Function CheckDataValid(ByVal s As String) As String
+            If s Is Nothing Then Return ""
+            If System.Text.RegularExpressions.Regex.IsMatch(s, "'|;|--|\b(exec|select|drop|alter|exists|union|and|or|xor|order|mid|asc|execute|xp_cmdshell|insert|update|delete|join|declare|char|sp_oacreate|wscript\.shell|xp_regwrite)\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then Return ""
+            Return s
+        End Function
+
+        Public Function isNumComp(ByVal s As String) As Boolean
+            Return System.Text.RegularExpressions.Regex.IsMatch(If(s, ""), "^[0-9]{1,9}$")
+        End Function
+
+        Public Function CTypeInt32(ByVal o As Object) As Integer
+            If o Is Nothing OrElse IsDBNull(o) OrElse Trim(CStr(o)) = "" Then Return 0
+            Return Convert.ToInt32(o)
+        End Function
+
+        Public Function CTypeDate(ByVal o As Object) As Date
+            If o Is Nothing OrElse IsDBNull(o) Then Return Date.MinValue
+            Return CDate(o)
+        End Function
+
+        '-- the protocol: MD5, the cipher, settings, the client
+        Public Function MD5(ByVal s As String) As String
+            Return CoreMD5(s)
+        End Function
+
+        ''' <summary>DES (CBC, PKCS7), key and IV the first 8 bytes of the key's UTF-8 text, UTF-8 plaintext, answer in base64.</summary>
+        Public Function CodeEn(ByVal text As Object, ByVal key As String) As String
+            Dim k(7) As Byte
+            Array.Copy(Encoding.UTF8.GetBytes(key), k, 8)
+            Using des As New System.Security.Cryptography.DESCryptoServiceProvider
+                Dim plain As Byte() = Encoding.UTF8.GetBytes(If(text Is Nothing, "", CStr(text)))
+                Return Convert.ToBase64String(des.CreateEncryptor(k, k).TransformFinalBlock(plain, 0, plain.Length))
+            End Using
+        End Function
+
+        Public Function sysReadParam(ByVal key As String) As String
+            Return CoreSetting(key)
+        End Function
+
+        Public ReadOnly Property GetUserIP As String
+            Get
+                Return CoreClientIP()
+            End Get
+        End Property
+
+        ''' <summary>The client programs' shared secret in their signatures: the setting yhcsmi.</summary>
+        Public ReadOnly Property ClientHD As String
+            Get
+                Return CoreSetting("yhcsmi")
+            End Get
+        End Property
+
+        Public Function PostData(ByVal url As String, ByVal body As String) As String
+            Return CorePost(url, body)
+        End Function
+
+        Public Sub AddLog(ByVal user As String, ByVal appCode As String, ByVal notes As String)
+            CoreClientLog(user, appCode, notes)
+        End Sub
+
+        ''' <summary>This installation's proof for two values: MD5(user & mark & MD5(site path)(0..20) & signkey).</summary>
+        Public Function ServerSignData(ByVal user As String, ByVal mark As String) As String
+            Return CoreMD5(user & mark & CoreMD5(HttpContext.Current.Server.MapPath("/")).Substring(0, 20) & CoreSetting("signkey"))
+        End Function
 
         '---- the console pages' names
         '-- connection: create (step 1), open (step 2), close
