@@ -37,7 +37,8 @@ start() {
 
 stop() {
   [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null || true
-  [ -f "$RUN/mono.pid" ] && kill -- -"$(cat "$RUN/mono.pid")" 2>/dev/null || true
+  # fastcgi-mono-server4 does not end on SIGTERM
+  [ -f "$RUN/mono.pid" ] && kill -KILL -- -"$(cat "$RUN/mono.pid")" 2>/dev/null || true
   rm -f "$RUN/nginx.pid" "$RUN/mono.pid"
   [ -f "$ROOT/stubs/Services/run.sh" ] && bash "$ROOT/stubs/Services/run.sh" stop || true
   [ -f "$ROOT/stubs/SqlServer/pg.sh" ] && bash "$ROOT/stubs/SqlServer/pg.sh" stop || true
