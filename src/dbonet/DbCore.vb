@@ -96,16 +96,8 @@ Namespace dbonet
             Return ds
         End Function
 
-        Public Function CoreTable(ByVal sql As String) As DataTable
-            Return CoreDataSet(sql).Tables(0)
-        End Function
-
         Public Function CoreNonQuery(ByVal sql As String) As Integer
             Return CoreCommand(sql).ExecuteNonQuery()
-        End Function
-
-        Public Function CoreScalar(ByVal sql As String) As Object
-            Return CoreCommand(sql).ExecuteScalar()
         End Function
 
         ''' <summary>True when the SELECT gives a row; leaves the connection as closed as it found it.</summary>
@@ -216,11 +208,6 @@ Namespace dbonet
         ''' <summary>Reloads the page (its path without the query, so no "?action=add").</summary>
         Public Sub CoreReload(ByVal page As Page)
             CoreScript(page, "location.href='" & CoreJs(page.Request.Path) & "';")
-        End Sub
-
-        ''' <summary>A dialog closes itself and reloads the list that opened it.</summary>
-        Public Sub CoreCloseDialog(ByVal page As Page)
-            CoreScript(page, "if(window.parent&&window.parent.closeDiloger){window.parent.closeDiloger(true);}else if(window.opener){window.opener.location.reload();window.close();}")
         End Sub
 
         Public Function CoreClientIP() As String
