@@ -1,20 +1,5 @@
 ''' <summary>The agent console: its members, cards, card types and recharge records.</summary>
 Public Class AgentCardTests
-    ''' <summary>An agent (g_lx 0) granted the software <paramref name="ssrj"/>, logged in; its name in <paramref name="name"/>.</summary>
-    Private Shared Function AgentSite(ByRef name As String, ByVal ssrj As String, Optional ByVal yue As Decimal = 100) As Site
-        name = Site.NewAccount(0, "pw", ssrj:=ssrj, yue:=yue)
-        Dim b As New Site
-        b.Login(name, "pw")
-        Assert.Contains("admin/Index1.aspx", b.Url)
-        Return b
-    End Function
-
-    Private Shared Function NewSoft() As String
-        Dim code As String = Site.NewCode()
-        Site.Sql("insert into [rjb](r_mc,r_sbm) values (@m,@s)", "@m", "soft" & code, "@s", code)
-        Return code
-    End Function
-
     Private Shared Function NewMember(ByVal soft As String, ByVal agent As String, Optional ByVal zt As Integer = 1, Optional ByVal pl As Integer = 0) As Integer
         Dim zh As String = Site.NewCode()
         Site.Sql("insert into [yhb](y_zh,y_mm,y_jqm,y_ssrj,y_ssdl,y_zt,y_pl) values (@z,'pw','M1',@s,@d,@t,@p)", "@z", zh, "@s", soft, "@d", agent, "@t", zt, "@p", pl)
@@ -38,17 +23,12 @@ Public Class AgentCardTests
         Return Site.Value("select " & column & " from [" & table & "] where " & idColumn & "=@i", "@i", id)
     End Function
 
-    ''' <summary>The name of the row's check box (the row whose hidId holds <paramref name="id"/>).</summary>
-    Private Shared Function Check(ByVal b As Site, ByVal id As Integer) As String
-        Return Site.FormFields(b.Html).First(Function(f) f.Key.EndsWith("$hidId") AndAlso f.Value = CStr(id)).Key.Replace("$hidId", "$chkId")
-    End Function
-
     <Fact>
     Public Sub UserclassListsFiltersPagesAndLocksOwnMembers()
         Dim a As String = Nothing, other As String = Nothing
-        Dim s1 As String = NewSoft(), s2 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1 & ", " & s2)
-        AgentSite(other, s1)
+        Dim s1 As String = Site.NewSoft(), s2 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1 & ", " & s2)
+        Site.AgentSite(other, s1)
         Dim ids As New List(Of Integer)
         For i As Integer = 1 To 16
             ids.Add(NewMember(s1, a, pl:=i))
@@ -79,15 +59,15 @@ Public Class AgentCardTests
         Assert.Contains("Dl_EditUser.aspx?id=" & ids(3) & "'", b.Html)
         Assert.DoesNotContain("Dl_EditUser.aspx?id=" & ids(4) & "'", b.Html)
         ' batch: lock, unlock, unbind the checked rows
-        b.Post(Check(b, ids(3)), "on", "DropDownListxzcz", "3", "Buttonzhix", "执行")
+        b.Post(b.RowBox(ids(3)), "on", "DropDownListxzcz", "3", "Buttonzhix", "执行")
         Assert.Equal("会员列表,锁定选中数据:1个.", b.Alerts())
         Assert.Equal(2, CInt(Col("yhb", "y_zt", "y_id", ids(3))))
-        b.Post(Check(b, ids(3)), "on", "DropDownListxzcz", "5", "Buttonzhix", "执行")
+        b.Post(b.RowBox(ids(3)), "on", "DropDownListxzcz", "5", "Buttonzhix", "执行")
         Assert.Equal(1, CInt(Col("yhb", "y_zt", "y_id", ids(3))))
-        b.Post(Check(b, ids(3)), "on", "DropDownListxzcz", "6", "Buttonzhix", "执行")
+        b.Post(b.RowBox(ids(3)), "on", "DropDownListxzcz", "6", "Buttonzhix", "执行")
         Assert.Equal("会员列表,解绑选中数据:1个.", b.Alerts())
         Assert.Equal("", CStr(Col("yhb", "y_jqm", "y_id", ids(3))))
-        b.Post(Check(b, ids(3)), Nothing, "DropDownListxzcz", "3", "Buttonzhix", "执行")
+        b.Post(b.RowBox(ids(3)), Nothing, "DropDownListxzcz", "3", "Buttonzhix", "执行")
         Assert.Equal("至少选择一项.", b.Alerts())
         ' global: lock all own members of a software, then unlock them
         b.Get("/admin/Dl_Userclass.aspx")
@@ -103,8 +83,8 @@ Public Class AgentCardTests
     <Fact>
     Public Sub AddUserAddsAMemberToAGrantedSoftwareOnly()
         Dim a As String = Nothing
-        Dim s1 As String = NewSoft(), s2 As String = NewSoft(), s3 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1 & ", " & s2)
+        Dim s1 As String = Site.NewSoft(), s2 As String = Site.NewSoft(), s3 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1 & ", " & s2)
         Dim zh As String = Site.NewCode()
         b.Get("/admin/Dl_AddUser.aspx")
         Assert.Contains("value=""" & s2 & """", b.Html)
@@ -129,9 +109,9 @@ Public Class AgentCardTests
     <Fact>
     Public Sub EditUserSavesOwnMembersOnly()
         Dim a As String = Nothing, other As String = Nothing
-        Dim s1 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1)
-        AgentSite(other, s1)
+        Dim s1 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1)
+        Site.AgentSite(other, s1)
         Dim m As Integer = NewMember(s1, a)
         b.Get("/admin/Dl_EditUser.aspx?id=" & m)
         Assert.Equal(CStr(Col("yhb", "y_zh", "y_id", m)), Site.FormFields(b.Html)("TextBoxzh"))
@@ -152,9 +132,9 @@ Public Class AgentCardTests
     <Fact>
     Public Sub CardclassListsAndFreezesOwnCards()
         Dim a As String = Nothing, other As String = Nothing
-        Dim s1 As String = NewSoft(), s2 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1 & ", " & s2)
-        AgentSite(other, s1)
+        Dim s1 As String = Site.NewSoft(), s2 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1 & ", " & s2)
+        Site.AgentSite(other, s1)
         Dim c1 As Integer = NewCard(s1, a), c2 As Integer = NewCard(s1, a), c3 As Integer = NewCard(s2, a)
         Dim foreign As Integer = NewCard(s1, other)
         b.Get("/admin/Dl_Cardclass.aspx?action=add")
@@ -167,10 +147,10 @@ Public Class AgentCardTests
         b.Post("DropDownListrj", "", "ttbSearch", CStr(Col("kb", "k_km", "k_id", c1)), "ButtonttbSearch", "搜索")
         Assert.Contains("Dl_EditCard.aspx?id=" & c1 & "'", b.Html)
         Assert.DoesNotContain("Dl_EditCard.aspx?id=" & c2 & "'", b.Html)
-        b.Post(Check(b, c1), "on", "DropDownListxzcz", "2", "Buttonzhix", "执行")
+        b.Post(b.RowBox(c1), "on", "DropDownListxzcz", "2", "Buttonzhix", "执行")
         Assert.Equal("成功封停选中充值卡:1个", b.Alerts())
         Assert.Equal(2, CInt(Col("kb", "k_fk", "k_id", c1)))
-        b.Post(Check(b, c1), "on", "DropDownListxzcz", "4", "Buttonzhix", "执行")
+        b.Post(b.RowBox(c1), "on", "DropDownListxzcz", "4", "Buttonzhix", "执行")
         Assert.Equal("成功解封选中充值卡:1个", b.Alerts())
         Assert.Equal(1, CInt(Col("kb", "k_fk", "k_id", c1)))
         ' global: all own cards of one software
@@ -191,8 +171,8 @@ Public Class AgentCardTests
     <Fact>
     Public Sub AddCardBuysCardsFromTheBalanceAndDownloadsThem()
         Dim a As String = Nothing, other As String = Nothing
-        Dim s1 As String = NewSoft(), s3 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1)
+        Dim s1 As String = Site.NewSoft(), s3 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1)
         Dim kz As String = NewStrain(s1, 0, 3)
         Dim own As String = NewStrain(s1, 2, 1, a)
         Dim closed As String = NewStrain(s1, 1), foreign As String = NewStrain(s1, 2, 1, "someone"), ungranted As String = NewStrain(s3, 0)
@@ -223,8 +203,8 @@ Public Class AgentCardTests
     <Fact>
     Public Sub AddCardChecksCountTypeGrantAndBalance()
         Dim a As String = Nothing
-        Dim s1 As String = NewSoft(), s2 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1 & ", " & s2, 10)
+        Dim s1 As String = Site.NewSoft(), s2 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1 & ", " & s2, 10)
         Dim kz As String = NewStrain(s1, 0, 3), kz2 As String = NewStrain(s2, 0, 1)
         b.Get("/admin/Dl_AddCard.aspx")
         b.Post("DropDownListkz", kz, "NumberBoxsl", "", "ButtonServe", "生成")
@@ -251,9 +231,9 @@ Public Class AgentCardTests
     <Fact>
     Public Sub EditCardChangesRemarkAndReplacesTheKey()
         Dim a As String = Nothing, other As String = Nothing
-        Dim s1 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1)
-        AgentSite(other, s1)
+        Dim s1 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1)
+        Site.AgentSite(other, s1)
         Dim c As Integer = NewCard(s1, a)
         Dim km As String = CStr(Col("kb", "k_km", "k_id", c))
         b.Get("/admin/Dl_EditCard.aspx?id=" & c)
@@ -278,8 +258,8 @@ Public Class AgentCardTests
     <Fact>
     Public Sub StrainClassListsTheTypesOpenToTheAgent()
         Dim a As String = Nothing
-        Dim s1 As String = NewSoft(), s3 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1)
+        Dim s1 As String = Site.NewSoft(), s3 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1)
         Dim all As String = NewStrain(s1, 0, 7.5D), own As String = NewStrain(s1, 2, 1, a)
         Dim admin As String = NewStrain(s1, 1), closed As String = NewStrain(s1, 3), foreign As String = NewStrain(s1, 2, 1, "someone"), ungranted As String = NewStrain(s3, 0)
         b.Get("/admin/Dl_StrainClass.aspx")
@@ -299,9 +279,9 @@ Public Class AgentCardTests
     <Fact>
     Public Sub CardrecordsFiltersOwnRecordsByDateSoftwareAndText()
         Dim a As String = Nothing, other As String = Nothing
-        Dim s1 As String = NewSoft(), s2 As String = NewSoft()
-        Dim b As Site = AgentSite(a, s1 & ", " & s2)
-        AgentSite(other, s1)
+        Dim s1 As String = Site.NewSoft(), s2 As String = Site.NewSoft()
+        Dim b As Site = Site.AgentSite(a, s1 & ", " & s2)
+        Site.AgentSite(other, s1)
         Dim today As String = Site.NewCode(), yesterday As String = Site.NewCode(), lastMonth As String = Site.NewCode(), soft2 As String = Site.NewCode(), foreign As String = Site.NewCode()
         Dim add = Sub(czk As String, zkr As String, soft As String, t As Date)
                       Site.Sql("insert into [jb](j_czk,j_yhzh,j_sj,j_zkr,j_ssrj,j_czsj) values (@c,@y,30,@z,@s,@t)", "@c", czk, "@y", "u" & czk, "@z", zkr, "@s", soft, "@t", t)

@@ -1,27 +1,10 @@
 ''' <summary>The agent console: sub-agents (list, add, edit, software grants), balance moves and the own password.</summary>
 Public Class AgentTests
-    ''' <summary>An agent (g_lx 0) logged in: the browser; its name in <paramref name="name"/>.</summary>
-    Private Shared Function AgentSite(ByRef name As String, Optional ByVal ssrj As String = "CODE1, CODE2", Optional ByVal tjzd As Boolean = True) As Site
-        name = Site.NewAccount(0, "pw", ssrj:=ssrj, yue:=100, tjzd:=tjzd)
-        Dim b As New Site
-        b.Login(name, "pw")
-        Assert.Contains("admin/Index1.aspx", b.Url)
-        Return b
-    End Function
-
-    Private Shared Function Id(ByVal account As String) As String
-        Return CStr(Site.Value("select g_id from [glb] where g_zh=@n", "@n", account))
-    End Function
-
-    Private Shared Function Field(ByVal account As String, ByVal column As String) As Object
-        Return Site.Value("select " & column & " from [glb] where g_zh=@n", "@n", account)
-    End Function
-
     <Fact>
     Public Sub ManagerListsSearchesAndPagesOwnSubAgents()
         Dim a As String = Nothing, other As String = Nothing
-        Dim b As Site = AgentSite(a)
-        AgentSite(other)
+        Dim b As Site = Site.AgentSite(a)
+        Site.AgentSite(other)
         Dim subs As New List(Of String)
         For i As Integer = 1 To 16
             subs.Add(Site.NewAccount(0, "x", sjdl:=a))
@@ -49,7 +32,7 @@ Public Class AgentTests
     <Fact>
     Public Sub AddManagerCreatesASubAgentThatCanLogIn()
         Dim a As String = Nothing
-        Dim b As Site = AgentSite(a)
+        Dim b As Site = Site.AgentSite(a)
         Dim n As String = Site.NewCode()
         b.Get("/admin/Dl_AddManager.aspx")
         b.Post("TextBoxzh", n, "TextBoxmm", "subpw", "TextBoxdj", "12", "TextBoxbz", "note", "RadioButtonListzd", "1", "ButtonServe", "添加")
@@ -68,7 +51,7 @@ Public Class AgentTests
     <Fact>
     Public Sub AddManagerChecksRightLevelAndAccount()
         Dim a As String = Nothing
-        Dim b As Site = AgentSite(a)
+        Dim b As Site = Site.AgentSite(a)
         b.Get("/admin/Dl_AddManager.aspx")
         b.Post("TextBoxzh", Site.NewCode(), "TextBoxmm", "p", "TextBoxdj", "abc", "ButtonServe", "添加")
         Assert.Equal("账号等级输入错误,只能输入数字.", b.Alerts())
@@ -80,21 +63,21 @@ Public Class AgentTests
         Assert.Equal("此账号已经存在.", b.Alerts())
 
         Dim denied As String = Nothing
-        Dim d As Site = AgentSite(denied, tjzd:=False)
+        Dim d As Site = Site.AgentSite(denied, tjzd:=False)
         Dim n As String = Site.NewCode()
         d.Get("/admin/Dl_AddManager.aspx")
         d.Post("TextBoxzh", n, "TextBoxmm", "p", "TextBoxdj", "10", "ButtonServe", "添加")
         Assert.Equal("您没有添加子代理的权限.", d.Alerts())
-        Assert.Null(Field(n, "g_id"))
+        Assert.Null(Site.AccountField(n, "g_id"))
     End Sub
 
     <Fact>
     Public Sub EditManagerSavesOwnSubAgentOnly()
         Dim a As String = Nothing, other As String = Nothing
-        Dim b As Site = AgentSite(a)
-        AgentSite(other)
+        Dim b As Site = Site.AgentSite(a)
+        Site.AgentSite(other)
         Dim s As String = Site.NewAccount(0, "old", sjdl:=a)
-        b.Get("/admin/Dl_EditManager.aspx?id=" & Id(s))
+        b.Get("/admin/Dl_EditManager.aspx?id=" & Site.AccountId(s))
         Assert.Contains("value=""" & s & """", b.Html)
         Dim renamed As String = Site.NewCode()
         b.Post("TextBoxzh", renamed, "TextBoxmm", "newpw", "TextBoxdj", "11", "TextBoxbz", "edited", "RadioButtonListzt", "1", "RadioButtonListzd", "0", "ButtonServe", "保存")
@@ -110,20 +93,20 @@ Public Class AgentTests
         Assert.Equal("此账号已经存在.", b.Alerts())
 
         Dim foreign As String = Site.NewAccount(0, "x", sjdl:=other)
-        b.Get("/admin/Dl_EditManager.aspx?id=" & Id(foreign))
+        b.Get("/admin/Dl_EditManager.aspx?id=" & Site.AccountId(foreign))
         Assert.DoesNotContain(foreign, b.Html)
         b.Post("TextBoxzh", Site.NewCode(), "TextBoxdj", "11", "ButtonServe", "保存")
         Assert.Equal("保存失败.", b.Alerts())
-        Assert.NotNull(Field(foreign, "g_id"))
+        Assert.NotNull(Site.AccountField(foreign, "g_id"))
 
         ' an agent not allowed to add sub-agents can't grant that right either
         Dim denied As String = Nothing
-        Dim d As Site = AgentSite(denied, tjzd:=False)
+        Dim d As Site = Site.AgentSite(denied, tjzd:=False)
         Dim s2 As String = Site.NewAccount(0, "x", sjdl:=denied, tjzd:=False)
-        d.Get("/admin/Dl_EditManager.aspx?id=" & Id(s2))
+        d.Get("/admin/Dl_EditManager.aspx?id=" & Site.AccountId(s2))
         d.Post("RadioButtonListzd", "1", "ButtonServe", "保存")
         Assert.Equal("保存成功.", d.Alerts())
-        Assert.False(CBool(Field(s2, "g_tjzd")))
+        Assert.False(CBool(Site.AccountField(s2, "g_tjzd")))
     End Sub
 
     <Fact>
@@ -133,10 +116,10 @@ Public Class AgentTests
             Site.Sql("insert into [rjb](r_mc,r_sbm) values (@m,@c)", "@m", "soft", "@c", c)
         Next
         Dim a As String = Nothing, other As String = Nothing
-        Dim b As Site = AgentSite(a, ssrj:=c1 & ", " & c2)
-        AgentSite(other, ssrj:=c1 & ", " & c2)
+        Dim b As Site = Site.AgentSite(a, ssrj:=c1 & ", " & c2)
+        Site.AgentSite(other, ssrj:=c1 & ", " & c2)
         Dim s As String = Site.NewAccount(0, "x", ssrj:=c1, sjdl:=a)
-        b.Get("/admin/Dl_AutManager.aspx?id=" & Id(s))
+        b.Get("/admin/Dl_AutManager.aspx?id=" & Site.AccountId(s))
         Assert.Contains("soft-" & c1, b.Html)
         Assert.Contains("soft-" & c2, b.Html)
         Assert.DoesNotContain(c3, b.Html)
@@ -144,16 +127,16 @@ Public Class AgentTests
         Assert.Contains("name=""TreeViewrjsq_cs_1"" type=""checkbox"" checked", b.Html)
         b.Post("TreeViewrjsq_cs_0", "on", "ButtonServe", "保存")
         Assert.Equal("保存成功.", b.Alerts())
-        Assert.Equal(c2 & ", " & c1, Field(s, "g_ssrj"))
+        Assert.Equal(c2 & ", " & c1, Site.AccountField(s, "g_ssrj"))
         b.Post("TreeViewrjsq_cs_0", Nothing, "TreeViewrjsq_cs_1", Nothing, "ButtonServe", "保存")
-        Assert.Equal("", Field(s, "g_ssrj"))
+        Assert.Equal("", Site.AccountField(s, "g_ssrj"))
 
         Dim foreign As String = Site.NewAccount(0, "x", ssrj:=c1, sjdl:=other)
-        b.Get("/admin/Dl_AutManager.aspx?id=" & Id(foreign))
+        b.Get("/admin/Dl_AutManager.aspx?id=" & Site.AccountId(foreign))
         Assert.DoesNotContain(c1, b.Html)
         b.Post("ButtonServe", "保存")
         Assert.Equal("保存失败.", b.Alerts())
-        Assert.Equal(c1, Field(foreign, "g_ssrj"))
+        Assert.Equal(c1, Site.AccountField(foreign, "g_ssrj"))
         b.Get("/admin/Dl_AutManager.aspx?id=x")
         Assert.Equal("读取数据错误.", b.Alerts())
     End Sub
@@ -161,24 +144,24 @@ Public Class AgentTests
     <Fact>
     Public Sub AddMoneyMovesBalanceBothWays()
         Dim a As String = Nothing
-        Dim b As Site = AgentSite(a)
+        Dim b As Site = Site.AgentSite(a)
         Dim s As String = Site.NewAccount(0, "x", sjdl:=a)
         b.Get("/admin/Dl_AddMoney.aspx")
         b.Post("TextBoxzh", s, "TextBoxtdje", "30", "TextBoxbz", "n", "Buttonjiakuan", "加款调度")
         Assert.Equal("加款调度成功.", b.Alerts())
-        Assert.Equal(70D, CDec(Field(a, "g_yue")))
-        Assert.Equal(30D, CDec(Field(s, "g_yue")))
+        Assert.Equal(70D, CDec(Site.AccountField(a, "g_yue")))
+        Assert.Equal(30D, CDec(Site.AccountField(s, "g_yue")))
         b.Post("TextBoxtdje", "10", "Buttonjiank", "减款调度")
         Assert.Equal("减款调度成功.", b.Alerts())
-        Assert.Equal(80D, CDec(Field(a, "g_yue")))
-        Assert.Equal(20D, CDec(Field(s, "g_yue")))
+        Assert.Equal(80D, CDec(Site.AccountField(a, "g_yue")))
+        Assert.Equal(20D, CDec(Site.AccountField(s, "g_yue")))
     End Sub
 
     <Fact>
     Public Sub AddMoneyChecksAmountsBalancesAndOwnership()
         Dim a As String = Nothing, other As String = Nothing
-        Dim b As Site = AgentSite(a)
-        AgentSite(other)
+        Dim b As Site = Site.AgentSite(a)
+        Site.AgentSite(other)
         Dim s As String = Site.NewAccount(0, "x", yue:=5, sjdl:=a)
         Dim foreign As String = Site.NewAccount(0, "x", sjdl:=other)
         b.Get("/admin/Dl_AddMoney.aspx")
@@ -194,15 +177,15 @@ Public Class AgentTests
         Assert.Equal("子代账号不存在.", b.Alerts())
         b.Post("Buttonjiank", "减款调度")
         Assert.Equal("子代账号不存在.", b.Alerts())
-        Assert.Equal(100D, CDec(Field(a, "g_yue")))
-        Assert.Equal(5D, CDec(Field(s, "g_yue")))
-        Assert.Equal(0D, CDec(Field(foreign, "g_yue")))
+        Assert.Equal(100D, CDec(Site.AccountField(a, "g_yue")))
+        Assert.Equal(5D, CDec(Site.AccountField(s, "g_yue")))
+        Assert.Equal(0D, CDec(Site.AccountField(foreign, "g_yue")))
     End Sub
 
     <Fact>
     Public Sub ChangedChecksAndStoresTheHashedPassword()
         Dim a As String = Nothing
-        Dim b As Site = AgentSite(a)
+        Dim b As Site = Site.AgentSite(a)
         b.Get("/admin/Dl_Changed.aspx")
         b.Post("TextBoxys", "pw", "TextBoxxs", "new1", "TextBoxqr", "new2", "ButtonServe", "修改")
         Assert.Equal("两次输入的密码不同.", b.Alerts())
@@ -210,7 +193,7 @@ Public Class AgentTests
         Assert.Equal("原始密码错误.", b.Alerts())
         b.Post("TextBoxys", "pw", "TextBoxxs", "new1", "TextBoxqr", "new1", "ButtonServe", "修改")
         Assert.Equal("修改成功.", b.Alerts())
-        Assert.Equal(Site.MD5("new1"), Field(a, "g_mm"))
+        Assert.Equal(Site.MD5("new1"), Site.AccountField(a, "g_mm"))
         Dim s As New Site
         s.Login(a, "pw")
         Assert.Contains("Login.aspx", s.Url)

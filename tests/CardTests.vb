@@ -5,12 +5,6 @@ Public Class CardTests
     Private Const Pages As String = Site.Root & "admin/"
 
     '---------------- data of the tests' own
-    Private Shared Function NewSoft(ByVal owner As String) As String
-        Dim code As String = Site.NewCode()
-        Site.Sql("insert into [rjb](r_mc,r_sbm,r_sszz) values (@m,@c,@o)", "@m", "soft" & code, "@c", code, "@o", owner)
-        Return code
-    End Function
-
     Private Shared Function NewStrain(ByVal soft As String, Optional ByVal agent As String = "", Optional ByVal ws As Integer = 0, Optional ByVal prefix As String = "", Optional ByVal days As Integer = 30) As String
         Dim name As String = "kz" & Site.NewCode()
         Site.Sql("insert into [ajg](a_klmc,a_klsj,a_klssrj,a_kljg,a_klkt,a_zt,a_klws,a_klssdl,a_klfjsx,a_klds,a_kljbcs) values (@n,@d,@s,1,@k,0,@w,@a,'fx',5,2)",
@@ -37,54 +31,30 @@ Public Class CardTests
         Return String.Join("|", names.Select(Function(n) CStr(r(n)).Trim()))
     End Function
 
-    Private Shared Function Label(ByVal b As Site, ByVal name As String) As String
-        Return Regex.Match(b.Html, "id=""" & name & """>([^<]*)<").Groups(1).Value
-    End Function
-
-    ''' <summary>The post name of the chkId box in the list row whose hidId is the given id.</summary>
-    Private Shared Function Box(ByVal b As Site, ByVal rowId As String) As String
-        Dim m As Match = Regex.Match(b.Html, "name=""(rptList\$ctl\d+\$)hidId""[^>]*value=""" & rowId & """")
-        Assert.True(m.Success, "row " & rowId & " not listed")
-        Return m.Groups(1).Value & "chkId"
-    End Function
-
-    Private Shared Function Admin() As Site
-        Dim b As New Site
-        b.Login("admin", "admin888")
-        Return b
-    End Function
-
-    Private Shared Function Author(ByRef name As String) As Site
-        name = Site.NewAccount(2, "pw")
-        Dim b As New Site
-        b.Login(name, "pw")
-        Return b
-    End Function
-
     '---------------- StrainClass
     <Fact>
     Public Sub StrainClassListsSearchesPagesAndDeletes()
-        Dim soft As String = NewSoft("admin"), agent As String = Site.NewCode()
+        Dim soft As String = Site.NewSoft("admin"), agent As String = Site.NewCode()
         Dim names As New List(Of String)
         For i As Integer = 1 To 16
             names.Add(NewStrain(soft, If(i <= 2, agent, "")))
         Next
         Const N As String = "select count(*) from [ajg] where a_klssrj=@k"
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "StrainClass.aspx?action=add")
         Assert.Contains("showDiloger('AddStrain.aspx',385,400,", b.Html)
         b.Post("ttbSearch", soft, "ButtonttbSearch", "查询")
-        Assert.Equal("16", Label(b, "LabelAllRs"))
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("16", b.Label("LabelAllRs"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonDown")
-        Assert.Equal("2/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "1")
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("DropDownListrj", "ttbSearch", "", "DropDownListrj", soft)
-        Assert.Equal("16", Label(b, "LabelAllRs"))
+        Assert.Equal("16", b.Label("LabelAllRs"))
         Assert.Contains("EditStrain.aspx?id=", b.Html)
 
-        b.Post(Box(b, Id("select max(a_id) from [ajg] where a_klssrj=@k", soft)), "on", "DropDownListcz", "1", "Buttonzhix", "执行")
+        b.Post(b.RowBox(Id("select max(a_id) from [ajg] where a_klssrj=@k", soft)), "on", "DropDownListcz", "1", "Buttonzhix", "执行")
         Assert.Equal("成功删除选中数据:1个", b.Alerts())
         Assert.Equal(15, Count(N, soft))
         b.Post("DropDownListcz", "3", "TextBoxshuzhi", agent, "DropDownListrj", soft, "Buttonzhix", "执行")
@@ -93,11 +63,16 @@ Public Class CardTests
         b.Post("DropDownListcz", "2", "TextBoxshuzhi", soft, "Buttonzhix", "执行")
         Assert.Contains("成功删除所属软件为[" & soft & "]的所有卡种", b.Alerts())
         Assert.Equal(0, Count(N, soft))
+        ' the admin empties the card type table
+        NewStrain(soft)
+        b.Post("DropDownListcz", "4", "Buttonzhix", "执行")
+        Assert.Equal("成功清空所有卡种.", b.Alerts())
+        Assert.Equal(0, CInt(Site.Value("select count(*) from [ajg]")))
     End Sub
 
     <Fact>
     Public Sub StrainClassChecksEmptyBoxesAndAnAuthorsRights()
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "StrainClass.aspx")
         b.Post("DropDownListcz", "2", "TextBoxshuzhi", "", "Buttonzhix", "执行")
         Assert.Equal("请在输入框中输入软件识别码.", b.Alerts())
@@ -105,11 +80,11 @@ Public Class CardTests
         Assert.Equal("请在输入框中输入代理账号.", b.Alerts())
 
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewSoft(name), other As String = NewSoft("admin")
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name), other As String = Site.NewSoft("admin")
         NewStrain(own) : NewStrain(own) : NewStrain(other)
         a.Get(Pages & "StrainClass.aspx")
-        Assert.Equal("2", Label(a, "LabelAllRs"))
+        Assert.Equal("2", a.Label("LabelAllRs"))
         Assert.Contains(own, a.Html)
         Assert.DoesNotContain(other, a.Html)
         a.Post("DropDownListcz", "2", "TextBoxshuzhi", other, "Buttonzhix", "执行")
@@ -124,8 +99,8 @@ Public Class CardTests
     '---------------- AddStrain and EditStrain
     <Fact>
     Public Sub AddStrainAddsACardType()
-        Dim soft As String = NewSoft("admin"), name As String = "kz" & Site.NewCode()
-        Dim b As Site = Admin()
+        Dim soft As String = Site.NewSoft("admin"), name As String = "kz" & Site.NewCode()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "AddStrain.aspx")
         b.Post("TextBoxkzmc", name, "DropDownListrj", soft, "TextBoxsj", "90", "TextBoxjg", "12.5", "TextBoxds", "7", "TextBoxjbcs", "3",
                "TextBoxkt", "VIP", "DropDownListws", "1", "TextBoxssdl", "ag1", "TextBoxfjsx", "extra", "RadioButtonListzt", "2", "ButtonServe", "添加")
@@ -139,8 +114,8 @@ Public Class CardTests
 
     <Fact>
     Public Sub AddStrainChecksNumbersFieldsNameAndRights()
-        Dim soft As String = NewSoft("admin"), taken As String = NewStrain(soft)
-        Dim b As Site = Admin()
+        Dim soft As String = Site.NewSoft("admin"), taken As String = NewStrain(soft)
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "AddStrain.aspx")
         Dim ok() As String = {"TextBoxkzmc", "kz" & Site.NewCode(), "DropDownListrj", soft, "ButtonServe", "添加"}
         b.Post(ok.Concat({"TextBoxsj", "abc"}).ToArray())
@@ -158,8 +133,8 @@ Public Class CardTests
 
         ' an author lists only their own software; one given away meanwhile is refused
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewSoft(name)
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name)
         a.Get(Pages & "AddStrain.aspx")
         Assert.Contains(own, a.Html)
         Assert.DoesNotContain(soft, a.Html)
@@ -172,9 +147,9 @@ Public Class CardTests
 
     <Fact>
     Public Sub EditStrainLoadsAndSavesACardType()
-        Dim soft As String = NewSoft("admin"), soft2 As String = NewSoft("admin"), name As String = NewStrain(soft, "ag", 3, "P")
+        Dim soft As String = Site.NewSoft("admin"), soft2 As String = Site.NewSoft("admin"), name As String = NewStrain(soft, "ag", 3, "P")
         Dim aid As String = Id("select a_id from [ajg] where a_klmc=@k", name)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "EditStrain.aspx?id=" & aid)
         Dim f = Site.FormFields(b.Html)
         Assert.Equal({name, soft, "30", "P", "3", "0", "ag", "5", "2"},
@@ -187,9 +162,9 @@ Public Class CardTests
 
     <Fact>
     Public Sub EditStrainChecksIdNumbersNameAndAnAuthorsRights()
-        Dim soft As String = NewSoft("admin"), name As String = NewStrain(soft), taken As String = NewStrain(soft)
+        Dim soft As String = Site.NewSoft("admin"), name As String = NewStrain(soft), taken As String = NewStrain(soft)
         Dim aid As String = Id("select a_id from [ajg] where a_klmc=@k", name)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "EditStrain.aspx?id=x1")
         Assert.Equal("读取数据错误", b.Alerts())
         b.Get(Pages & "EditStrain.aspx?id=" & aid)
@@ -202,8 +177,8 @@ Public Class CardTests
 
         ' an author can't read or save another's card type
         Dim who As String = Nothing
-        Dim a As Site = Author(who)
-        Dim own As String = NewSoft(who)
+        Dim a As Site = Site.AuthorSite(who)
+        Dim own As String = Site.NewSoft(who)
         a.Get(Pages & "EditStrain.aspx?id=" & aid)
         Assert.DoesNotContain(name, a.Html)
         a.Post("TextBoxkzmc", "kz" & Site.NewCode(), "DropDownListrj", own, "ButtonServe", "保存")
@@ -214,25 +189,25 @@ Public Class CardTests
     '---------------- Cardclass
     <Fact>
     Public Sub CardclassListsPagesAndChangesCheckedCards()
-        Dim soft As String = NewSoft("admin")
+        Dim soft As String = Site.NewSoft("admin")
         For i As Integer = 1 To 16 : NewCard(soft) : Next
         Dim km As String = NewCard(soft, "maker" & soft)
         Dim kid As String = Id("select k_id from [kb] where k_km=@k", km)
         Dim fk As String = "select k_fk from [kb] where k_km=@k"
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "Cardclass.aspx?action=add")
         Assert.Contains("showDiloger('AddCard.aspx',500,345,", b.Html)
         b.PostBackTo("DropDownListrj", "DropDownListrj", soft)
-        Assert.Equal("17", Label(b, "LabelAllRs"))
+        Assert.Equal("17", b.Label("LabelAllRs"))
         b.PostBackTo("LinkButtonTail")
-        Assert.Equal("2/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonUp")
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.Post("ttbSearch", "maker" & soft, "ButtonttbSearch", "查询")
-        Assert.Equal("1", Label(b, "LabelAllRs"))
+        Assert.Equal("1", b.Label("LabelAllRs"))
         Assert.Contains("EditCardclass.aspx?id=" & kid, b.Html)
 
-        Dim chk As String = Box(b, kid)
+        Dim chk As String = b.RowBox(kid)
         b.Post(chk, "on", "DropDownListxzcz", "2", "Buttonzhix", "执行")
         Assert.Equal("成功封停选中充值卡:1个", b.Alerts())
         Assert.Equal(2, Count(fk, km))
@@ -251,11 +226,11 @@ Public Class CardTests
 
     <Fact>
     Public Sub CardclassGlobalOperationsByAgentAndBySoftware()
-        Dim soft As String = NewSoft("admin"), agent As String = Site.NewCode()
+        Dim soft As String = Site.NewSoft("admin"), agent As String = Site.NewCode()
         Dim mine() As String = {NewCard(soft, agent), NewCard(soft, agent)}
         Dim rest As String = NewCard(soft, "other")
         Dim fk As String = "select sum(k_fk) from [kb] where k_zkr=@k and k_ssrj='" & soft & "'"
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "Cardclass.aspx")
         Dim byAgent() As String = {"TextBoxqj", agent, "DropDownListrj", soft, "Buttonzxqj", "执行"}
         b.Post(byAgent.Concat({"DropDownListqjcz", "1"}).ToArray())
@@ -276,13 +251,18 @@ Public Class CardTests
         b.Post(bySoft.Concat({"DropDownListqjcz", "6"}).ToArray())
         Assert.Contains("成功删除软件识别码为[" & soft & "]", b.Alerts())
         Assert.Equal(0, Count("select count(*) from [kb] where k_ssrj=@k", soft))
+        ' the admin empties the card table
+        NewCard(soft)
+        b.Post(bySoft.Concat({"DropDownListqjcz", "7"}).ToArray())
+        Assert.Equal("成功清空所有软件的全部充值卡.", b.Alerts())
+        Assert.Equal(0, CInt(Site.Value("select count(*) from [kb]")))
     End Sub
 
     <Fact>
     Public Sub CardclassChecksBoxesSoftwareAndAnAuthorsRights()
-        Dim other As String = NewSoft("admin")
+        Dim other As String = Site.NewSoft("admin")
         Dim km As String = NewCard(other, "ag")
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "Cardclass.aspx")
         For Each op As String In {"1", "2", "3"}
             b.Post("DropDownListqjcz", op, "TextBoxqj", "", "Buttonzxqj", "执行")
@@ -296,11 +276,11 @@ Public Class CardTests
         Next
 
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewSoft(name)
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name)
         NewCard(own)
         a.Get(Pages & "Cardclass.aspx")
-        Assert.Equal("1", Label(a, "LabelAllRs"))
+        Assert.Equal("1", a.Label("LabelAllRs"))
         Assert.DoesNotContain(km, a.Html)
         For Each op As String In {"4", "5", "6"}
             a.Post("DropDownListqjcz", op, "TextBoxqj", other, "Buttonzxqj", "执行")
@@ -316,9 +296,9 @@ Public Class CardTests
     '---------------- AddCard
     <Fact>
     Public Sub AddCardGeneratesShowsAndDownloadsCards()
-        Dim soft As String = NewSoft("admin")
+        Dim soft As String = Site.NewSoft("admin")
         Dim mixed As String = NewStrain(soft, "", 1, "VIP"), digits As String = NewStrain(soft, "", 3)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "AddCard.aspx")
         Assert.Contains(mixed & "-" & soft, b.Html)
         b.Post("DropDownListkz", digits, "NumberBoxsl", "2", "ButtonServe", "生成")
@@ -340,10 +320,10 @@ Public Class CardTests
 
     <Fact>
     Public Sub AddCardChecksCountTypeAndAnAuthorsTypes()
-        Dim soft As String = NewSoft("admin")
+        Dim soft As String = Site.NewSoft("admin")
         Dim good As String = NewStrain(soft), tooLong As String = NewStrain(soft, "", 0, "", 9001)
         Dim noRoom As String = NewStrain(soft, "", 1, "ABCDEFGHIJKLMNOP")
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "AddCard.aspx")
         b.Post("DropDownListkz", good, "NumberBoxsl", "", "ButtonServe", "生成")
         Assert.Equal("请填写生成数量.", b.Alerts())
@@ -359,8 +339,8 @@ Public Class CardTests
         Assert.Equal(0, Count("select count(*) from [kb] where k_ssrj=@k", soft))
 
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewStrain(NewSoft(name))
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = NewStrain(Site.NewSoft(name))
         a.Get(Pages & "AddCard.aspx")
         Assert.Contains(own, a.Html)
         Assert.DoesNotContain(tooLong, a.Html)
@@ -369,9 +349,9 @@ Public Class CardTests
     '---------------- EditCardclass
     <Fact>
     Public Sub EditCardclassLoadsAndSavesACard()
-        Dim soft As String = NewSoft("admin"), km As String = NewCard(soft, "mk")
+        Dim soft As String = Site.NewSoft("admin"), km As String = NewCard(soft, "mk")
         Dim kid As String = Id("select k_id from [kb] where k_km=@k", km)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "EditCardclass.aspx?id=" & kid)
         Dim f = Site.FormFields(b.Html)
         Assert.Equal({km, soft, "30", "mk", "1"}, {f("tbxkm"), f("DropDownListrj"), f("NumberBoxsj"), f("TextBoxzkr"), f("RadioButtonListfk")})
@@ -384,9 +364,9 @@ Public Class CardTests
 
     <Fact>
     Public Sub EditCardclassChecksIdNumbersKeyAndAnAuthorsRights()
-        Dim soft As String = NewSoft("admin"), km As String = NewCard(soft), taken As String = NewCard(soft)
+        Dim soft As String = Site.NewSoft("admin"), km As String = NewCard(soft), taken As String = NewCard(soft)
         Dim kid As String = Id("select k_id from [kb] where k_km=@k", km)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get(Pages & "EditCardclass.aspx?id=1x")
         Assert.Equal("读取数据错误", b.Alerts())
         b.Get(Pages & "EditCardclass.aspx?id=" & kid)
@@ -402,8 +382,8 @@ Public Class CardTests
         Assert.Equal("此充值卡密已经被使用", b.Alerts())
 
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewSoft(name)
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name)
         a.Get(Pages & "EditCardclass.aspx?id=" & kid)
         Assert.DoesNotContain(km, a.Html)
         a.Post("tbxkm", km & "A", "DropDownListrj", own, "NumberBoxsj", "1", "TextBoxds", "0", "TextBoxjbcs", "0", "TextBoxzksj", "2024-01-01", "ButtonServe", "保存")

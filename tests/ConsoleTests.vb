@@ -3,11 +3,6 @@ Public Class ConsoleTests
     Private Shared ReadOnly AdminPages As String() = {"Main_Index", "Main_top", "Main_left", "Main_main"}
     Private Shared ReadOnly AgentPages As String() = {"Index1", "top1", "left1", "main1"}
 
-    ''' <summary>The text of a Label as the page renders it.</summary>
-    Private Shared Function Label(ByVal html As String, ByVal id As String) As String
-        Return Text.RegularExpressions.Regex.Match(html, "<span id=""" & id & """>(.*?)</span>").Groups(1).Value
-    End Function
-
     <Fact>
     Public Sub AdminConsoleShowsFramesMenuAndOwnSummary()
         Dim r As DataRow = Site.Sql("select * from [glb] where g_zh='admin'").Rows(0)
@@ -20,7 +15,7 @@ Public Class ConsoleTests
         b.Get("Main_top.aspx")
         Assert.Contains("href=""../Login.aspx""", b.Html)
         b.Get("Main_left.aspx")
-        Assert.Equal("admin", Label(b.Html, "Labeldqzh"))
+        Assert.Equal("admin", b.Label("Labeldqzh"))
         For Each link As String In {"Main_main.aspx", "SoftClass.aspx", "SoftClass.aspx?action=add", "StrainClass.aspx?action=add", "Cardclass.aspx?action=add",
                                    "Userclass.aspx?action=add", "Admin_user_infolist.aspx", "AddManager.aspx", "BlackClass.aspx?action=add",
                                    "Cardrecords.aspx", "____.aspx", "loglist.aspx", "Aloglist.aspx"}
@@ -28,11 +23,11 @@ Public Class ConsoleTests
         Next
         Assert.Contains("href=""../Login.aspx""", b.Html)
         b.Get("Main_main.aspx")
-        Assert.Equal("管理员", Label(b.Html, "Labellx"))
-        Assert.Equal("正常", Label(b.Html, "Labelzt"))
-        Assert.Equal(Math.Round(CDec(r("g_yue")), 2).ToString(), Label(b.Html, "Labelye"))
-        Assert.Equal(Math.Round(CDec(r("g_dj")), 2).ToString(), Label(b.Html, "Labeldj"))
-        Assert.Equal(Math.Round(CDec(r("g_yxf")), 2).ToString(), Label(b.Html, "Labelxf"))
+        Assert.Equal("管理员", b.Label("Labellx"))
+        Assert.Equal("正常", b.Label("Labelzt"))
+        Assert.Equal(Math.Round(CDec(r("g_yue")), 2).ToString(), b.Label("Labelye"))
+        Assert.Equal(Math.Round(CDec(r("g_dj")), 2).ToString(), b.Label("Labeldj"))
+        Assert.Equal(Math.Round(CDec(r("g_yxf")), 2).ToString(), b.Label("Labelxf"))
     End Sub
 
     <Fact>
@@ -48,19 +43,19 @@ Public Class ConsoleTests
         b.Get("top1.aspx")
         Assert.Contains("href=""../Login.aspx""", b.Html)
         b.Get("left1.aspx")
-        Assert.Equal(name, Label(b.Html, "Labeldqzh"))
+        Assert.Equal(name, b.Label("Labeldqzh"))
         For Each link As String In {"main1.aspx", "Dl_Manager.aspx", "Dl_Manager.aspx?action=Pwd", "Dl_AddManager.aspx", "Dl_AddMoney.aspx",
                                    "Dl_Userclass.aspx?action=add", "Dl_Cardclass.aspx?action=add", "Dl_StrainClass.aspx", "Dl_Cardrecords.aspx"}
             Assert.Contains("href=""" & link & """ target=""main""", b.Html)
         Next
         b.Get("main1.aspx")
-        Assert.Equal("代理商", Label(b.Html, "Labellx"))
-        Assert.Equal("345.50", Label(b.Html, "Labelye"))
-        Assert.Equal("7.00", Label(b.Html, "Labelxf"))
-        Assert.Equal("10.00", Label(b.Html, "Labeldj"))
-        Assert.Equal("禁止", Label(b.Html, "Labelzd"))
-        Assert.Equal("admin", Label(b.Html, "Labelsj"))
-        Assert.Equal("note " & name, Label(b.Html, "Labelbz"))
+        Assert.Equal("代理商", b.Label("Labellx"))
+        Assert.Equal("345.50", b.Label("Labelye"))
+        Assert.Equal("7.00", b.Label("Labelxf"))
+        Assert.Equal("10.00", b.Label("Labeldj"))
+        Assert.Equal("禁止", b.Label("Labelzd"))
+        Assert.Equal("admin", b.Label("Labelsj"))
+        Assert.Equal("note " & name, b.Label("Labelbz"))
     End Sub
 
     <Fact>

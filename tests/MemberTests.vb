@@ -3,12 +3,6 @@ Imports System.Text.RegularExpressions
 ''' <summary>Admin console, members: Userclass (list, checked rows, global operations), AddUser and EditUser.</summary>
 Public Class MemberTests
     '---------------- the program's data, made fresh for each test
-    Private Shared Function NewSoft(ByVal owner As String) As String
-        Dim code As String = Site.NewCode()
-        Site.Sql("insert into [rjb](r_mc,r_sbm,r_sszz) values (@m,@c,@o)", "@m", "soft" & code, "@c", code, "@o", owner)
-        Return code
-    End Function
-
     Private Shared Function NewMember(ByVal soft As String, ByVal zh As String, Optional ByVal lx As Boolean = False, Optional ByVal pl As Integer = 0,
                                       Optional ByVal ssdl As String = "", Optional ByVal jqm As String = "", Optional ByVal zx As Boolean = False,
                                       Optional ByVal heartbeat As Double = 0, Optional ByVal ds As Integer = 0, Optional ByVal jbcs As Integer = 0) As Integer
@@ -19,23 +13,6 @@ Public Class MemberTests
 
     Private Shared Function Col(ByVal id As Integer, ByVal column As String) As Object
         Return Site.Value("select " & column & " from [yhb] where y_id=@i", "@i", id)
-    End Function
-
-    Private Shared Function Admin() As Site
-        Dim b As New Site
-        b.Login("admin", "admin888")
-        Return b
-    End Function
-
-    Private Shared Function Author(ByRef name As String) As Site
-        name = Site.NewAccount(2, "pw")
-        Dim b As New Site
-        b.Login(name, "pw")
-        Return b
-    End Function
-
-    Private Shared Function Label(ByVal b As Site, ByVal id As String) As String
-        Return Regex.Match(b.Html, "id=""" & id & """>([^<]*)<").Groups(1).Value
     End Function
 
     ''' <summary>Form fields that tick the list rows of the given members and untick the others.</summary>
@@ -61,7 +38,7 @@ Public Class MemberTests
     '---------------- Userclass
     <Fact>
     Public Sub ListSearchesFiltersSortsAndPages()
-        Dim s As String = NewSoft("admin"), p As String = Site.NewCode()
+        Dim s As String = Site.NewSoft("admin"), p As String = Site.NewCode()
         Dim ids As New List(Of Integer)
         For i As Integer = 0 To 15
             ids.Add(NewMember(s, p & "m" & i.ToString("00"), lx:=(i Mod 2 = 1), pl:=If(i = 5, 100, 0)))
@@ -69,45 +46,45 @@ Public Class MemberTests
         Dim stale As Integer = ids(3), live As Integer = ids(4)
         Site.Sql("update [yhb] set y_zx=1, y_jubing=getdate()-1 where y_id=@i", "@i", stale)
         Site.Sql("update [yhb] set y_zx=1 where y_id=@i", "@i", live)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/Userclass.aspx?action=add")
         Assert.Contains("showDiloger('AddUser.aspx',330,600,'会员账号添加')", b.Html)
         Assert.Contains(">soft" & s & "-" & s & "<", b.Html)
 
         b.PostBackTo("DropDownListrj", "DropDownListrj", s)
-        Assert.Equal("16", Label(b, "LabelAllRs"))
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("16", b.Label("LabelAllRs"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         Assert.Contains("EditUser.aspx?id=" & ids(15), b.Html)
         Assert.DoesNotContain("EditUser.aspx?id=" & ids(0) & "'", b.Html)
         b.PostBackTo("LinkButtonDown")
-        Assert.Equal("2/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         Assert.Contains("EditUser.aspx?id=" & ids(0) & "'", b.Html)
         b.PostBackTo("LinkButtonFirst")
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "2")
-        Assert.Equal("2/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
 
         b.PostBackTo("CheckBoxpl2", "CheckBoxpl2", "on")
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         Assert.Matches("rptList\$ctl00\$hidId"" value=""" & ids(5) & """", b.Html)
 
         b.Post("ttbSearch", p & "m07", "ButtonttbSearch", "搜索")
-        Assert.Equal("1", Label(b, "LabelAllRs"))
+        Assert.Equal("1", b.Label("LabelAllRs"))
         b.PostBackTo("DropDownList2", "DropDownList2", "4", "ttbSearch", "")
-        Assert.Equal("8", Label(b, "LabelAllRs"))
+        Assert.Equal("8", b.Label("LabelAllRs"))
         b.PostBackTo("DropDownList2", "DropDownList2", "3")
-        Assert.Equal("8", Label(b, "LabelAllRs"))
+        Assert.Equal("8", b.Label("LabelAllRs"))
         ' "online" first marks members whose heartbeat is older than glrate seconds offline
         b.PostBackTo("DropDownList2", "DropDownList2", "1")
-        Assert.Equal("1", Label(b, "LabelAllRs"))
+        Assert.Equal("1", b.Label("LabelAllRs"))
         Assert.Contains("EditUser.aspx?id=" & live & "'", b.Html)
         Assert.False(CBool(Col(stale, "y_zx")))
     End Sub
 
     <Fact>
     Public Sub CheckedRowsAreDeletedExtendedLockedUnlockedUnboundAndReset()
-        Dim s As String = NewSoft("admin"), p As String = Site.NewCode()
+        Dim s As String = Site.NewSoft("admin"), p As String = Site.NewCode()
         Dim a As Integer = NewMember(s, p & "a", jqm:="JA", pl:=4), c As Integer = NewMember(s, p & "c", pl:=6), d As Integer = NewMember(s, p & "d", jqm:="JD")
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/Userclass.aspx")
         b.PostBackTo("DropDownListrj", "DropDownListrj", s)
 
@@ -142,8 +119,8 @@ Public Class MemberTests
     <Fact>
     Public Sub GlobalOperationsWorkOnOneSoftwareOfTheAuthor()
         Dim name As String = Nothing
-        Dim b As Site = Author(name)
-        Dim s1 As String = NewSoft(name), s2 As String = NewSoft(name), other As String = NewSoft("admin")
+        Dim b As Site = Site.AuthorSite(name)
+        Dim s1 As String = Site.NewSoft(name), s2 As String = Site.NewSoft(name), other As String = Site.NewSoft("admin")
         Dim ag As String = Site.NewCode(), p As String = Site.NewCode()
         Dim p1 As Integer = NewMember(s1, p & "1", lx:=True, ssdl:=ag, jqm:="J", pl:=3)
         Dim p2 As Integer = NewMember(s1, p & "2", lx:=False, ssdl:=ag, jqm:="J", pl:=4)
@@ -181,18 +158,22 @@ Public Class MemberTests
         Assert.Equal({2, 2}, {CInt(Col(p1, "y_zt")), CInt(Col(q, "y_zt"))})
         Assert.Equal({1, 7}, {CInt(Col(x, "y_zt")), CInt(Col(x, "y_pl"))})
         Assert.Equal({"J", "J"}, {CStr(Col(x, "y_jqm")), CStr(Col(q, "y_jqm"))})
+
+        ' the admin empties the member table
+        Assert.Equal("成功清空所有软件的全部会员.", GlobalOp(Site.AdminSite(), "", "", "8", ""))
+        Assert.Equal(0, CInt(Site.Value("select count(*) from [yhb]")))
     End Sub
 
     <Fact>
     Public Sub AnAuthorSeesAndChangesOnlyTheMembersOfOwnSoftware()
         Dim name As String = Nothing
-        Dim b As Site = Author(name)
-        Dim own As String = NewSoft(name), other As String = NewSoft("admin")
+        Dim b As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name), other As String = Site.NewSoft("admin")
         Dim mine As Integer = NewMember(own, Site.NewCode(), jqm:="J"), theirs As Integer = NewMember(other, Site.NewCode())
         b.Get("/admin/Userclass.aspx")
         Assert.Contains("value=""" & own & """", b.Html)
         Assert.DoesNotContain(other, b.Html)
-        Assert.Equal("1", Label(b, "LabelAllRs"))
+        Assert.Equal("1", b.Label("LabelAllRs"))
         Assert.Contains("EditUser.aspx?id=" & mine & "'", b.Html)
 
         ' a row that names another software's member changes nothing
@@ -219,8 +200,8 @@ Public Class MemberTests
 
     <Fact>
     Public Sub AddUserAddsAMember()
-        Dim s As String = NewSoft("admin"), zh As String = Site.NewCode()
-        Dim b As Site = Admin()
+        Dim s As String = Site.NewSoft("admin"), zh As String = Site.NewCode()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/AddUser.aspx")
         Assert.Contains("value=""无需填写此项.""", b.Html)
         Assert.Equal("添加账号成功.", Add(b, "TextBoxzh", zh, "TextBoxmm", "pw1", "DropDownListrj", s, "TextBoxjqm", "JQ", "TextBoxip", "10.0.0.8",
@@ -238,17 +219,17 @@ Public Class MemberTests
 
     <Fact>
     Public Sub AddUserRefusesMissingFieldsBadNumbersATakenAccountAndAForeignSoftware()
-        Dim s As String = NewSoft("admin"), zh As String = Site.NewCode()
+        Dim s As String = Site.NewSoft("admin"), zh As String = Site.NewCode()
         NewMember(s, zh)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         Assert.Equal("填写信息不完整.", Add(b, "TextBoxzh", Site.NewCode(), "DropDownListrj", s))
         Assert.Equal("剩余点数输入错误,只能输入数字.", Add(b, "TextBoxzh", Site.NewCode(), "TextBoxmm", "p", "DropDownListrj", s, "TextBoxds", "abc"))
         Assert.Equal("解绑次数输入错误,只能输入数字.", Add(b, "TextBoxzh", Site.NewCode(), "TextBoxmm", "p", "DropDownListrj", s, "TextBoxjbcs", ""))
         Assert.Equal("此账号已经被使用.", Add(b, "TextBoxzh", zh, "TextBoxmm", "p", "DropDownListrj", s))
 
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewSoft(name), zh2 As String = Site.NewCode()
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name), zh2 As String = Site.NewCode()
         a.Get("/admin/AddUser.aspx")
         Assert.Contains("value=""" & own & """", a.Html)
         Assert.DoesNotContain(s, a.Html)
@@ -261,10 +242,10 @@ Public Class MemberTests
     '---------------- EditUser
     <Fact>
     Public Sub EditUserSavesAMemberAndKeepsPointsAndUnbindCount()
-        Dim s As String = NewSoft("admin"), zh As String = Site.NewCode()
+        Dim s As String = Site.NewSoft("admin"), zh As String = Site.NewCode()
         Dim id As Integer = NewMember(s, zh, lx:=True, ds:=7, jbcs:=2, jqm:="J")
         Dim dq As DateTime = CDate(Col(id, "y_dq"))
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/EditUser.aspx?id=" & id)
         Assert.Contains("value=""" & zh & """", b.Html)
         Assert.Matches("value=""7"" name=""TextBoxds""", b.Html)
@@ -281,10 +262,10 @@ Public Class MemberTests
 
     <Fact>
     Public Sub EditUserRefusesBadInputATakenAccountAndAnotherAuthorsMember()
-        Dim s As String = NewSoft("admin"), zh As String = Site.NewCode(), taken As String = Site.NewCode()
+        Dim s As String = Site.NewSoft("admin"), zh As String = Site.NewCode(), taken As String = Site.NewCode()
         Dim id As Integer = NewMember(s, zh)
         NewMember(s, taken)
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/EditUser.aspx?id=x")
         Assert.Equal("读取数据错误", b.Alerts())
         b.Get("/admin/EditUser.aspx?id=" & id)
@@ -302,8 +283,8 @@ Public Class MemberTests
 
         ' an author opens and saves only members of own software
         Dim name As String = Nothing
-        Dim a As Site = Author(name)
-        Dim own As String = NewSoft(name)
+        Dim a As Site = Site.AuthorSite(name)
+        Dim own As String = Site.NewSoft(name)
         Dim mine As Integer = NewMember(own, Site.NewCode())
         a.Get("/admin/EditUser.aspx?id=" & id)
         Assert.DoesNotContain(zh, a.Html)
@@ -318,8 +299,8 @@ Public Class MemberTests
 
     <Fact>
     Public Sub EditUserShowsWhereTheMembersLastIPIs()
-        Dim s As String = NewSoft("admin")
-        Dim b As Site = Admin()
+        Dim s As String = Site.NewSoft("admin")
+        Dim b As Site = Site.AdminSite()
         For Each c As String() In {({"127.0.0.1", "本机地址"}), ({"192.168.3.4", "局域网"}), ({"203.0.113.9", "未知地址"})}
             Dim id As Integer = NewMember(s, Site.NewCode())
             Site.Sql("update [yhb] set y_ip=@ip where y_id=@i", "@ip", c(0), "@i", id)

@@ -1,26 +1,5 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>Admin console: recharge records, client and admin logs, blacklist and trial records.</summary>
 Public Class RecordTests
-    Private Shared Function AsAdmin() As Site
-        Dim b As New Site
-        b.Login("admin", "admin888")
-        Return b
-    End Function
-
-    Private Shared Function AsAuthor(ByRef name As String) As Site
-        name = Site.NewAccount(2, "pw")
-        Dim b As New Site
-        b.Login(name, "pw")
-        Return b
-    End Function
-
-    Private Shared Function NewSoft(ByVal author As String) As String
-        Dim code As String = Site.NewCode()
-        Site.Sql("insert into [rjb](r_mc,r_sbm,r_sszz) values ('soft',@c,@a)", "@c", code, "@a", author)
-        Return code
-    End Function
-
     ''' <summary>Inserts a row (column, value, ...); answers its id (key), found by the first column.</summary>
     Private Shared Function Row(ByVal table As String, ByVal key As String, ByVal ParamArray nv() As Object) As Integer
         Dim cols As New List(Of String), ps As New List(Of Object)
@@ -36,10 +15,6 @@ Public Class RecordTests
         Return CInt(Site.Value("select count(*) from [" & table & "] where " & col & "=@v", "@v", value))
     End Function
 
-    Private Shared Function Label(ByVal b As Site, ByVal id As String) As String
-        Return Regex.Match(b.Html, "id=""" & id & """>([^<]*)<").Groups(1).Value
-    End Function
-
     ''' <summary>Opens a list page filtered to one software and one date choice ("2" all).</summary>
     Private Shared Sub Open(ByVal b As Site, ByVal page As String, ByVal soft As String, Optional ByVal sj As String = "2")
         b.Get("/admin/" & page & ".aspx")
@@ -50,7 +25,7 @@ Public Class RecordTests
     Private Shared Function Exec(ByVal b As Site, ByVal op As String, ByVal value As String, ByVal ParamArray ids() As Integer) As String
         Dim f As New List(Of String) From {"DropDownListcz", op, "TextBoxshuzhi", value, "Buttonzhix", "执行"}
         For Each id As Integer In ids
-            f.Add(Regex.Match(b.Html, "name=""(rptList\$ctl\d+\$)hidId""[^>]*value=""" & id & """").Groups(1).Value & "chkId")
+            f.Add(b.RowBox(id))
             f.Add("on")
         Next
         b.Post(f.ToArray())
@@ -77,35 +52,35 @@ Public Class RecordTests
     <InlineData("BlackClass", "jdblack", "b_ssrj", "b_user", "")>
     <InlineData("____", "sylb", "s_ssrj", "s_jqm", "s_zhsysj")>
     Public Sub ListSearchesFiltersAndPages(ByVal page As String, ByVal table As String, ByVal softCol As String, ByVal textCol As String, ByVal timeCol As String)
-        Dim s As String = NewSoft("admin")
+        Dim s As String = Site.NewSoft("admin")
         For i As Integer = 1 To 16
             Site.Sql("insert into [" & table & "](" & softCol & "," & textCol & If(timeCol = "", "", "," & timeCol) & ") values (@s,@t" & If(timeCol = "", "", ",GetDate()") & ")", "@s", s, "@t", "row" & i & "x")
         Next
         If timeCol <> "" Then Site.Sql("insert into [" & table & "](" & softCol & "," & textCol & "," & timeCol & ") values (@s,'old',@d)", "@s", s, "@d", Date.Now.AddDays(-1))
-        Dim b As Site = AsAdmin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/" & page & ".aspx")
         Assert.Contains("value=""" & s & """", b.Html)
         Open(b, page, s, "")
-        Assert.Equal("16", Label(b, "LabelAllRs"))
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("16", b.Label("LabelAllRs"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         Assert.Contains("row16x", b.Html)
         b.PostBackTo("LinkButtonDown")
-        Assert.Equal("2/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "1")
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonTail")
-        Assert.Equal("2/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonFirst")
-        Assert.Equal("1/2", Label(b, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.Post("ttbSearch", "row12x", "ButtonttbSearch", "搜索")
-        Assert.Equal("1", Label(b, "LabelAllRs"))
+        Assert.Equal("1", b.Label("LabelAllRs"))
         Assert.Contains("row12x", b.Html)
         If timeCol <> "" Then
             b.PostBackTo("DropDownListsj", "ttbSearch", "", "DropDownListsj", "1")
-            Assert.Equal("1", Label(b, "LabelAllRs"))
+            Assert.Equal("1", b.Label("LabelAllRs"))
             Assert.Contains(">old<", b.Html)
             b.PostBackTo("DropDownListsj", "DropDownListsj", "2")
-            Assert.Equal("17", Label(b, "LabelAllRs"))
+            Assert.Equal("17", b.Label("LabelAllRs"))
         End If
     End Sub
 
@@ -118,8 +93,8 @@ Public Class RecordTests
     <InlineData("____", "sylb", "s_ssrj", "s_jqm", "", "3")>
     Public Sub AuthorIsHeldToOwnSoftware(ByVal page As String, ByVal table As String, ByVal softCol As String, ByVal textCol As String, ByVal op3Empty As String, ByVal adminOps As String)
         Dim author As String = Nothing
-        Dim b As Site = AsAuthor(author)
-        Dim mine As String = NewSoft(author), other As String = NewSoft("admin")
+        Dim b As Site = Site.AuthorSite(author)
+        Dim mine As String = Site.NewSoft(author), other As String = Site.NewSoft("admin")
         Site.Sql("insert into [" & table & "](" & softCol & "," & textCol & ") values (@m,@mt),(@o,@ot)", "@m", mine, "@mt", "m" & mine, "@o", other, "@ot", "o" & other)
         Open(b, page, "")
         Assert.Contains("m" & mine, b.Html)
@@ -145,11 +120,11 @@ Public Class RecordTests
 
     <Fact>
     Public Sub CardrecordsDeletesCheckedAgentSoftwareAndAll()
-        Dim s As String = NewSoft("admin"), ag As String = Site.NewCode()
+        Dim s As String = Site.NewSoft("admin"), ag As String = Site.NewCode()
         Dim a As Integer = Row("jb", "j_id", "j_czk", "a" & s, "j_ssrj", s, "j_zkr", "x")
         Row("jb", "j_id", "j_czk", "b" & s, "j_ssrj", s, "j_zkr", ag)
         Row("jb", "j_id", "j_czk", "c" & s, "j_ssrj", s, "j_zkr", "x")
-        Dim b As Site = AsAdmin()
+        Dim b As Site = Site.AdminSite()
         Open(b, "Cardrecords", s)
         Assert.Equal("至少选择一项.", Exec(b, "1", ""))
         Assert.Equal("成功删除选中数据:1个", Exec(b, "1", "", a))
@@ -174,12 +149,12 @@ Public Class RecordTests
     <InlineData("loglist", "jdlog", "l", "客户日志,")>
     <InlineData("Aloglist", "adlog", "d", "管理日志,")>
     Public Sub LogListDeletesAndRecreates(ByVal page As String, ByVal table As String, ByVal p As String, ByVal logText As String)
-        Dim s As String = NewSoft("admin"), u As String = Site.NewCode(), start As Date = Date.Now.AddSeconds(-2)
+        Dim s As String = Site.NewSoft("admin"), u As String = Site.NewCode(), start As Date = Date.Now.AddSeconds(-2)
         Dim one As Integer = Row(table, p & "_id", p & "_mark", "one" & s, p & "_ssrj", s, p & "_user", "x", p & "_time", Date.Now)
         Row(table, p & "_id", p & "_mark", "two" & s, p & "_ssrj", s, p & "_user", u, p & "_time", Date.Now)
         Row(table, p & "_id", p & "_mark", "old" & s, p & "_ssrj", s, p & "_user", "x", p & "_time", Date.Now.AddDays(-3))
         Row(table, p & "_id", p & "_mark", "new" & s, p & "_ssrj", s, p & "_user", "x", p & "_time", Date.Now)
-        Dim b As Site = AsAdmin()
+        Dim b As Site = Site.AdminSite()
         Open(b, page, s)
         Assert.Equal("成功删除选中日志:1个", Exec(b, "1", "", one))
         Assert.Equal(0, Count(table, p & "_mark", "one" & s))
@@ -206,7 +181,7 @@ Public Class RecordTests
     Public Sub AloglistFiltersGlobalOperations()
         Dim mark As String = Site.NewCode()
         Row("adlog", "d_id", "d_mark", mark, "d_ssrj", "全局", "d_time", Date.Now)
-        Dim b As Site = AsAdmin()
+        Dim b As Site = Site.AdminSite()
         Open(b, "Aloglist", "全局")
         Assert.Contains(mark, b.Html)
     End Sub
@@ -214,8 +189,8 @@ Public Class RecordTests
     <Fact>
     Public Sub BlackClassDeletesAndAddEditEntries()
         Dim author As String = Nothing
-        Dim b As Site = AsAuthor(author)
-        Dim s As String = NewSoft(author), other As String = NewSoft("admin")
+        Dim b As Site = Site.AuthorSite(author)
+        Dim s As String = Site.NewSoft(author), other As String = Site.NewSoft("admin")
         b.Get("/admin/BlackClass.aspx?action=add")
         Assert.Contains("showDiloger('AddBlack.aspx',220,285,'黑名单添加')", b.Html)
         b.Get("/admin/AddBlack.aspx")
@@ -239,13 +214,13 @@ Public Class RecordTests
         Assert.Contains("黑名单编辑保存成功", b.Html)
         ' an author without software can add nothing
         Dim lone As String = Nothing
-        Dim c As Site = AsAuthor(lone)
+        Dim c As Site = Site.AuthorSite(lone)
         c.Get("/admin/AddBlack.aspx")
         c.Post("TextBoxzh", "x" & s, "ButtonServe", "保存")
         Assert.Equal("无权限操作此软件.", c.Alerts())
         Assert.Equal(0, Count("jdblack", "b_user", "x" & s))
         ' the admin deletes checked rows and clears the list
-        Dim a As Site = AsAdmin()
+        Dim a As Site = Site.AdminSite()
         Open(a, "BlackClass", s)
         Assert.Equal("成功删除选中数据:1个", Exec(a, "1", "", id))
         Assert.Equal(0, Count("jdblack", "b_id", id))
@@ -257,10 +232,10 @@ Public Class RecordTests
 
     <Fact>
     Public Sub TrialListDeletesCheckedAndAll()
-        Dim s As String = NewSoft("admin")
+        Dim s As String = Site.NewSoft("admin")
         Dim one As Integer = Row("sylb", "s_id", "s_jqm", "one" & s, "s_ssrj", s)
         Row("sylb", "s_id", "s_jqm", "two" & s, "s_ssrj", s)
-        Dim b As Site = AsAdmin()
+        Dim b As Site = Site.AdminSite()
         Open(b, "____", s)
         Assert.Equal("成功删除选中数据:1个", Exec(b, "1", "", one))
         Assert.Equal(1, Count("sylb", "s_ssrj", s))

@@ -96,9 +96,45 @@ Public Class Site
         Return Post("TextBoxzh", account, "TextBoxmm", password, "Buttondl", "登录")
     End Function
 
+    ''' <summary>A browser logged in as the seeded admin.</summary>
+    Public Shared Function AdminSite() As Site
+        Dim b As New Site
+        b.Login("admin", "admin888")
+        Return b
+    End Function
+
+    ''' <summary>A browser logged in as a fresh author (g_lx 2, password "pw"); its name in <paramref name="name"/>.</summary>
+    Public Shared Function AuthorSite(ByRef name As String) As Site
+        name = NewAccount(2, "pw")
+        Dim b As New Site
+        b.Login(name, "pw")
+        Return b
+    End Function
+
+    ''' <summary>A browser logged in as a fresh agent (g_lx 0, password "pw") granted the software <paramref name="ssrj"/>; its name in <paramref name="name"/>.</summary>
+    Public Shared Function AgentSite(ByRef name As String, Optional ByVal ssrj As String = "CODE1, CODE2", Optional ByVal yue As Decimal = 100, Optional ByVal tjzd As Boolean = True) As Site
+        name = NewAccount(0, "pw", ssrj:=ssrj, yue:=yue, tjzd:=tjzd)
+        Dim b As New Site
+        b.Login(name, "pw")
+        Assert.Contains("admin/Index1.aspx", b.Url)
+        Return b
+    End Function
+
     ''' <summary>The alerts the last answer shows.</summary>
     Public Function Alerts() As String
         Return String.Join("|", Regex.Matches(Html, "alert\('((?:[^'\\]|\\.)*)'\)").Cast(Of Match)().Select(Function(m) Regex.Unescape(m.Groups(1).Value)))
+    End Function
+
+    ''' <summary>The text of the element with the given id (a Label's span) on the last page.</summary>
+    Public Function Label(ByVal id As String) As String
+        Return Regex.Match(Html, "id=""" & id & """>([^<]*)<").Groups(1).Value
+    End Function
+
+    ''' <summary>The post name of the chkId box in the last page's list row whose hidId holds <paramref name="rowId"/>.</summary>
+    Public Function RowBox(ByVal rowId As String) As String
+        Dim m As Match = Regex.Match(Html, "name=""(rptList\$\w+\$)hidId""[^>]*value=""" & rowId & """")
+        Assert.True(m.Success, "row " & rowId & " not listed")
+        Return m.Groups(1).Value & "chkId"
     End Function
 
     '---------------- the database behind the site
@@ -131,6 +167,23 @@ Public Class Site
         Sql("insert into [glb](g_zh,g_mm,g_dj,g_yue,g_yxf,g_bz,g_zt,g_lx,g_ssrj,g_tjzd,g_sjdl) values (@n,@m,10,@y,0,'',0,@lx,@s,@t,@d)",
             "@n", name, "@m", MD5(password), "@y", yue, "@lx", lx, "@s", ssrj, "@t", tjzd, "@d", sjdl)
         Return name
+    End Function
+
+    ''' <summary>The g_id of the staff account <paramref name="account"/>.</summary>
+    Public Shared Function AccountId(ByVal account As String) As String
+        Return CStr(Value("select g_id from [glb] where g_zh=@n", "@n", account))
+    End Function
+
+    ''' <summary>One column of the staff account's glb row.</summary>
+    Public Shared Function AccountField(ByVal account As String, ByVal column As String) As Object
+        Return Value("select " & column & " from [glb] where g_zh=@n", "@n", account)
+    End Function
+
+    ''' <summary>Puts a software in rjb with a fresh code, owned by <paramref name="owner"/>, named "soft" and the code unless <paramref name="name"/> is given; answers the code.</summary>
+    Public Shared Function NewSoft(Optional ByVal owner As String = "", Optional ByVal name As String = Nothing) As String
+        Dim code As String = NewCode()
+        Sql("insert into [rjb](r_mc,r_sbm,r_sszz) values (@m,@c,@o)", "@m", If(name, "soft" & code), "@c", code, "@o", owner)
+        Return code
     End Function
 
     ''' <summary>A fresh short name for a software code, card type or member.</summary>

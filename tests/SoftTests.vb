@@ -8,32 +8,8 @@ Public Class SoftTests
         Return CInt(Site.Value("select r_id from [rjb] where r_sbm=@c", "@c", code))
     End Function
 
-    Private Shared Function Admin() As Site
-        Dim b As New Site
-        b.Login("admin", "admin888")
-        Return b
-    End Function
-
-    Private Shared Function Author(ByRef name As String) As Site
-        name = Site.NewAccount(2, "pw")
-        Dim b As New Site
-        b.Login(name, "pw")
-        Return b
-    End Function
-
-    ''' <summary>The name of the list row's CheckBox for software id.</summary>
-    Private Shared Function RowBox(ByVal html As String, ByVal id As Integer) As String
-        Dim m As Match = Regex.Match(html, "name=""(rptList\$\w+\$)hidId""[^>]*value=""" & id & """")
-        Assert.True(m.Success, "row " & id & " not listed")
-        Return m.Groups(1).Value & "chkId"
-    End Function
-
     Private Shared Function Field(ByVal html As String, ByVal name As String) As String
         Return Site.FormFields(html)(name)
-    End Function
-
-    Private Shared Function Label(ByVal html As String, ByVal id As String) As String
-        Return Regex.Match(html, "id=""" & id & """>([^<]*)<").Groups(1).Value
     End Function
 
     Private Shared Function Count(ByVal code As String) As Integer
@@ -42,7 +18,7 @@ Public Class SoftTests
 
     <Fact>
     Public Sub AddSoftAddsASoftwareWithItsModes()
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         Dim author As String = Site.NewAccount(2, "pw")
         Dim code As String = Site.NewCode(10)
         b.Get("/admin/AddSoft.aspx")
@@ -70,7 +46,7 @@ Public Class SoftTests
 
     <Fact>
     Public Sub AddSoftChecksTheNameAndTheCode()
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         Dim taken As String = Site.NewCode(10)
         NewSoft(taken, "admin")
         Dim code As String = Site.NewCode(10)
@@ -94,7 +70,7 @@ Public Class SoftTests
 
     <Fact>
     Public Sub EditSoftShowsAndSavesASoftware()
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         Dim code As String = Site.NewCode(10)
         Dim id As Integer = NewSoft(code, "admin", "旧名称")
         Dim other As String = Site.NewCode(10)
@@ -124,25 +100,25 @@ Public Class SoftTests
         For i As Integer = 1 To 17
             NewSoft(Site.NewCode(10), "admin", tag & " " & i)
         Next
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/SoftClass.aspx")
         b.Post("ttbSearch", tag, "ButtonttbSearch", "搜索")
-        Assert.Equal("17", Label(b.Html, "LabelAllRs"))
-        Assert.Equal("1/2", Label(b.Html, "LabelNowAllPage"))
+        Assert.Equal("17", b.Label("LabelAllRs"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         Assert.Equal(15, Regex.Matches(b.Html, tag & " \d+").Count)
         Assert.Contains(tag & " 17<", b.Html)
         b.PostBackTo("LinkButtonDown")
-        Assert.Equal("2/2", Label(b.Html, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         Assert.Equal(2, Regex.Matches(b.Html, tag & " \d+").Count)
         Assert.Contains(tag & " 1<", b.Html)
         b.PostBackTo("LinkButtonFirst")
-        Assert.Equal("1/2", Label(b.Html, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonTail")
-        Assert.Equal("2/2", Label(b.Html, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonUp")
-        Assert.Equal("1/2", Label(b.Html, "LabelNowAllPage"))
+        Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "2")
-        Assert.Equal("2/2", Label(b.Html, "LabelNowAllPage"))
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         Assert.Contains("EditSoft.aspx?id=", b.Html)
         Assert.Contains("SignSoft.aspx?id=", b.Html)
     End Sub
@@ -153,14 +129,14 @@ Public Class SoftTests
         Dim c1 As String = Site.NewCode(10), c2 As String = Site.NewCode(10)
         Dim id1 As Integer = NewSoft(c1, "admin", tag & " a")
         NewSoft(c2, "admin", tag & " b")
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/SoftClass.aspx")
         b.Post("ttbSearch", tag, "ButtonttbSearch", "搜索")
         Dim listed As String = b.Html
         b.Post("DropDownListcz", "1", "Buttonzhix", "执行")
         Assert.Equal("至少选择一项.", b.Alerts())
         b.Html = listed
-        b.Post(RowBox(listed, id1), "on", "DropDownListcz", "1", "Buttonzhix", "执行")
+        b.Post(b.RowBox(id1), "on", "DropDownListcz", "1", "Buttonzhix", "执行")
         Assert.Equal("成功删除选中数据:1个", b.Alerts())
         Assert.Equal(0, Count(c1))
         Assert.Equal(1, Count(c2))
@@ -173,7 +149,7 @@ Public Class SoftTests
         NewSoft(c1, author)
         NewSoft(c2, author)
         NewSoft(keep, "admin")
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/SoftClass.aspx")
         Dim form As String = b.Html
         b.Post("DropDownListcz", "2", "TextBoxshuzhi", "", "Buttonzhix", "执行")
@@ -191,7 +167,7 @@ Public Class SoftTests
         Dim c1 As String = Site.NewCode(10), c2 As String = Site.NewCode(10)
         NewSoft(c1, "admin")
         NewSoft(c2, Site.NewAccount(2, "pw"))
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/SoftClass.aspx")
         b.Post("DropDownListcz", "3", "Buttonzhix", "执行")
         Assert.Equal("成功清空所有软件.", b.Alerts())
@@ -205,16 +181,16 @@ Public Class SoftTests
         Dim otherCode As String = Site.NewCode(10)
         Dim otherId As Integer = NewSoft(otherCode, other, "别人的软件")
         Dim me1 As String = ""
-        Dim b As Site = Author(me1)
+        Dim b As Site = Site.AuthorSite(me1)
         Dim mine As String = Site.NewCode(10)
         Dim mineId As Integer = NewSoft(mine, me1)
 
         ' the list: own rows only, whatever the search
         b.Get("/admin/SoftClass.aspx")
-        Assert.Equal("1", Label(b.Html, "LabelAllRs"))
+        Assert.Equal("1", b.Label("LabelAllRs"))
         Assert.Contains(mine, b.Html)
         b.Post("ttbSearch", otherCode, "ButtonttbSearch", "搜索")
-        Assert.Equal("0", Label(b.Html, "LabelAllRs"))
+        Assert.Equal("0", b.Label("LabelAllRs"))
         ' ops 2 and 3 are the admin's
         b.Get("/admin/SoftClass.aspx")
         Dim form As String = b.Html
@@ -253,7 +229,7 @@ Public Class SoftTests
     <Fact>
     Public Sub SignSoftShowsTheSignServiceAnswer()
         Dim id As Integer = NewSoft(Site.NewCode(10), "admin")
-        Dim b As Site = Admin()
+        Dim b As Site = Site.AdminSite()
         b.Get("/admin/SignSoft.aspx?id=" & id)
         ' the maker's sign service (stubs/Services) refuses every request
         Assert.StartsWith("Error,", Field(b.Html, "TextBoxSign").Trim())

@@ -11,17 +11,9 @@ Public Class StaffTests
         Return b
     End Function
 
-    Private Shared Function Id(ByVal account As String) As String
-        Return CStr(Site.Value("select g_id from [glb] where g_zh=@n", "@n", account))
-    End Function
-
-    Private Shared Function Field(ByVal account As String, ByVal column As String) As Object
-        Return Site.Value("select " & column & " from [glb] where g_zh=@n", "@n", account)
-    End Function
-
     ''' <summary>The form fields that check the list rows of the given accounts.</summary>
     Private Shared Function Checks(ByVal html As String, ByVal ParamArray accounts() As String) As String()
-        Dim ids As List(Of String) = accounts.Select(Function(a) Id(a)).ToList()
+        Dim ids As List(Of String) = accounts.Select(Function(a) Site.AccountId(a)).ToList()
         Dim f As New List(Of String)
         For Each m As Match In Regex.Matches(html, "name=""(rptList\$ctl\d+\$)chkId"" /><input type=""hidden""[^>]*value=""(\d+)""")
             If ids.Contains(m.Groups(2).Value) Then f.AddRange({m.Groups(1).Value & "chkId", "on"})
@@ -37,12 +29,6 @@ Public Class StaffTests
             d(m.Groups(3).Value) = Tuple.Create(m.Groups(1).Value, m.Groups(2).Success)
         Next
         Return d
-    End Function
-
-    Private Shared Function NewSoft(ByVal owner As String) As String
-        Dim code As String = Site.NewCode()
-        Site.Sql("insert into [rjb](r_mc,r_sbm,r_sszz) values ('soft',@c,@o)", "@c", code, "@o", owner)
-        Return code
     End Function
 
     <Fact>
@@ -61,8 +47,8 @@ Public Class StaffTests
         Assert.Contains("1/2", b.Html)
         Assert.Contains(accts(15), b.Html)
         Assert.DoesNotContain(accts(0), b.Html)
-        Assert.Contains("showDiloger('EditManager.aspx?id=" & Id(accts(15)) & "'", b.Html)
-        Assert.Contains("showDiloger('AutManager.aspx?id=" & Id(accts(15)) & "'", b.Html)
+        Assert.Contains("showDiloger('EditManager.aspx?id=" & Site.AccountId(accts(15)) & "'", b.Html)
+        Assert.Contains("showDiloger('AutManager.aspx?id=" & Site.AccountId(accts(15)) & "'", b.Html)
         b.PostBackTo("LinkButtonDown")
         Assert.Contains("2/2", b.Html)
         Assert.Contains(accts(0), b.Html)
@@ -94,8 +80,8 @@ Public Class StaffTests
         b.Post("ttbSearch", a, "ButtonttbSearch", "搜索")
         b.Post(Checks(b.Html, a, victim).Concat({"DropDownListcz", "1", "Buttonzhix", "执行"}).ToArray())
         Assert.Equal("成功删除选中数据:2个", b.Alerts())
-        Assert.Null(Field(victim, "g_id"))
-        Assert.NotNull(Field(a, "g_id"))
+        Assert.Null(Site.AccountField(victim, "g_id"))
+        Assert.NotNull(Site.AccountField(a, "g_id"))
 
         ' an author deletes own sub-accounts only
         Dim au As String = Nothing
@@ -103,8 +89,8 @@ Public Class StaffTests
         Dim subAcct As String = Site.NewAccount(0, "x", sjdl:=au)
         s.Get("/admin/Admin_user_infolist.aspx")
         s.Post(Checks(s.Html, au, subAcct).Concat({"DropDownListcz", "1", "Buttonzhix", "执行"}).ToArray())
-        Assert.Null(Field(subAcct, "g_id"))
-        Assert.NotNull(Field(au, "g_id"))
+        Assert.Null(Site.AccountField(subAcct, "g_id"))
+        Assert.NotNull(Site.AccountField(au, "g_id"))
     End Sub
 
     <Fact>
@@ -114,7 +100,7 @@ Public Class StaffTests
         s.Get("/admin/Admin_user_infolist.aspx")
         s.Post("DropDownListcz", "2", "Buttonzhix", "执行")
         Assert.Equal("无权限执行此操作.", s.Alerts())
-        Assert.NotNull(Field("admin", "g_id"))
+        Assert.NotNull(Site.AccountField("admin", "g_id"))
 
         ' the job deletes every account but the caller's, the seeded admin too: put them back afterwards
         Dim a As String = Nothing
@@ -124,11 +110,11 @@ Public Class StaffTests
             b.Get("/admin/Admin_user_infolist.aspx")
             b.Post("DropDownListcz", "2", "Buttonzhix", "执行")
             Assert.Equal("成功清空所有账号.", b.Alerts())
-            Assert.Equal(0, CInt(Site.Value("select count(*) from [glb] where g_zh<>@n and g_id<@i", "@n", a, "@i", CInt(Id(a)))))
-            Assert.NotNull(Field(a, "g_id"))
+            Assert.Equal(0, CInt(Site.Value("select count(*) from [glb] where g_zh<>@n and g_id<@i", "@n", a, "@i", CInt(Site.AccountId(a)))))
+            Assert.NotNull(Site.AccountField(a, "g_id"))
         Finally
             For Each r As DataRow In before.Rows
-                If Field(CStr(r("g_zh")), "g_id") Is Nothing Then
+                If Site.AccountField(CStr(r("g_zh")), "g_id") Is Nothing Then
                     Site.Sql("insert into [glb](g_id,g_zh,g_mm,g_dj,g_yue,g_yxf,g_bz,g_zt,g_lx,g_ssrj,g_tjzd,g_sjdl) values (@i,@n,@m,@d,@y,@x,@b,@z,@l,@s,@t,@j)",
                              "@i", r("g_id"), "@n", r("g_zh"), "@m", r("g_mm"), "@d", r("g_dj"), "@y", r("g_yue"), "@x", r("g_yxf"), "@b", r("g_bz"),
                              "@z", r("g_zt"), "@l", r("g_lx"), "@s", r("g_ssrj"), "@t", r("g_tjzd"), "@j", r("g_sjdl"))
@@ -182,8 +168,8 @@ Public Class StaffTests
         s.Get("/admin/AddManager.aspx")
         s.Post("TextBoxzh", n, "TextBoxmm", "agpw", "RadioButtonListlx", "1", "TextBoxsjdl", "admin", "ButtonServe", "添加")
         Assert.Equal("添加成功.", s.Alerts())
-        Assert.Equal(0, CInt(Field(n, "g_lx")))
-        Assert.Equal(au, Field(n, "g_sjdl"))
+        Assert.Equal(0, CInt(Site.AccountField(n, "g_lx")))
+        Assert.Equal(au, Site.AccountField(n, "g_sjdl"))
         Dim g As New Site
         g.Login(n, "agpw")
         Assert.Contains("admin/Index1.aspx", g.Url)
@@ -196,7 +182,7 @@ Public Class StaffTests
         Dim t As String = Site.NewAccount(0, "oldpw")
         b.Get("/admin/EditManager.aspx?id=abc")
         Assert.Equal("读取数据错误.", b.Alerts())
-        b.Get("/admin/EditManager.aspx?id=" & Id(t))
+        b.Get("/admin/EditManager.aspx?id=" & Site.AccountId(t))
         Assert.Equal(t, Site.FormFields(b.Html)("TextBoxzh"))
         b.Post("TextBoxyue", "x", "ButtonServe", "保存")
         Assert.Equal("账号余额输入错误,只能输入数字.", b.Alerts())
@@ -206,10 +192,10 @@ Public Class StaffTests
         Assert.Equal("此账号已经存在.", b.Alerts())
         b.Post("TextBoxzh", t, "TextBoxyue", "50", "TextBoxbz", "edited", "RadioButtonListzd", "0", "ButtonServe", "保存")
         Assert.Equal("保存成功.", b.Alerts())
-        Assert.Equal(Site.MD5("oldpw"), Field(t, "g_mm"))
-        Assert.Equal(50D, CDec(Field(t, "g_yue")))
-        Assert.Equal("edited", Field(t, "g_bz"))
-        Assert.False(CBool(Field(t, "g_tjzd")))
+        Assert.Equal(Site.MD5("oldpw"), Site.AccountField(t, "g_mm"))
+        Assert.Equal(50D, CDec(Site.AccountField(t, "g_yue")))
+        Assert.Equal("edited", Site.AccountField(t, "g_bz"))
+        Assert.False(CBool(Site.AccountField(t, "g_tjzd")))
         b.Post("TextBoxmm", "newpw", "ButtonServe", "保存")
         Assert.Equal("保存成功.", b.Alerts())
         Dim g As New Site
@@ -223,50 +209,50 @@ Public Class StaffTests
         Dim s As Site = StaffSite(2, au)
         Dim subAcct As String = Site.NewAccount(0, "x", sjdl:=au)
         Dim other As String = Site.NewAccount(0, "x")
-        s.Get("/admin/EditManager.aspx?id=" & Id(subAcct))
+        s.Get("/admin/EditManager.aspx?id=" & Site.AccountId(subAcct))
         s.Post("TextBoxbz", "bysub", "RadioButtonListlx", "1", "ButtonServe", "保存")
         Assert.Equal("保存成功.", s.Alerts())
-        Assert.Equal("bysub", Field(subAcct, "g_bz"))
-        Assert.Equal(0, CInt(Field(subAcct, "g_lx")))
-        s.Get("/admin/EditManager.aspx?id=" & Id(au))
+        Assert.Equal("bysub", Site.AccountField(subAcct, "g_bz"))
+        Assert.Equal(0, CInt(Site.AccountField(subAcct, "g_lx")))
+        s.Get("/admin/EditManager.aspx?id=" & Site.AccountId(au))
         s.Post("TextBoxbz", "byself", "TextBoxyue", "9", "ButtonServe", "保存")
         Assert.Equal("保存成功.", s.Alerts())
-        Assert.Equal("", Field(au, "g_bz"))
-        Assert.Equal(9D, CDec(Field(au, "g_yue")))
-        s.Get("/admin/EditManager.aspx?id=" & Id(other))
+        Assert.Equal("", Site.AccountField(au, "g_bz"))
+        Assert.Equal(9D, CDec(Site.AccountField(au, "g_yue")))
+        s.Get("/admin/EditManager.aspx?id=" & Site.AccountId(other))
         Assert.Equal("", Site.FormFields(s.Html)("TextBoxzh"))
         s.Post("TextBoxzh", other, "TextBoxdj", "10", "TextBoxyue", "0", "TextBoxyxf", "0", "TextBoxbz", "byother", "ButtonServe", "保存")
         Assert.Equal("保存失败.", s.Alerts())
-        Assert.Equal("", Field(other, "g_bz"))
+        Assert.Equal("", Site.AccountField(other, "g_bz"))
     End Sub
 
     <Fact>
     Public Sub AutManagerGrantsCheckedSoftwareToAgentsOnly()
         Dim a As String = Nothing
         Dim b As Site = StaffSite(1, a)
-        Dim s1 As String = NewSoft(a), s2 As String = NewSoft(a)
+        Dim s1 As String = Site.NewSoft(a, "soft"), s2 As String = Site.NewSoft(a, "soft")
         Dim t As String = Site.NewAccount(0, "x")
-        b.Get("/admin/AutManager.aspx?id=" & Id(t))
+        b.Get("/admin/AutManager.aspx?id=" & Site.AccountId(t))
         Dim n = Nodes(b.Html)
         b.Post(n("soft-" & s1).Item1, "on", n("soft-" & s2).Item1, "on", "ButtonServe", "保存")
         Assert.Equal("保存成功.", b.Alerts())
-        Assert.Equal(s2 & ", " & s1, Field(t, "g_ssrj"))
-        b.Get("/admin/AutManager.aspx?id=" & Id(t))
+        Assert.Equal(s2 & ", " & s1, Site.AccountField(t, "g_ssrj"))
+        b.Get("/admin/AutManager.aspx?id=" & Site.AccountId(t))
         Assert.True(Nodes(b.Html)("soft-" & s1).Item2)
-        b.Get("/admin/AutManager.aspx?id=" & Id(a))
+        b.Get("/admin/AutManager.aspx?id=" & Site.AccountId(a))
         b.Post("ButtonServe", "保存")
         Assert.Equal("保存失败,只有代理才需授权.", b.Alerts())
 
         ' an author grants own software to own agents
         Dim au As String = Nothing
         Dim s As Site = StaffSite(2, au)
-        Dim own As String = NewSoft(au)
+        Dim own As String = Site.NewSoft(au, "soft")
         Dim subAcct As String = Site.NewAccount(0, "x", sjdl:=au)
-        s.Get("/admin/AutManager.aspx?id=" & Id(subAcct))
+        s.Get("/admin/AutManager.aspx?id=" & Site.AccountId(subAcct))
         n = Nodes(s.Html)
         Assert.Equal(1, n.Count)
         s.Post(n("soft-" & own).Item1, "on", "ButtonServe", "保存")
         Assert.Equal("保存成功.", s.Alerts())
-        Assert.Equal(own, Field(subAcct, "g_ssrj"))
+        Assert.Equal(own, Site.AccountField(subAcct, "g_ssrj"))
     End Sub
 End Class
