@@ -23,8 +23,9 @@ start() {
   [ ! -f "$ROOT/stubs/SqlServer/pg.sh" ] || bash "$ROOT/stubs/SqlServer/pg.sh" start
   [ ! -f "$ROOT/stubs/Services/run.sh" ] || bash "$ROOT/stubs/Services/run.sh" start
   if [ ! -f "$RUN/mono.pid" ] || ! kill -0 "$(cat "$RUN/mono.pid")" 2>/dev/null; then
-    (cd "$ROOT/src" && setsid fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 \
-      >"$RUN/mono.log" 2>&1 & echo $! >"$RUN/mono.pid")
+    (cd "$ROOT/src" && exec nohup fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 \
+      </dev/null >"$RUN/mono.log" 2>&1) &
+    echo $! >"$RUN/mono.pid"
   fi
   sed "s#@ROOT@#$ROOT#g" "$ROOT/nginx.conf" >"$RUN/nginx.conf"
   [ -f "$RUN/nginx.pid" ] && kill -0 "$(cat "$RUN/nginx.pid")" 2>/dev/null || nginx -c "$RUN/nginx.conf" -p "$RUN" </dev/null >/dev/null 2>&1
@@ -38,7 +39,7 @@ start() {
 stop() {
   [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null || true
   # fastcgi-mono-server4 does not end on SIGTERM
-  [ -f "$RUN/mono.pid" ] && kill -KILL -- -"$(cat "$RUN/mono.pid")" 2>/dev/null || true
+  [ -f "$RUN/mono.pid" ] && kill -KILL "$(cat "$RUN/mono.pid")" 2>/dev/null || true
   rm -f "$RUN/nginx.pid" "$RUN/mono.pid"
   [ -f "$ROOT/stubs/Services/run.sh" ] && bash "$ROOT/stubs/Services/run.sh" stop || true
   [ -f "$ROOT/stubs/SqlServer/pg.sh" ] && bash "$ROOT/stubs/SqlServer/pg.sh" stop || true

@@ -179,11 +179,12 @@ Public Class RecordTests
 
     <Fact>
     Public Sub AloglistFiltersGlobalOperations()
-        Dim mark As String = Site.NewCode()
-        Row("adlog", "d_id", "d_mark", mark, "d_ssrj", "全局", "d_time", Date.Now)
+        Dim nobody As String = Site.NewCode()
         Dim b As Site = Site.AdminSite()
+        b.Get("/admin/SoftClass.aspx")
+        b.Post("DropDownListcz", "2", "TextBoxshuzhi", nobody, "Buttonzhix", "执行")
         Open(b, "Aloglist", "全局")
-        Assert.Contains(mark, b.Html)
+        Assert.Contains("软件列表,删除作者" & nobody & "的所有软件", b.Html)
     End Sub
 
     <Fact>

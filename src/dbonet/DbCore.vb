@@ -218,7 +218,8 @@ Namespace dbonet
 
         '---------------- logs
         Public Sub CoreAdminLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
-            CoreParamTable("insert into [adlog](d_time,d_ssrj,d_ip,d_user,d_mark) values (GetDate(),@s,@i,@u,@m)", "@s", softCode, "@i", CoreClientIP(), "@u", user, "@m", text)
+            '不属于某个软件的操作记为全局操作 (管理日志的"全局操作"筛选)
+            CoreParamTable("insert into [adlog](d_time,d_ssrj,d_ip,d_user,d_mark) values (GetDate(),@s,@i,@u,@m)", "@s", If(softCode = "", "全局", softCode), "@i", CoreClientIP(), "@u", user, "@m", text)
         End Sub
 
         Public Sub CoreClientLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
