@@ -84,28 +84,15 @@ Public Module Translator
                 End While
                 sb.Append("'"c)
                 r.Add(New Tok(TokKind.Str, sb.ToString()))
-            ElseIf c = "["c Then
+            ElseIf c = "["c OrElse c = """"c Then
+                ' a quoted name, [name] or "name"; a doubled closing character stands for itself
+                Dim close = If(c = "["c, "]"c, """"c)
                 Dim sb As New StringBuilder()
                 i += 1
                 While i < n
-                    If sql(i) = "]"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "]"c Then
-                            sb.Append("]"c) : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                r.Add(New Tok(TokKind.QName, sb.ToString()))
-            ElseIf c = """"c Then
-                Dim sb As New StringBuilder()
-                i += 1
-                While i < n
-                    If sql(i) = """"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = """"c Then
-                            sb.Append(""""c) : i += 2
+                    If sql(i) = close Then
+                        If i + 1 < n AndAlso sql(i + 1) = close Then
+                            sb.Append(close) : i += 2
                         Else
                             i += 1 : Exit While
                         End If
