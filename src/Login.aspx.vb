@@ -1,6 +1,13 @@
 Public Class Login
     Inherits System.Web.UI.Page
 
+    '打开登录页 (后台的退出链接也指向这里): 使 Admin Cookie 过期
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        If Not IsPostBack Then
+            Response.Cookies.Add(New HttpCookie("Admin") With {.Path = "/", .Expires = Now.AddDays(-1)})
+        End If
+    End Sub
+
     '登录: 核对 glb 的账号、MD5 密码和状态, 写入 Admin Cookie, 打开管理员/作者或代理的后台
     Protected Sub Buttondl_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttondl.Click
         Dim zh As String = Trim(TextBoxzh.Text)

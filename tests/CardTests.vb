@@ -363,6 +363,17 @@ Public Class CardTests
     End Sub
 
     <Fact>
+    Public Sub EditCardclassSavesTheKeyOfAnotherSoftwaresCard()
+        Dim soft As String = Site.NewSoft("admin"), km As String = NewCard(soft), other As String = NewCard(Site.NewSoft("admin"))
+        Dim kid As String = Id("select k_id from [kb] where k_km=@k", km)
+        Dim b As Site = Site.AdminSite()
+        b.Get(Pages & "EditCardclass.aspx?id=" & kid)
+        b.Post("tbxkm", other, "ButtonServe", "保存")
+        Assert.Equal("保存数据成功", b.Alerts())
+        Assert.Equal(other, CStr(Site.Value("select k_km from [kb] where k_id=" & kid)))
+    End Sub
+
+    <Fact>
     Public Sub EditCardclassChecksIdNumbersKeyAndAnAuthorsRights()
         Dim soft As String = Site.NewSoft("admin"), km As String = NewCard(soft), taken As String = NewCard(soft)
         Dim kid As String = Id("select k_id from [kb] where k_km=@k", km)

@@ -78,4 +78,16 @@ Public Class ConsoleTests
             Assert.EndsWith("/Login.aspx", agent.Url)
         Next
     End Sub
+
+    <Fact>
+    Public Sub ExitLinkEndsTheSession()
+        Dim b As Site = Site.AdminSite()
+        b.Get("Main_top.aspx")
+        b.Get("../Login.aspx")
+        b.Get("/admin/Main_main.aspx")
+        Assert.EndsWith("/Login.aspx", b.Url)
+        b.Login("admin", "admin888")
+        b.Get("Main_main.aspx")
+        Assert.EndsWith("/admin/Main_main.aspx", b.Url)
+    End Sub
 End Class

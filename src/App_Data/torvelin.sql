@@ -75,7 +75,7 @@ CREATE TABLE [kb] (
  [k_fjsx] nvarchar(255) NOT NULL DEFAULT ('')
 )
 GO
-CREATE UNIQUE INDEX [IX_kb_km] ON [kb] ([k_km])
+CREATE UNIQUE INDEX [IX_kb_km] ON [kb] ([k_ssrj], [k_km])
 GO
 
 CREATE TABLE [glb] (
