@@ -31,8 +31,8 @@ Partial Public Class Dl_AddCard
         Dim rs As SqlDataReader = gbl.GCGR("select r_sbm from [rjb] order by r_id desc")
         If IsNothing(rs) Then
             gbl.dbclosesucai()
-            rs.Close()
-            rs.Dispose()
+            rs?.Close()
+            rs?.Dispose()
             Response.Redirect("../Login.aspx")
             Response.End()
         End If
@@ -101,8 +101,8 @@ Partial Public Class Dl_AddCard
 
         If IsNothing(rs) Then
             gbl.dbclosesucai()
-            rs.Close()
-            rs.Dispose()
+            rs?.Close()
+            rs?.Dispose()
             gtp.JsTips(Page, "此卡种不可用.")
             Exit Sub
         End If
@@ -205,7 +205,7 @@ xzt:
             gbl2.connectionsucai()
             gbl2.dbopensucai()
             gbl2.dbastarttransactionsucai()
-            If gbl2.GCU("update glb set g_yue=" & aftermoney & ",g_yxf=" & aftermoneyCz & " where g_zh='" & dl & "' and g_id=" & gtp.GetUid) <= 0 Then
+            If gbl2.GCU("update glb set g_yue=g_yue-" & needmoney & ",g_yxf=g_yxf+" & needmoney & " where g_zh='" & dl & "' and g_id=" & gtp.GetUid & " and g_yue>=" & needmoney) <= 0 Then
                 gbl2.dbarollbacksucai()
                 gbl2.dbclosesucai()
                 gtp.JsTips(Page, "系统处理金额错误，请联系管理员.")
@@ -230,7 +230,7 @@ sucaykm:
                     kms = pre & NumberStrnumber(lens)
                 End If
 
-                If SqlZht(kms) = 1 Then
+                If SqlZht(Mid(kms, Len(pre) + 1)) = 1 Then
                     GoTo sucaykm
                 End If
 

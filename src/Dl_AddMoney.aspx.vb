@@ -22,7 +22,7 @@ Partial Public Class Dl_AddMoney
             myconn.SubMessagebox(Me.Page, "请填写子代账号.")
             Exit Sub
         End If
-        If CInt(TextBoxtdje.Text) <= 0 Then 
+        If Not IsNumeric(TextBoxtdje.Text) OrElse CInt(TextBoxtdje.Text) <= 0 Then 
             myconn.SubMessagebox(Me.Page, "调度金额必须大于零.")
             Exit Sub
         End If
@@ -44,7 +44,7 @@ Partial Public Class Dl_AddMoney
 
         Dim executecount As Integer
 
-        executecount = myconn1.SqlExecute("update glb set g_yue=" & CStr(myconn.GetREMaiManYu() - CInt(myconn.SqlFilter(TextBoxtdje.Text))) & " where g_zh='" & dl_zh & "'")
+        executecount = myconn1.SqlExecute("update glb set g_yue=g_yue-" & CStr(CInt(myconn.SqlFilter(TextBoxtdje.Text))) & " where g_zh='" & dl_zh & "' and g_yue>=" & CStr(CInt(myconn.SqlFilter(TextBoxtdje.Text))))
         If executecount > 0 Then
 
             executecount = myconn1.SqlExecute("update glb set g_yue=g_yue+" & CStr(CInt(myconn.SqlFilter(TextBoxtdje.Text))) & " where g_zh='" & myconn.SqlFilter(TextBoxzh.Text) & "' and g_sjdl='" & dl_zh & "'")
@@ -78,7 +78,7 @@ Partial Public Class Dl_AddMoney
             Exit Sub
         End If
 
-        If CInt(myconn.SqlFilter(TextBoxtdje.Text)) <= 0 Then
+        If Not IsNumeric(myconn.SqlFilter(TextBoxtdje.Text)) OrElse CInt(myconn.SqlFilter(TextBoxtdje.Text)) <= 0 Then
             myconn.SubMessagebox(Me.Page, "调度金额必须大于零.")
             Exit Sub
         End If
@@ -93,8 +93,8 @@ Partial Public Class Dl_AddMoney
 
         If IsNothing(DR) Then
             myconn1.closeconn()
-            DR.Close()  '关闭Datareader
-            DR.Dispose()  '释放资源
+            DR?.Close()  '关闭Datareader
+            DR?.Dispose()  '释放资源
             myconn.SubMessagebox(Me.Page, "读取数据错误.")
             Exit Sub
         End If
@@ -119,7 +119,7 @@ Partial Public Class Dl_AddMoney
             myconn1.BeginTransaction()  '开始事物
 
             Dim executecount As Integer
-            executecount = myconn1.SqlExecute("update glb set g_yue=" & CStr(dloldyue - CInt(myconn.SqlFilter(TextBoxtdje.Text))) & " where g_zh='" & myconn.SqlFilter(TextBoxzh.Text) & "' and g_sjdl='" & dl_zh & "'")
+            executecount = myconn1.SqlExecute("update glb set g_yue=g_yue-" & CStr(CInt(myconn.SqlFilter(TextBoxtdje.Text))) & " where g_zh='" & myconn.SqlFilter(TextBoxzh.Text) & "' and g_sjdl='" & dl_zh & "' and g_yue>=" & CStr(CInt(myconn.SqlFilter(TextBoxtdje.Text))))
 
             If executecount > 0 Then
 

@@ -35,8 +35,8 @@ Partial Public Class Dl_AddUser
         Dim DR As SqlClient.SqlDataReader = TestConn.DbExecuteForRecord("select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc")
         If IsNothing(DR) = True Then
             TestConn.closeconn()
-            DR.Close()  '关闭Datareader
-            DR.Dispose()  '释放资源
+            DR?.Close()  '关闭Datareader
+            DR?.Dispose()  '释放资源
             Response.Redirect("../Login.aspx")
             Response.End()
         End If

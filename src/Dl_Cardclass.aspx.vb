@@ -61,8 +61,8 @@ Partial Public Class Dl_Cardclass
         mdr = kcmk.wjend("select count(k_id) as zongshu from [kb] " & sTempSql)
         If IsNothing(mdr) = True Then
             kcmk.JsyundongCMK()
-            mdr.Close()
-            mdr.Dispose()
+            mdr?.Close()
+            mdr?.Dispose()
             Return 0
         End If
         If mdr.Read Then
@@ -126,8 +126,8 @@ Partial Public Class Dl_Cardclass
         ardr = kjdr.wjend("select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc")
         If IsNothing(ardr) Then '想检查记录集是否为空
             kjdr.JsyundongCMK()
-            ardr.Close()
-            ardr.Dispose()
+            ardr?.Close()
+            ardr?.Dispose()
             Response.Redirect("../Login.aspx")
             Response.End()
         End If
@@ -185,7 +185,7 @@ Partial Public Class Dl_Cardclass
         Call Listclass(1)
     End Sub
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        nowallPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, nowallPage) Then nowallPage = GetnowPage()
         Call Listclass(0)
     End Sub
     Function GetnowPage() As Integer
@@ -272,8 +272,8 @@ Partial Public Class Dl_Cardclass
             kjhkjsj.yundongcmk()
             kjhkjsj.wjbegin("update [kb] Set k_fk=2 where k_ssrj='" & dfsdf & "' and k_fk=1 and k_zkr='" & Admin & "'")
             kjhkjsj.JsyundongCMK()
-            kjhkj.WriteUserLogs(Admin, dfsdf, "充值卡,深封软件识别码为[" & dfsdf & "]的所有充值卡")
-            kjhkj.RengMessageBox(Page, "成功深封软件识别码为[" & dfsdf & "]的所有充值卡.")
+            kjhkj.WriteUserLogs(Admin, dfsdf, "充值卡,封停软件识别码为[" & dfsdf & "]的所有充值卡")
+            kjhkj.RengMessageBox(Page, "成功封停软件识别码为[" & dfsdf & "]的所有充值卡.")
         ElseIf dfe = "5" Then
             If dfsdf = "" Then
                  kjhkj.RengMessageBox(Page, "请在输入框中输入软件识别码.")

@@ -63,8 +63,8 @@ Public Partial Class Dl_Cardrecords
         Dim dbo_sqlCount As SqlClient.SqlDataReader = gFun.ExeReader("select count(j_id) as zongshu from [jb] " & sWhere)
         If IsNothing(dbo_sqlCount) = True Then
             gFun.CloseDB()
-            dbo_sqlCount.Close()
-            dbo_sqlCount.Dispose()
+            dbo_sqlCount?.Close()
+            dbo_sqlCount?.Dispose()
             Return 0
         Else
             If dbo_sqlCount.Read Then
@@ -162,7 +162,7 @@ Public Partial Class Dl_Cardrecords
         gf11.OpenDB()
         Dim dbo_jq11 As SqlClient.SqlDataReader = gf11.ExeReader("select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc")
         If IsNothing(dbo_jq11) = True Then
-
+            gf11.CloseDB()
             Response.Redirect("../Login.aspx")
             Response.End()
 
@@ -219,7 +219,7 @@ Public Partial Class Dl_Cardrecords
         Call GetList(1)
     End Sub
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        NowPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowPage) Then NowPage = GetNowPage()
         Call GetList(0)
     End Sub
     Public Function GetNowPage() As Integer

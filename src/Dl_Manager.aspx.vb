@@ -57,8 +57,8 @@ Partial Public Class Dl_Manager
         rdr = dbdl.GetRSdr("select count(g_id) as zongshu from [glb] " & sqlstr)
         If IsNothing(rdr) Then
             dbdl.CloseConn1()
-            rdr.Close()
-            rdr.Dispose()
+            rdr?.Close()
+            rdr?.Dispose()
             Return 0
         End If
 
@@ -134,7 +134,7 @@ Partial Public Class Dl_Manager
 
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        NowPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowPage) Then NowPage = GetPageNo()
         Call ShowInit(0)
     End Sub
     '返回当前第几页

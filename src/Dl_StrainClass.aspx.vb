@@ -49,8 +49,8 @@ Public Class Dl_StrainClass
         Dim dr As SqlDataReader = g.ExecuteReader("select count(a_id) as zongshu from [ajg] " & pageWhere)
         If IsNothing(dr) Then
             g.Close()
-            dr.Close()
-            dr.Dispose()
+            dr?.Close()
+            dr?.Dispose()
             Return 0
         Else
             If dr.Read Then
@@ -78,8 +78,8 @@ Public Class Dl_StrainClass
         Dim dr As SqlDataReader = jg.ExecuteReader("select r_sbm from [rjb] order by r_id desc")
         If IsNothing(dr) Then
             jg.Close()
-            dr.Close()
-            dr.Dispose()
+            dr?.Close()
+            dr?.Dispose()
             Response.Redirect("../Login.aspx")
             Response.End()
         End If
@@ -145,7 +145,7 @@ Public Class Dl_StrainClass
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
-        nowAllPage = CInt(TextBoxGoTo.Text)
+        If Not Integer.TryParse(TextBoxGoTo.Text, nowAllPage) Then nowAllPage = proc_getLabelNowPage()
         Call bandRepeater(0)
     End Sub
     Public Function proc_getLabelNowPage() As Integer '获取LabelNowAllPage的当前页数

@@ -246,7 +246,7 @@ Public Class Dl_Userclass
 
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        nowpage = CInt(TextBoxGoTo.Text)
+        If Not Integer.TryParse(TextBoxGoTo.Text, nowpage) Then nowpage = GetNowPage()
         relist(0)
     End Sub
     Public Function GetNowPage() As Integer

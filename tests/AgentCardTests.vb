@@ -46,6 +46,8 @@ Public Class AgentCardTests
         Assert.DoesNotContain("Dl_EditUser.aspx?id=" & ids(0) & "'", b.Html)
         b.PostBackTo("LinkButtonDown")
         Assert.Contains("2/2", b.Html)
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Contains("2/2", b.Html)
         Assert.Contains("Dl_EditUser.aspx?id=" & ids(0) & "'", b.Html)
         b.PostBackTo("CheckBoxpl2", "CheckBoxpl2", "on")
         Assert.True(b.Html.IndexOf("id=" & ids(15) & "'") < b.Html.IndexOf("id=" & ids(14) & "'"))
@@ -144,6 +146,8 @@ Public Class AgentCardTests
         b.PostBackTo("DropDownListrj", "DropDownListrj", s2)
         Assert.Contains("Dl_EditCard.aspx?id=" & c3 & "'", b.Html)
         Assert.DoesNotContain("Dl_EditCard.aspx?id=" & c1 & "'", b.Html)
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Contains("Dl_EditCard.aspx?id=" & c3 & "'", b.Html)
         b.Post("DropDownListrj", "", "ttbSearch", CStr(Col("kb", "k_km", "k_id", c1)), "ButtonttbSearch", "搜索")
         Assert.Contains("Dl_EditCard.aspx?id=" & c1 & "'", b.Html)
         Assert.DoesNotContain("Dl_EditCard.aspx?id=" & c2 & "'", b.Html)
@@ -158,7 +162,7 @@ Public Class AgentCardTests
         b.Post("DropDownListqjcz", "4", "TextBoxqj", "", "Buttonzxqj", "执行")
         Assert.Equal("请在输入框中输入软件识别码.", b.Alerts())
         b.Post("DropDownListqjcz", "4", "TextBoxqj", s1, "Buttonzxqj", "执行")
-        Assert.Equal("成功深封软件识别码为[" & s1 & "]的所有充值卡.", b.Alerts())
+        Assert.Equal("成功封停软件识别码为[" & s1 & "]的所有充值卡.", b.Alerts())
         Assert.Equal(2, CInt(Col("kb", "k_fk", "k_id", c1)))
         Assert.Equal(2, CInt(Col("kb", "k_fk", "k_id", c2)))
         Assert.Equal(1, CInt(Col("kb", "k_fk", "k_id", c3)))
@@ -198,6 +202,15 @@ Public Class AgentCardTests
         Dim text As String = b.Post("Button1", "下载")
         Assert.Contains(keys(1), text)
         Assert.DoesNotContain("<form", text)
+        ' purchases at the same time: each one is charged
+        Threading.Tasks.Parallel.ForEach(Site.Browsers(6, a, "/admin/Dl_AddCard.aspx"), Sub(w) w.Post("DropDownListkz", kz, "NumberBoxsl", "1", "ButtonServe", "生成"))
+        Assert.Equal(76D, CDec(Site.AccountField(a, "g_yue")))
+        Assert.Equal(24D, CDec(Site.AccountField(a, "g_yxf")))
+        ' a prefix that holds a keyword
+        Site.Sql("update [ajg] set a_klkt='OR' where a_klmc=@m", "@m", own)
+        b.Get("/admin/Dl_AddCard.aspx")
+        b.Post("DropDownListkz", own, "NumberBoxsl", "1", "ButtonServe", "生成")
+        Assert.StartsWith("OR", Site.FormFields(b.Html)("TextBoxczk").Trim())
     End Sub
 
     <Fact>
@@ -271,6 +284,8 @@ Public Class AgentCardTests
             Assert.DoesNotContain(n, b.Html)
         Next
         Assert.Contains(">2<", b.Html)
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Contains("1/1", b.Html)
         b.Post("ttbSearch", own, "ButtonttbSearch", "搜索")
         Assert.Contains(own, b.Html)
         Assert.DoesNotContain(all, b.Html)
@@ -296,6 +311,8 @@ Public Class AgentCardTests
         Assert.Contains(soft2, b.Html)
         Assert.DoesNotContain(yesterday, b.Html)
         Assert.DoesNotContain(foreign, b.Html)
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Contains(today, b.Html)
         b.PostBackTo("DropDownListsj", "DropDownListsj", "1")
         Assert.Contains(yesterday, b.Html)
         Assert.DoesNotContain(today, b.Html)

@@ -19,6 +19,8 @@ Public Class AgentTests
         b.PostBackTo("LinkButtonDown")
         Assert.Contains(subs(0), b.Html)
         Assert.Contains("2/2", b.Html)
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Contains("2/2", b.Html)
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "1")
         Assert.Contains(subs(15), b.Html)
         Assert.Contains("1/2", b.Html)
@@ -155,6 +157,14 @@ Public Class AgentTests
         Assert.Equal("减款调度成功.", b.Alerts())
         Assert.Equal(80D, CDec(Site.AccountField(a, "g_yue")))
         Assert.Equal(20D, CDec(Site.AccountField(s, "g_yue")))
+        ' transfers at the same time: none is lost
+        Dim browsers As Site() = Site.Browsers(8, a, "/admin/Dl_AddMoney.aspx")
+        Threading.Tasks.Parallel.ForEach(browsers, Sub(w) w.Post("TextBoxzh", s, "TextBoxtdje", "1", "Buttonjiakuan", "加款调度"))
+        Assert.Equal(72D, CDec(Site.AccountField(a, "g_yue")))
+        Assert.Equal(28D, CDec(Site.AccountField(s, "g_yue")))
+        Threading.Tasks.Parallel.ForEach(browsers, Sub(w) w.Post("TextBoxzh", s, "TextBoxtdje", "2", "Buttonjiank", "减款调度"))
+        Assert.Equal(88D, CDec(Site.AccountField(a, "g_yue")))
+        Assert.Equal(12D, CDec(Site.AccountField(s, "g_yue")))
     End Sub
 
     <Fact>
@@ -168,6 +178,10 @@ Public Class AgentTests
         b.Post("TextBoxzh", "", "TextBoxtdje", "1", "Buttonjiakuan", "加款调度")
         Assert.Equal("请填写子代账号.", b.Alerts())
         b.Post("TextBoxzh", s, "TextBoxtdje", "0", "Buttonjiakuan", "加款调度")
+        Assert.Equal("调度金额必须大于零.", b.Alerts())
+        b.Post("TextBoxtdje", "abc", "Buttonjiakuan", "加款调度")
+        Assert.Equal("调度金额必须大于零.", b.Alerts())
+        b.Post("TextBoxtdje", "", "Buttonjiank", "减款调度")
         Assert.Equal("调度金额必须大于零.", b.Alerts())
         b.Post("TextBoxtdje", "101", "Buttonjiakuan", "加款调度")
         Assert.Equal("自身余额不足,不能调度.", b.Alerts())

@@ -120,6 +120,18 @@ Public Class Site
         Return b
     End Function
 
+    ''' <summary><paramref name="count"/> browsers logged in as <paramref name="account"/> (password "pw"), each on the page <paramref name="path"/>.</summary>
+    Public Shared Function Browsers(ByVal count As Integer, ByVal account As String, ByVal path As String) As Site()
+        Dim list As New List(Of Site)
+        For i As Integer = 1 To count
+            Dim b As New Site
+            b.Login(account, "pw")
+            b.Get(path)
+            list.Add(b)
+        Next
+        Return list.ToArray()
+    End Function
+
     ''' <summary>The alerts the last answer shows.</summary>
     Public Function Alerts() As String
         Return String.Join("|", Regex.Matches(Html, "alert\('((?:[^'\\]|\\.)*)'\)").Cast(Of Match)().Select(Function(m) Regex.Unescape(m.Groups(1).Value)))
