@@ -3,6 +3,13 @@ Imports System.Web
 
 Namespace Validate
 Public Class ValidateCode
+    Private Shared ReadOnly SeedSource As New System.Security.Cryptography.RNGCryptoServiceProvider()
+    '不可预测的种子
+    Private Shared Function NewSeed() As Integer
+        Dim bytes(3) As Byte
+        SeedSource.GetBytes(bytes)
+        Return BitConverter.ToInt32(bytes, 0) And Integer.MaxValue
+    End Function
     Public Function CreateRandomCode(ByVal codeCount As Integer) As String
         Dim num() As Integer
         Dim num2() As Integer
@@ -11,7 +18,7 @@ Public Class ValidateCode
         ReDim num2(codeCount)
         Dim result As String = ""
         Dim i As Integer
-        i = Now.Second
+        i = NewSeed()
         Dim r As New Random(i)
         Dim long1 As Integer = Int(r.Next(0, Integer.MaxValue - (10000 * (codeCount))))
         Dim num10(codeCount) As Integer
@@ -29,8 +36,8 @@ Public Class ValidateCode
         For num5 = 0 To codeCount - 1
             Dim strro As String = num(num5).ToString
             Dim len As Integer = strro.Length
-            Dim ro As New Random
-            Dim pos As Integer = ro.Next(0, len - 1)
+            Dim ro As New Random(NewSeed())
+            Dim pos As Integer = ro.Next(0, len)
             num2(num5) = Integer.Parse(strro.Substring(pos, 1))
         Next
         For num5 = 0 To codeCount - 1
@@ -70,7 +77,7 @@ Public Class ValidateCode
 
                 Dim y2 As Integer = random.Next(Img.Height)
 
-                g.DrawLine(New Pen(Color.Silver), x1, y1, x2, y2)
+                g.DrawLine(Pens.Silver, x1, y1, x2, y2)
 
             Next
 
@@ -81,6 +88,8 @@ Public Class ValidateCode
             Dim brush As System.Drawing.Drawing2D.LinearGradientBrush = New System.Drawing.Drawing2D.LinearGradientBrush(rectangle, Color.Blue, Color.DarkRed, 1.2F, True)
 
             g.DrawString(checkCode, font12, brush, 3, 2)
+            font12.Dispose()
+            brush.Dispose()
 
             For i = 0 To 24
 
@@ -92,7 +101,7 @@ Public Class ValidateCode
 
             Next
 
-            g.DrawRectangle(New Pen(Color.Silver), 0, 0, Img.Width - 1, Img.Height - 1)
+            g.DrawRectangle(Pens.Silver, 0, 0, Img.Width - 1, Img.Height - 1)
 
             Dim ms As New System.IO.MemoryStream()
 
@@ -103,9 +112,10 @@ Public Class ValidateCode
             HttpContext.Current.Response.ContentType = "image/jpeg"
 
             HttpContext.Current.Response.BinaryWrite(ms.ToArray())
+            ms.Dispose()
 
         Catch
-
+            Throw
         Finally
 
             g.Dispose()
