@@ -117,7 +117,7 @@ Partial Public Class AddCard
                     Else
                         cardNo = prefix & RandomAlphaNumeric(codeLength)
                     End If
-                    If ContainsSqlKeyword(cardNo) = 0 Then
+                    If ContainsSqlKeyword(Mid(cardNo, prefix.Length + 1)) = 0 Then
                         exists = writeDb.method_17("select k_id from [kb] with (rowlock) where k_km='" & cardNo & "' and k_ssrj='" & software & "'")
                         If Not exists Then exists = writeDb.method_17("select y_id from [yhb] with (rowlock) where y_zh='" & cardNo & "' and  y_ssrj='" & software & "'")
                         If Not exists Then Exit Do

@@ -69,6 +69,7 @@ Public Class AddSoft
         gggg = gazhong.GetOneResult("select r_id from [rjb] where r_sbm='" & sbm & "'")
         If gggg Then
             g.ShowMessage(Page, "此软件识别码已经存在.")
+            gazhong.CloseDB()
             Exit Sub
         End If
         gazhong.Cancel()

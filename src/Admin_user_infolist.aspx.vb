@@ -50,8 +50,8 @@ Public Class Manager
         Dim sdr As SqlDataReader = fsql.SqlQueryReader("select count(g_id) as zongshu from [glb] " & strWhere)
         If IsNothing(sdr) Then
             fsql.SqlConnClose()
-            sdr.Close()
-            sdr.Dispose()
+            sdr?.Close()
+            sdr?.Dispose()
             Return 0
         End If
         If sdr.Read() Then
@@ -121,7 +121,7 @@ Public Class Manager
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
-        intPageNow = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, intPageNow) Then intPageNow = NowPageNum()
         BindList(0)
     End Sub
 

@@ -70,8 +70,8 @@ Partial Public Class Aloglist
 
         If IsNothing(GetDataReader) Then
             mydata.Close()
-            GetDataReader.Close()
-            GetDataReader.Dispose()
+            GetDataReader?.Close()
+            GetDataReader?.Dispose()
 
             Return 0
         End If
@@ -223,7 +223,7 @@ Partial Public Class Aloglist
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        NowPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowPage) Then NowPage = NowPageadd()
         ShowOplog(0)
     End Sub
 

@@ -168,7 +168,7 @@ Public Partial Class BlackClass
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
-        intNowAllPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, intNowAllPage) Then intNowAllPage = GetCurrentPage()
         BindData()
     End Sub
     Public Function GetCurrentPage() As Integer

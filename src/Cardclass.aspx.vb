@@ -158,7 +158,7 @@ Public Class Cardclass
     End Sub
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         '跳转到
-        NowPage = TextBoxGoTo.Text '//注意要转换int型
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowPage) Then NowPage = GetNowPage() '//注意要转换int型
         ShowPage(0)
     End Sub
     Public Function GetNowPage() As Integer

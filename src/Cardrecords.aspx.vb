@@ -219,7 +219,7 @@ Partial Class Cardrecords
 
     '转到页
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        nowAllPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, nowAllPage) Then nowAllPage = nowPage()
         ArticleBind(0)
     End Sub
 

@@ -93,6 +93,7 @@ Partial Public Class EditStrain
         mysql.Open1()
         If mysql.IsExist("select a_id from [ajg] where a_klmc='" & myuse.Safe(TextBoxkzmc.Text) & "' and a_id<>" & myuse.Safe(Request("id"))) Then
             myuse.MsgBox(Me.Page, "此卡类名称已经被使用.")
+            mysql.Close1()
             Exit Sub
         End If
         mysql.Begentrans()

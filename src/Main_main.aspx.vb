@@ -39,8 +39,8 @@ Partial Public Class Main_main
             sdr = fsql.SqlQueryReader("Select * From [glb] where g_zh='" & SqlStr(username) & "' and [g_mm]='" & SqlStr(password) & "' and g_zt=0")
             If IsNothing(sdr) Then
                 fsql.SqlConnClose()
-                sdr.Close()
-                sdr.Dispose()
+                sdr?.Close()
+                sdr?.Dispose()
                 Response.Redirect("../Login.aspx")
                 response.End()
             End If

@@ -135,7 +135,7 @@ Public Class SoftClass
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        currentPage = TextBoxGoTo.Text
+        If Not Integer.TryParse(TextBoxGoTo.Text, currentPage) Then currentPage = method_4()
         BindList(0)
     End Sub
 

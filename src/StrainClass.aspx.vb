@@ -65,8 +65,8 @@ Partial Public Class StrainClass
         If IsNothing(dread) = True Then sdata.sqlclose() : Return 0
         If dread.Read() = True Then rs = dread("zongshu").ToString.Trim()
         sdata.sqlclose()
-        dread.Close()
-        dread.Dispose()
+        dread?.Close()
+        dread?.Dispose()
         Return rs
     End Function
     ''' <summary>
@@ -167,7 +167,7 @@ Partial Public Class StrainClass
         fenye(1)
     End Sub
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        NowPageInt = CInt(TextBoxGoTo.Text)
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowPageInt) Then NowPageInt = nowpage()
         fenye(0)
     End Sub
     Public Function nowpage() As Integer

@@ -242,7 +242,7 @@ Public Class Userclass
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        NowPage = CType(TextBoxGoTo.Text, Integer)
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowPage) Then NowPage = GetMypage()
         showtable(0)
     End Sub
 

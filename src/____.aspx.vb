@@ -198,7 +198,7 @@ Partial Public Class Tryclass
         PageLoaddata(1)
     End Sub
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        nowpage = CInt(TextBoxGoTo.Text)
+        If Not Integer.TryParse(TextBoxGoTo.Text, nowpage) Then nowpage = GetNowPage()
         PageLoaddata(0)
     End Sub
     Public Function GetNowPage() As Integer

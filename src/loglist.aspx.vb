@@ -210,7 +210,7 @@ Partial Public Class loglist
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        NowAllPage = CInt(TextBoxGoTo.Text)
+        If Not Integer.TryParse(TextBoxGoTo.Text, NowAllPage) Then NowAllPage = GetNowPage()
         Call TosPage(0)
 
     End Sub

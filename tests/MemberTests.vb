@@ -62,6 +62,8 @@ Public Class MemberTests
         b.PostBackTo("LinkButtonFirst")
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "2")
         Assert.Equal("2/2", b.Label("LabelNowAllPage"))
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
 
         b.PostBackTo("CheckBoxpl2", "CheckBoxpl2", "on")
         Assert.Equal("1/2", b.Label("LabelNowAllPage"))

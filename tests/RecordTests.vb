@@ -66,6 +66,8 @@ Public Class RecordTests
         Assert.Contains("row16x", b.Html)
         b.PostBackTo("LinkButtonDown")
         Assert.Equal("2/2", b.Label("LabelNowAllPage"))
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Equal("2/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "1")
         Assert.Equal("1/2", b.Label("LabelNowAllPage"))
         b.PostBackTo("LinkButtonTail")

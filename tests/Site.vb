@@ -167,6 +167,11 @@ Public Class Site
         Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
     End Function
 
+    ''' <summary>The database sessions open now (the SQL Server stand-in keeps one PostgreSQL session for each).</summary>
+    Public Shared Function Sessions() As Integer
+        Return CInt(Value("select count(*) from pg_stat_activity where datname='torvelin'"))
+    End Function
+
     Public Shared Function MD5(ByVal s As String) As String
         Using md = System.Security.Cryptography.MD5.Create()
             Return String.Concat(md.ComputeHash(Encoding.UTF8.GetBytes(s)).Select(Function(b) b.ToString("x2")))

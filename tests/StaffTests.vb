@@ -52,6 +52,8 @@ Public Class StaffTests
         b.PostBackTo("LinkButtonDown")
         Assert.Contains("2/2", b.Html)
         Assert.Contains(accts(0), b.Html)
+        b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "x")
+        Assert.Contains("2/2", b.Html)
         b.PostBackTo("TextBoxGoTo", "TextBoxGoTo", "1")
         Assert.Contains("1/2", b.Html)
 
