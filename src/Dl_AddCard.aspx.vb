@@ -171,7 +171,6 @@ xzt:
                 Exit Sub
             End If
 
-            Dim aftermoneyCz As Double = gtp.GetYxf + needmoney
 
 
 
