@@ -65,8 +65,8 @@ Partial Public Class StrainClass
         If IsNothing(dread) = True Then sdata.sqlclose() : Return 0
         If dread.Read() = True Then rs = dread("zongshu").ToString.Trim()
         sdata.sqlclose()
-        dread?.Close()
-        dread?.Dispose()
+        dread.Close()
+        dread.Dispose()
         Return rs
     End Function
     ''' <summary>
