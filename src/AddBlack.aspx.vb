@@ -2,7 +2,7 @@ Imports torvelin.dbonet
 
 Public Class AddBlack
     Inherits System.Web.UI.Page
-    Dim pridebex As New GClass1
+    Dim pridebex As New CommonClass
     Dim rjquan As String
     Protected Sub AddBlack_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         rjquan = pridebex.PridebexChecksoftone(Page)
@@ -11,7 +11,7 @@ Public Class AddBlack
         End If
     End Sub
     Private Sub DropdownlistBind()
-        Dim fdb_drop As New GClass1
+        Dim fdb_drop As New CommonClass
         fdb_drop.pridebex_dim_open()
         fdb_drop.pridebex_cnn_open()
         Dim Ssql As String = ""
@@ -35,7 +35,7 @@ Public Class AddBlack
             pridebex.PridebexMessage(Page, "无权限操作此软件.")
             Exit Sub
         End If
-        GClass1.CoreParamTable("insert into [jdblack](b_user,b_jqm,b_ip,b_so,b_ssrj) values (@u,@j,@i,@s,@r)",
+        CommonClass.CoreParamTable("insert into [jdblack](b_user,b_jqm,b_ip,b_so,b_ssrj) values (@u,@j,@i,@s,@r)",
             "@u", TextBoxzh.Text.Trim(), "@j", TextBoxjqm.Text.Trim(), "@i", TextBoxip.Text.Trim(), "@s", TextBoxbz.Text.Trim(),
             "@r", DropDownListrj.SelectedValue.Trim())
         pridebex.PridebexWebsetDoing(rjquan, pridebex.PridebexNosqlString(DropDownListrj.SelectedValue), "黑名单添加成功")

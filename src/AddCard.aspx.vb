@@ -2,34 +2,34 @@ Imports System.Data.SqlClient
 
 Partial Public Class AddCard
     Inherits System.Web.UI.Page
-    Private helper As New dbonet.GClass1
+    Private helper As New dbonet.CommonClass
     Private manager As String
     Private Shared ReadOnly cardRng As New System.Security.Cryptography.RNGCryptoServiceProvider()
 
     Protected Sub AddCard_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        manager = helper.method_34(Me.Page)
+        manager = helper.CheckManagerCookies(Me.Page)
         If Not IsPostBack Then
             BindCardTypes()
         End If
     End Sub
 
     Private Sub BindCardTypes()
-        Dim db As New dbonet.GClass1
-        db.method_8()
-        db.method_4()
+        Dim db As New dbonet.CommonClass
+        db.SetConfigConn()
+        db.InitConn()
         Dim sql As String = ""
-        If helper.method_42() <> 1 Then
-            sql = "select a_klmc,(a_klmc+'-'+a_klssrj) as f from [ajg] where a_zt<3 and " + helper.method_43("a_klssrj", "") + " order by a_id desc"
+        If helper.GetLevel() <> 1 Then
+            sql = "select a_klmc,(a_klmc+'-'+a_klssrj) as f from [ajg] where a_zt<3 and " + helper.SSRjWhere("a_klssrj", "") + " order by a_id desc"
         Else
             sql = "select a_klmc,(a_klmc+'-'+a_klssrj) as f from [ajg] where a_zt<3 order by a_id desc"
         End If
 
-        Dim ds As DataSet = db.method_21(sql)
+        Dim ds As DataSet = db.GetDataSet(sql)
         DropDownListkz.DataTextField = "f"
         DropDownListkz.DataValueField = "a_klmc"
         DropDownListkz.DataSource = ds
         DropDownListkz.DataBind()
-        db.method_6()
+        db.CloseConn()
         ds.Clear()
         ds.Dispose()
     End Sub
@@ -39,30 +39,30 @@ Partial Public Class AddCard
         Dim count As Integer = 0
 
         If NumberBoxsl.Text = "" Then
-            helper.method_51(Me.Page, "请填写生成数量.")
+            helper.showmsg(Me.Page, "请填写生成数量.")
             Return
         End If
-        If Not helper.method_58(NumberBoxsl.Text) Then
-            helper.method_51(Me.Page, "生成数量输入错误,只能输入数字.")
+        If Not helper.IsNumber(NumberBoxsl.Text) Then
+            helper.showmsg(Me.Page, "生成数量输入错误,只能输入数字.")
             Return
         End If
         Dim cardMode, codeLength As Integer
         Dim sql As String = ""
-        If helper.method_42() <> 1 Then
-            sql = "select * from [ajg] where a_klmc='" + helper.method_33(DropDownListkz.SelectedValue) + "' and a_zt<3 and " + helper.method_43("a_klssrj", "")
+        If helper.GetLevel() <> 1 Then
+            sql = "select * from [ajg] where a_klmc='" + helper.CheckStr(DropDownListkz.SelectedValue) + "' and a_zt<3 and " + helper.SSRjWhere("a_klssrj", "")
         Else
-            sql = "select * from [ajg] where a_klmc='" + helper.method_33(DropDownListkz.SelectedValue) + "' and a_zt<3"
+            sql = "select * from [ajg] where a_klmc='" + helper.CheckStr(DropDownListkz.SelectedValue) + "' and a_zt<3"
         End If
 
         count = CInt(NumberBoxsl.Text)
 
-        Dim readDb As New dbonet.GClass1
-        readDb.method_8()
-        readDb.method_4()
-        Dim reader As SqlDataReader = CType(readDb.method_19(sql), SqlDataReader)
+        Dim readDb As New dbonet.CommonClass
+        readDb.SetConfigConn()
+        readDb.InitConn()
+        Dim reader As SqlDataReader = CType(readDb.GetReader(sql), SqlDataReader)
         If IsNothing(reader) Then
-            readDb.method_6()
-            helper.method_51(Me.Page, "此卡种不可用.")
+            readDb.CloseConn()
+            helper.showmsg(Me.Page, "此卡种不可用.")
             Return
         End If
         If reader.Read Then
@@ -73,14 +73,14 @@ Partial Public Class AddCard
             Dim points As Integer = CInt(reader("a_klds"))
             Dim unbindCount As Integer = CInt(reader("a_kljbcs"))
             Dim extraAttributes As String = reader("a_klfjsx").ToString
-            readDb.method_6()
+            readDb.CloseConn()
             reader.Close()
             reader.Dispose()
             If days > 9000 Then
-                helper.method_51(Me.Page, "卡种时间不能大于9000天.")
+                helper.showmsg(Me.Page, "卡种时间不能大于9000天.")
                 Return
             End If
-            Dim writeDb As New dbonet.GClass1
+            Dim writeDb As New dbonet.CommonClass
             If (lengthType = 0) Then
                 codeLength = 32 - (prefix.Length)
                 cardMode = 0
@@ -95,15 +95,15 @@ Partial Public Class AddCard
                 cardMode = 1
             End If
             If codeLength < 1 Then
-                helper.method_51(Me.Page, "此卡种位数错误.")
+                helper.showmsg(Me.Page, "此卡种位数错误.")
                 Return
             End If
-            writeDb.method_8()
-            writeDb.method_4()
-            writeDb.method_12()
+            writeDb.SetConfigConn()
+            writeDb.InitConn()
+            writeDb.DBBeginTrans()
             Dim cardList As String = ""
-            Dim maker As String = helper.method_33(TextBoxzkr.Text)
-            Dim remark As String = helper.method_33(TextBoxbz.Text)
+            Dim maker As String = helper.CheckStr(TextBoxzkr.Text)
+            Dim remark As String = helper.CheckStr(TextBoxbz.Text)
 
             Dim failed As Boolean = False
             For index As Integer = 1 To count
@@ -118,13 +118,13 @@ Partial Public Class AddCard
                         cardNo = prefix & RandomAlphaNumeric(codeLength)
                     End If
                     If ContainsSqlKeyword(Mid(cardNo, prefix.Length + 1)) = 0 Then
-                        exists = writeDb.method_17("select k_id from [kb] with (rowlock) where k_km='" & cardNo & "' and k_ssrj='" & software & "'")
-                        If Not exists Then exists = writeDb.method_17("select y_id from [yhb] with (rowlock) where y_zh='" & cardNo & "' and  y_ssrj='" & software & "'")
+                        exists = writeDb.CheckDB("select k_id from [kb] with (rowlock) where k_km='" & cardNo & "' and k_ssrj='" & software & "'")
+                        If Not exists Then exists = writeDb.CheckDB("select y_id from [yhb] with (rowlock) where y_zh='" & cardNo & "' and  y_ssrj='" & software & "'")
                         If Not exists Then Exit Do
                     End If
                 Loop
 
-                If writeDb.method_11("insert into kb (k_km,k_sj,k_zkr,k_ssrj,k_bz,k_fk,k_zksj,k_ds,k_jbcs,k_fjsx) values ('" & cardNo & "','" & CStr(days) & "','" & maker & "','" & software & "','" & remark & "',1,GetDate()," & CStr(points) & "," & CStr(unbindCount) & ",'" & extraAttributes & "')") > 0 Then
+                If writeDb.Execute("insert into kb (k_km,k_sj,k_zkr,k_ssrj,k_bz,k_fk,k_zksj,k_ds,k_jbcs,k_fjsx) values ('" & cardNo & "','" & CStr(days) & "','" & maker & "','" & software & "','" & remark & "',1,GetDate()," & CStr(points) & "," & CStr(unbindCount) & ",'" & extraAttributes & "')") > 0 Then
                     If cardList = "" Then
                         cardList = cardNo
                     Else
@@ -137,23 +137,23 @@ Partial Public Class AddCard
             Next
 
             If failed Then
-                writeDb.method_14()
-                writeDb.method_6()
-                helper.method_51(Me.Page, "生成充值卡失败,请联系管理员.")
+                writeDb.DBRollbackTrans()
+                writeDb.CloseConn()
+                helper.showmsg(Me.Page, "生成充值卡失败,请联系管理员.")
                 Return
             Else
-                writeDb.method_13()
-                writeDb.method_6()
+                writeDb.DBCommitTrans()
+                writeDb.CloseConn()
                 TextBoxczk.Text = cardList
-                helper.method_51(Me.Page, "生成充值卡成功")
-                helper.method_47(Me.manager, software, "生成充值卡[数量:" + count.ToString + "类型:" + helper.method_33(DropDownListkz.SelectedValue) + "]")
+                helper.showmsg(Me.Page, "生成充值卡成功")
+                helper.AdminsLog(Me.manager, software, "生成充值卡[数量:" + count.ToString + "类型:" + helper.CheckStr(DropDownListkz.SelectedValue) + "]")
                 Return
             End If
         End If
-        readDb.method_6()
+        readDb.CloseConn()
         reader.Close()
         reader.Dispose()
-        helper.method_51(Me.Page, "此卡种不可用.")
+        helper.showmsg(Me.Page, "此卡种不可用.")
     End Sub
 
 

@@ -1,30 +1,30 @@
-Imports torvelin.dbonet.GClass1
+Imports torvelin.dbonet.CommonClass
 Imports System.Math
 Imports System.Collections.Generic
 Imports System.Text
 
 Partial Public Class AutManager
     Inherits System.Web.UI.Page
-    Dim conn As New torvelin.dbonet.GClass1
+    Dim conn As New torvelin.dbonet.CommonClass
     Dim Logname As String
     Protected Sub AutManager_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim times As Integer = 15
-        Logname = conn.method_34(Me.Page)
+        Logname = conn.CheckManagerCookies(Me.Page)
 
         If Not IsPostBack Then
             Dim sqlpz As String = ""
-            If conn.method_42 <> 1 Then
+            If conn.GetLevel <> 1 Then
                 sqlpz = " and (g_sjdl='" & Logname & "' or g_zh='" & Logname & "')"
             End If
             Dim id As Integer = 0
-            Integer.TryParse(conn.method_33(Request.Item("id")), id)
-            Dim conndl As New torvelin.dbonet.GClass1
-            conndl.method_8()
-            conndl.method_4()
-            Dim rsdl As SqlClient.SqlDataReader = conndl.method_19("select g_ssrj from [glb] where g_id=" & id & sqlpz)
+            Integer.TryParse(conn.CheckStr(Request.Item("id")), id)
+            Dim conndl As New torvelin.dbonet.CommonClass
+            conndl.SetConfigConn()
+            conndl.InitConn()
+            Dim rsdl As SqlClient.SqlDataReader = conndl.GetReader("select g_ssrj from [glb] where g_id=" & id & sqlpz)
             If IsNothing(rsdl) Then
-                conndl.method_6()
-                conn.method_51(Page, "读取数据错误.")
+                conndl.CloseConn()
+                conn.showmsg(Page, "读取数据错误.")
                 Exit Sub
             End If
             If (rsdl.Read()) Then
@@ -32,7 +32,7 @@ Partial Public Class AutManager
                 ssrj = rsdl("g_ssrj").ToString.Trim
                 BindSoftwareTree(ssrj)
             End If
-            conndl.method_6()
+            conndl.CloseConn()
             rsdl.Close()
             rsdl.Dispose()
         End If
@@ -40,18 +40,18 @@ Partial Public Class AutManager
     End Sub
     Private Sub BindSoftwareTree(ByVal ssrj As String)
         Dim times As Integer = 2
-        Dim conndl As New torvelin.dbonet.GClass1
-        conndl.method_8()
-        conndl.method_4()
+        Dim conndl As New torvelin.dbonet.CommonClass
+        conndl.SetConfigConn()
+        conndl.InitConn()
 
         Dim sqlpz As String = ""
-        If conn.method_42 <> 1 Then
+        If conn.GetLevel <> 1 Then
             sqlpz = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] where r_sszz='" & Logname & "' order by r_id desc"
         Else
             sqlpz = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc"
         End If
 
-        Dim dtsqsj As DataSet = conndl.method_21(sqlpz)
+        Dim dtsqsj As DataSet = conndl.GetDataSet(sqlpz)
         For Each Barrow As DataRow In dtsqsj.Tables(0).Rows
             Dim TreeNode1 As New TreeNode()
             TreeNode1.Text = Barrow("f").ToString
@@ -70,7 +70,7 @@ Partial Public Class AutManager
             Next
             TreeViewrjsq.Nodes.Add(TreeNode1)
         Next
-        conndl.method_6()
+        conndl.CloseConn()
         dtsqsj.Clear()
         dtsqsj.Dispose()
     End Sub
@@ -81,8 +81,8 @@ Partial Public Class AutManager
         Dim carry As String = ""
         Dim categoriesStr As New StringBuilder()
         For Each node As TreeNode In Me.TreeViewrjsq.CheckedNodes
-            carry = conn.method_33(node.Value)
-            If conn.method_44(carry) Then
+            carry = conn.CheckStr(node.Value)
+            If conn.RjQuanxian(carry) Then
                 categoriesStr.AppendFormat("{0}, ", carry)
             End If
         Next
@@ -90,22 +90,22 @@ Partial Public Class AutManager
             strJieguo = categoriesStr.ToString().Remove(categoriesStr.Length - 2)
         End If
         Dim strsqlpz As String = ""
-        If conn.method_42 <> 1 Then
+        If conn.GetLevel <> 1 Then
             strsqlpz = " and (g_sjdl='" & Logname & "' or g_zh='" & Logname & "')"
         End If
         Dim id As Integer = 0
-        Integer.TryParse(conn.method_33(Request.Item("id")), id)
+        Integer.TryParse(conn.CheckStr(Request.Item("id")), id)
         '更新数据
-        Dim conn2 As New torvelin.dbonet.GClass1
-        conn2.method_8()
-        conn2.method_4()
-        If conn2.method_11("update glb set g_ssrj='" & strJieguo & "' where g_lx=0 and g_id=" & id & strsqlpz) > 0 Then
-            conn.method_47(Logname, "", "管理列表,授权软件保存成功")
-            conn.method_51(Page, "保存成功.")
+        Dim conn2 As New torvelin.dbonet.CommonClass
+        conn2.SetConfigConn()
+        conn2.InitConn()
+        If conn2.Execute("update glb set g_ssrj='" & strJieguo & "' where g_lx=0 and g_id=" & id & strsqlpz) > 0 Then
+            conn.AdminsLog(Logname, "", "管理列表,授权软件保存成功")
+            conn.showmsg(Page, "保存成功.")
         Else
-            conn.method_51(Page, "保存失败,只有代理才需授权.")
+            conn.showmsg(Page, "保存失败,只有代理才需授权.")
         End If
-        conn2.method_0()
-        conn2.method_6()
+        conn2.DBCommitTrans()
+        conn2.CloseConn()
     End Sub
 End Class

@@ -1,16 +1,16 @@
 Public Partial Class BlackClass
     Inherits System.Web.UI.Page
 
-    Dim conn As New torvelin.dbonet.GClass1
+    Dim conn As New torvelin.dbonet.CommonClass
     Dim LogerName As String
-    Dim dblPageSize As Integer = conn.method_9("PageSize")            '每页记录个数
+    Dim dblPageSize As Integer = conn.GetConfigString("PageSize")            '每页记录个数
     Dim intNowAllPage As Integer            '当前页数
     Dim intAllRs As Integer                 '记录总数
     Dim intAllPage As Integer               '总页数
 
     Protected Sub BlackClass_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Dim times As Integer = 12
-        LogerName = conn.method_34(Page)
+        LogerName = conn.CheckManagerCookies(Page)
         If IsPostBack = False Then
             If Request.Item("action") = "add" Then
                 Page.RegisterStartupScript("", "<script>showDiloger('AddBlack.aspx',220,285,'黑名单添加');</script>")
@@ -27,7 +27,7 @@ Public Partial Class BlackClass
         LabelAllRs.Text = intAllRs
         LabelPageSize.Text = dblPageSize
 
-        intAllPage = conn.method_53(intAllRs / dblPageSize)
+        intAllPage = conn.GetCeiling(intAllRs / dblPageSize)
         If Tolast = 1 Then
             intNowAllPage = intAllPage
         End If
@@ -47,22 +47,22 @@ Public Partial Class BlackClass
         Dim times As Integer = 16
         Dim zongshu As Integer = 0
         Dim strsqlpz As String = ""
-        Dim conn1 As New torvelin.dbonet.GClass1
-        conn1.method_8()
-        conn1.method_4()
+        Dim conn1 As New torvelin.dbonet.CommonClass
+        conn1.SetConfigConn()
+        conn1.InitConn()
         strsqlpz = GetWhereClause()
         If strsqlpz <> "" Then
             strsqlpz = "where " & strsqlpz
         End If
-        Dim readrzs As SqlClient.SqlDataReader = conn1.method_19("select count(b_id) as zongshu from [jdblack] " & strsqlpz)
+        Dim readrzs As SqlClient.SqlDataReader = conn1.GetReader("select count(b_id) as zongshu from [jdblack] " & strsqlpz)
         If IsNothing(readrzs) Then
-            conn1.method_6()
+            conn1.CloseConn()
             Return 0
         End If
         If (readrzs.Read()) Then
             zongshu = readrzs("zongshu").ToString.Trim
         End If
-        conn1.method_6()
+        conn1.CloseConn()
         readrzs.Close()
         readrzs.Dispose()
         Return zongshu
@@ -71,21 +71,21 @@ Public Partial Class BlackClass
     Public Function GetWhereClause() As String
         Dim times As Integer = 17
         Dim strstr As String = ""
-        If conn.method_33(ttbSearch.Text) <> "" Then
-            strstr = " (b_user like '%" & conn.method_33(ttbSearch.Text) & "%' or b_jqm like '%" & conn.method_33(ttbSearch.Text) & "%' or b_ip like '%" & conn.method_33(ttbSearch.Text) & "%' or b_so like '%" & conn.method_33(ttbSearch.Text) & "%')"
+        If conn.CheckStr(ttbSearch.Text) <> "" Then
+            strstr = " (b_user like '%" & conn.CheckStr(ttbSearch.Text) & "%' or b_jqm like '%" & conn.CheckStr(ttbSearch.Text) & "%' or b_ip like '%" & conn.CheckStr(ttbSearch.Text) & "%' or b_so like '%" & conn.CheckStr(ttbSearch.Text) & "%')"
         End If
-        If conn.method_42 <> 1 Then
+        If conn.GetLevel <> 1 Then
             If strstr = "" Then
-                strstr = conn.method_43("b_ssrj", conn.method_33(DropDownListrj.SelectedValue))
+                strstr = conn.SSRjWhere("b_ssrj", conn.CheckStr(DropDownListrj.SelectedValue))
             Else
-                strstr = conn.method_43("b_ssrj", conn.method_33(DropDownListrj.SelectedValue)) & " and " & strstr
+                strstr = conn.SSRjWhere("b_ssrj", conn.CheckStr(DropDownListrj.SelectedValue)) & " and " & strstr
             End If
         Else
             If DropDownListrj.SelectedValue <> "" Then
                 If strstr = "" Then
-                    strstr = "b_ssrj='" & conn.method_33(DropDownListrj.SelectedValue) & "'"
+                    strstr = "b_ssrj='" & conn.CheckStr(DropDownListrj.SelectedValue) & "'"
                 Else
-                    strstr = "b_ssrj='" & conn.method_33(DropDownListrj.SelectedValue) & "' and " & strstr
+                    strstr = "b_ssrj='" & conn.CheckStr(DropDownListrj.SelectedValue) & "' and " & strstr
                 End If
             End If
         End If
@@ -94,14 +94,14 @@ Public Partial Class BlackClass
     End Function
 
     Private Function GetPageData(ByVal Nowpage As Integer, ByVal dblPageSize As Integer) As DataTable
-        Dim conn1 As New torvelin.dbonet.GClass1
+        Dim conn1 As New torvelin.dbonet.CommonClass
         Dim sqlstr As String = ""
 
-        sqlstr = conn1.method_23("[jdblack]", GetWhereClause(), "b_id", dblPageSize, Nowpage)
-        conn1.method_8()
-        conn1.method_4()
-        Dim dtsj As DataSet = conn1.method_21(sqlstr)
-        conn1.method_6()
+        sqlstr = conn1.GetPageSql("[jdblack]", GetWhereClause(), "b_id", dblPageSize, Nowpage)
+        conn1.SetConfigConn()
+        conn1.InitConn()
+        Dim dtsj As DataSet = conn1.GetDataSet(sqlstr)
+        conn1.CloseConn()
         Return dtsj.Tables(0).Copy
     End Function
 
@@ -111,17 +111,17 @@ Public Partial Class BlackClass
 
     Private Sub BindSoftwareList()
         Dim times As Integer = 18
-        Dim conn1 As New torvelin.dbonet.GClass1
-        conn1.method_8()
-        conn1.method_4()
+        Dim conn1 As New torvelin.dbonet.CommonClass
+        conn1.SetConfigConn()
+        conn1.InitConn()
         Dim sqlpz As String = ""
-        If conn.method_42 <> 1 Then
+        If conn.GetLevel <> 1 Then
             sqlpz = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] where r_sszz='" & LogerName & "' order by r_id desc"
         Else
             sqlpz = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc"
         End If
 
-        Dim dt As DataSet = conn1.method_21(sqlpz)
+        Dim dt As DataSet = conn1.GetDataSet(sqlpz)
         Dim br As DataRow = Nothing
         br = dt.Tables(0).NewRow()
         br("f") = "全部软件"
@@ -134,7 +134,7 @@ Public Partial Class BlackClass
         DropDownListrj.DataBind()
         DropDownListrj.SelectedValue = ""
 
-        conn1.method_6()
+        conn1.CloseConn()
         dt.Clear()
         dt.Dispose()
     End Sub
@@ -179,71 +179,71 @@ Public Partial Class BlackClass
 
     Protected Sub Buttonzhix_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Buttonzhix.Click
         Dim times As Integer = 11
-        Dim op As String = conn.method_33(DropDownListcz.SelectedValue)
+        Dim op As String = conn.CheckStr(DropDownListcz.SelectedValue)
         If op = "1" Then
             Dim sqlpz As String = ""
-            If conn.method_42 <> 1 Then
-                sqlpz = " and " & conn.method_43("b_ssrj", "")
+            If conn.GetLevel <> 1 Then
+                sqlpz = " and " & conn.SSRjWhere("b_ssrj", "")
             End If
-            Dim conn1 As New torvelin.dbonet.GClass1
+            Dim conn1 As New torvelin.dbonet.CommonClass
             Dim delallvalue As Integer = 0
-            conn1.method_8()
-            conn1.method_4()
+            conn1.SetConfigConn()
+            conn1.InitConn()
             '判断是否选中，被选中的才删除
             For j As Integer = 0 To rptList.Items.Count - 1
                 Dim RsId As Integer = System.Convert.ToInt32(CType(rptList.Items(j).FindControl("hidId"), HiddenField).Value)
                 Dim chk As CheckBox = CType(rptList.Items(j).FindControl("chkId"), CheckBox)
                 '如果要删除...
                 If chk.Checked Then
-                    conn1.method_11("delete From [jdblack] where b_id=" & RsId & sqlpz)
+                    conn1.Execute("delete From [jdblack] where b_id=" & RsId & sqlpz)
                     delallvalue = delallvalue + 1
                 End If
             Next
-            conn1.method_6()
+            conn1.CloseConn()
             '判断删除了多少个
             If delallvalue > 0 Then
-                conn.method_47(LogerName, "", "黑名单,删除选中数据:" & delallvalue & "个")
-                conn.method_51(Page, "成功删除选中数据:" & delallvalue & "个")
+                conn.AdminsLog(LogerName, "", "黑名单,删除选中数据:" & delallvalue & "个")
+                conn.showmsg(Page, "成功删除选中数据:" & delallvalue & "个")
             Else
-                conn.method_51(Page, "至少选择一项.")
+                conn.showmsg(Page, "至少选择一项.")
             End If
         ElseIf op = "2" Then
-            If conn.method_33(TextBoxshuzhi.Text) = "" Then
-                conn.method_51(Page, "请在输入框中输入软件识别码.")
-                conn.method_52(Page)
+            If conn.CheckStr(TextBoxshuzhi.Text) = "" Then
+                conn.showmsg(Page, "请在输入框中输入软件识别码.")
+                conn.goback(Page)
                 Exit Sub
             End If
-            If conn.method_44(conn.method_33(TextBoxshuzhi.Text)) = False Then
-                conn.method_51(Page, "无权限操作此软件.")
-                conn.method_52(Page)
+            If conn.RjQuanxian(conn.CheckStr(TextBoxshuzhi.Text)) = False Then
+                conn.showmsg(Page, "无权限操作此软件.")
+                conn.goback(Page)
                 Exit Sub
             End If
-            Dim conn1 As New torvelin.dbonet.GClass1
-            conn1.method_8()
-            conn1.method_4()
-            conn1.method_11("delete From [jdblack] where b_ssrj='" & conn.method_33(TextBoxshuzhi.Text) & "'")
-            conn1.method_6()
-            conn.method_47(LogerName, TextBoxshuzhi.Text, "黑名单,删除所属软件为[" & conn.method_33(TextBoxshuzhi.Text) & "]的所有黑名单数据")
-            conn.method_51(Page, "成功删除所属软件为[" & conn.method_33(TextBoxshuzhi.Text) & "]的所有黑名单数据.")
+            Dim conn1 As New torvelin.dbonet.CommonClass
+            conn1.SetConfigConn()
+            conn1.InitConn()
+            conn1.Execute("delete From [jdblack] where b_ssrj='" & conn.CheckStr(TextBoxshuzhi.Text) & "'")
+            conn1.CloseConn()
+            conn.AdminsLog(LogerName, TextBoxshuzhi.Text, "黑名单,删除所属软件为[" & conn.CheckStr(TextBoxshuzhi.Text) & "]的所有黑名单数据")
+            conn.showmsg(Page, "成功删除所属软件为[" & conn.CheckStr(TextBoxshuzhi.Text) & "]的所有黑名单数据.")
 
         ElseIf op = "3" Then
-            If conn.method_42 <> 1 Then
-                conn.method_51(Page, "无权限执行此操作.")
-                conn.method_52(Page)
+            If conn.GetLevel <> 1 Then
+                conn.showmsg(Page, "无权限执行此操作.")
+                conn.goback(Page)
                 Exit Sub
             End If
-            Dim conn1 As New torvelin.dbonet.GClass1
-            conn1.method_8()
-            conn1.method_4()
-            conn1.method_11("delete From [jdblack]")
-            conn1.method_6()
-            conn.method_47(LogerName, "", "黑名单,清空所有黑名单数据")
-            conn.method_51(Page, "成功清空所有黑名单数据.")
+            Dim conn1 As New torvelin.dbonet.CommonClass
+            conn1.SetConfigConn()
+            conn1.InitConn()
+            conn1.Execute("delete From [jdblack]")
+            conn1.CloseConn()
+            conn.AdminsLog(LogerName, "", "黑名单,清空所有黑名单数据")
+            conn.showmsg(Page, "成功清空所有黑名单数据.")
 
         Else
-            conn.method_51(Page, "请选择操作方式.")
+            conn.showmsg(Page, "请选择操作方式.")
         End If
-        conn.method_52(Page)
+        conn.goback(Page)
 
     End Sub
 End Class

@@ -6,7 +6,7 @@ Imports System.Web.UI.HtmlControls
 
 Partial Class Cardrecords
     Inherits System.Web.UI.Page
-    Dim gjb As New torvelin.dbonet.GClass1
+    Dim gjb As New torvelin.dbonet.CommonClass
     Dim adminname As String
     Dim pageSize As Integer = gjb.PageSize("PageSize")  '每页分页
 
@@ -54,7 +54,7 @@ Partial Class Cardrecords
         Dim iuf As Integer = 2
         Dim strWhere As String = ""
         Dim zongshu As Integer = 0
-        Dim gjb As New torvelin.dbonet.GClass1
+        Dim gjb As New torvelin.dbonet.CommonClass
         gjb.SetConfigConn()
         gjb.InitConn()
         strWhere = SearchSqlWhere()
@@ -81,7 +81,7 @@ Partial Class Cardrecords
     'getTopNowPageRs 方法获取当前页
     Private Function GetData(ByVal iPageNow As Integer, ByVal iPageSize As Integer) As DataTable
 
-        Dim gjb As New torvelin.dbonet.GClass1
+        Dim gjb As New torvelin.dbonet.CommonClass
         Dim strJF As String = ""
 
         strJF = gjb.getTopNowPageRs("[jb]", SearchSqlWhere(), "j_id", iPageSize, iPageNow)
@@ -158,7 +158,7 @@ Partial Class Cardrecords
     '绑定软件下拉列表
     Private Sub bindDL()
         Dim iuf As Integer = 11
-        Dim gjb As New torvelin.dbonet.GClass1
+        Dim gjb As New torvelin.dbonet.CommonClass
         gjb.SetConfigConn()
         gjb.InitConn()
         Dim dst As String = ""
@@ -238,7 +238,7 @@ Partial Class Cardrecords
             If gjb.RejurdeLogin <> 1 Then
                 ssrjstr = " and " & gjb.SSRjWhere("j_ssrj", "")
             End If
-            Dim delGjb As New torvelin.dbonet.GClass1
+            Dim delGjb As New torvelin.dbonet.CommonClass
             Dim iCount As Integer = 0
             delGjb.SetConfigConn()
             delGjb.InitConn()
@@ -268,7 +268,7 @@ Partial Class Cardrecords
                 gjb.CloseWindow(Me.Page)
                 Exit Sub
             End If
-            Dim delGjb As New torvelin.dbonet.GClass1
+            Dim delGjb As New torvelin.dbonet.CommonClass
             delGjb.SetConfigConn()
             delGjb.InitConn()
             delGjb.Execute("delete From [jb] where j_ssrj='" & gjb.CheckStr(TextBoxshuzhi.Text) & "'")
@@ -286,7 +286,7 @@ Partial Class Cardrecords
                 gjb.CloseWindow(Me.Page)
                 Exit Sub
             End If
-            Dim delGjb As New torvelin.dbonet.GClass1
+            Dim delGjb As New torvelin.dbonet.CommonClass
             delGjb.SetConfigConn()
             delGjb.InitConn()
             delGjb.Execute("delete From [jb] where j_zkr='" & gjb.CheckStr(TextBoxshuzhi.Text) & "' and j_ssrj='" & gjb.CheckStr(DropDownListrj.SelectedValue) & "'")
@@ -299,7 +299,7 @@ Partial Class Cardrecords
                 gjb.CloseWindow(Me.Page)
                 Exit Sub
             End If
-            Dim delGjb As New torvelin.dbonet.GClass1
+            Dim delGjb As New torvelin.dbonet.CommonClass
             delGjb.SetConfigConn()
             delGjb.InitConn()
             delGjb.Execute("delete From [jb]")

@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 
 Partial Public Class Dl_Manager
     Inherits System.Web.UI.Page
-    Dim xclass As New GClass1
+    Dim xclass As New CommonClass
     Dim dqdl As String
     Dim PageSize As Integer = xclass.GetMacConfig("PageSize") ' 每页大小
     Dim NowPage As Integer '当期页码
@@ -46,7 +46,7 @@ Partial Public Class Dl_Manager
         Dim JieGuo As Integer = 0
         '计算记录总条数
         Dim rdr As SqlDataReader
-        Dim dbdl As New GClass1
+        Dim dbdl As New CommonClass
         dbdl.GetCon()
         dbdl.ConnAcc1()
         sqlstr = Appchoice()
@@ -89,7 +89,7 @@ Partial Public Class Dl_Manager
     Private Function GetRskz(ByVal PageNo As Integer, ByVal PageSize As Integer) As DataTable
 
 
-        Dim GetField As New GClass1
+        Dim GetField As New CommonClass
         Dim strcurpage As String = ""
         strcurpage = GetField.GetSFSQL("[glb]", Appchoice(), "g_id", PageSize, PageNo)
         GetField.GetCon()

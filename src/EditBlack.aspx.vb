@@ -2,7 +2,7 @@ Imports torvelin.dbonet
 
 Public Class EditBlack
     Inherits System.Web.UI.Page
-    Dim pridebex As New GClass1
+    Dim pridebex As New CommonClass
     Dim rjquan As String
     Protected Sub EditBlack_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         rjquan = pridebex.PridebexChecksoftone(Page)
@@ -20,7 +20,7 @@ Public Class EditBlack
                 pridebex.PridebexMessage(Page, "读取数据错误")
                 Exit Sub
             End If
-            Dim bdb As New GClass1
+            Dim bdb As New CommonClass
             bdb.pridebex_dim_open()
             bdb.pridebex_cnn_open()
             bdt = bdb.PridebexGetSqlReader("select * from [jdblack] where b_id=" & bid & tsql)
@@ -49,7 +49,7 @@ Public Class EditBlack
         Return Nothing
     End Function
     Private Sub DropdownlistBind()
-        Dim fdb_drop As New GClass1
+        Dim fdb_drop As New CommonClass
         fdb_drop.pridebex_dim_open()
         fdb_drop.pridebex_cnn_open()
         Dim Ssql As String = ""
@@ -82,7 +82,7 @@ Public Class EditBlack
         If pridebex.PridebexChecksoftlevel <> 1 Then
             tsql = " and " & pridebex.PridebexGetClientSql("b_ssrj", "")
         End If
-        Dim fdb As New GClass1
+        Dim fdb As New CommonClass
         fdb.pridebex_dim_open()
         fdb.pridebex_cnn_open()
         fdb.pridebex_svar_start()

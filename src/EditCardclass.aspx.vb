@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports torvelin.dbonet
 Partial Public Class EditCardclass
     Inherits System.Web.UI.Page
-    Dim torvelin As New GClass1
+    Dim torvelin As New CommonClass
     Dim rjquan As String
     Protected Sub EditCardclass_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         rjquan = torvelin.PridebexChecksoftone(Page)
@@ -18,7 +18,7 @@ Partial Public Class EditCardclass
                 Exit Sub
             End If
             Dim dr As SqlDataReader
-            Dim fdb As New GClass1
+            Dim fdb As New CommonClass
             fdb.pridebex_dim_open()
             fdb.pridebex_cnn_open()
             dr = fdb.PridebexGetSqlReader("select * from [kb] where k_id=" & rid & tsql)
@@ -53,7 +53,7 @@ Partial Public Class EditCardclass
         Return Nothing
     End Function
     Private Sub DropdownlistBind()
-        Dim fdb As New GClass1
+        Dim fdb As New CommonClass
         fdb.pridebex_dim_open()
         fdb.pridebex_cnn_open()
         Dim Ssql As String = ""
@@ -106,7 +106,7 @@ Partial Public Class EditCardclass
         If torvelin.PridebexChecksoftlevel <> 1 Then
             tsql = " and " & torvelin.PridebexGetClientSql("k_ssrj", "")
         End If
-        Dim fdb As New GClass1
+        Dim fdb As New CommonClass
         fdb.pridebex_dim_open()
         If fdb.PridebexGetSqlExist("select k_id from [kb] where k_km='" & torvelin.PridebexNosqlString(tbxkm.Text) & "' and k_id<>" & rid & " and k_ssrj='" & torvelin.PridebexNosqlString(DropDownListrj.SelectedValue) & "'") = True Then
             torvelin.PridebexMessage(Page, "此充值卡密已经被使用")

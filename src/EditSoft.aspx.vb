@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Public Class EditSoft
     Inherits System.Web.UI.Page
 
-    Dim dbonet As New dbonet.GClass1
+    Dim dbonet As New dbonet.CommonClass
     Dim F_user As String
 
 
@@ -23,7 +23,7 @@ Public Class EditSoft
                 id = "0"
             End If
             Dim sqldr As SqlDataReader
-            Dim dbonet1 As New dbonet.GClass1
+            Dim dbonet1 As New dbonet.CommonClass
             dbonet1.conn()
             dbonet1.connbegin()
             sqldr = dbonet1.getsqldr("select * from [rjb] where r_id=" & id & where)
@@ -73,7 +73,7 @@ Public Class EditSoft
 
     Protected Sub ButtonServe_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
 
-        Dim dbonet1 As New dbonet.GClass1()
+        Dim dbonet1 As New dbonet.CommonClass()
         Dim r_sy As String = dbonet1.noinject(TextBoxr_sy.Text)
         Dim r_sysj As String = dbonet1.noinject(TextBoxr_sysj.Text)
         Dim r_zssj As String = dbonet1.noinject(TextBoxr_zssj.Text)

@@ -9,10 +9,10 @@ Imports torvelin.dbonet
 
 Partial Class Main_Index1
     Inherits System.Web.UI.Page
-    Dim gfun As New GClass1
+    Dim gfun As New CommonClass
 
     Protected Sub Main_Index1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If gfun.method_32(Page, "Admin", "leix") <> "2" Then
+        If gfun.GetCookie(Page, "Admin", "leix") <> "2" Then
             Response.Redirect("../Login.aspx")
             Response.End()
         End If

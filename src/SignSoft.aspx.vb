@@ -8,17 +8,17 @@ Imports System.Web.UI.WebControls
 Partial Public Class SignSoft
     Inherits System.Web.UI.Page
 
-    Private dbHelper As New torvelin.dbonet.GClass1
+    Private dbHelper As New torvelin.dbonet.CommonClass
 
     Dim currentUser As String
     Protected Sub SignSoft_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim 软件版本号 As Integer = 14
-        currentUser = dbHelper.method_34(Me.Page)
+        currentUser = dbHelper.CheckManagerCookies(Me.Page)
 
         Dim sjm As String = ""
         Dim rjh As String = ""
         Dim kls As String = ""
-        Dim domain As String = dbHelper.method_9("Domain")
+        Dim domain As String = dbHelper.GetConfigString("Domain")
         Dim ym As String = ""
         If domain = "" Then
             sjm = HttpContext.Current.Request.ServerVariables("HTTP_HOST")
@@ -29,26 +29,26 @@ Partial Public Class SignSoft
         End If
 
         Dim wherezz As String = ""
-        If dbHelper.method_42() <> 1 Then
+        If dbHelper.GetLevel() <> 1 Then
             wherezz = " and r_sszz='" & currentUser & "'"
         End If
 
-        Dim ms As New torvelin.dbonet.GClass1
-        ms.method_8()    '开启连接
-        ms.method_4()   '开启事务
+        Dim ms As New torvelin.dbonet.CommonClass
+        ms.SetConfigConn()    '开启连接
+        ms.InitConn()   '开启事务
         Dim softId As Integer = 0
         Integer.TryParse(Request.Item("id"), softId)
         Dim drsjm As SqlDataReader
-        drsjm = ms.method_19("select r_sbm from [rjb] where r_id=" & softId & wherezz)
+        drsjm = ms.GetReader("select r_sbm from [rjb] where r_id=" & softId & wherezz)
         If drsjm.Read = True Then
             rjh = drsjm("r_sbm").ToString.Trim
-            ms.method_6()    '回滚
+            ms.CloseConn()    '回滚
             drsjm.Close()
             drsjm.Dispose()
-            kls = ms.method_9("signkey")
-            TextBoxSign.Text = ms.method_49("http://sign-service.example/jdsys/kapi.php", "ym=" & ym & "&sign=" & dbHelper.method_31(Server.MapPath("/")).Substring(0, 20) & "&sbm=" & rjh & "&key=" & kls & "&lx=1&ver=60")
+            kls = ms.GetConfigString("signkey")
+            TextBoxSign.Text = ms.PostData("http://sign-service.example/jdsys/kapi.php", "ym=" & ym & "&sign=" & dbHelper.MD5(Server.MapPath("/")).Substring(0, 20) & "&sbm=" & rjh & "&key=" & kls & "&lx=1&ver=60")
         Else
-            ms.method_6()    '回滚
+            ms.CloseConn()    '回滚
             drsjm.Close()
             drsjm.Dispose()
             TextBoxSign.Text = "无权操作此软件."

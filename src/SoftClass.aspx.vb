@@ -8,14 +8,14 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Public Class SoftClass
     Inherits System.Web.UI.Page
-    Private dbHelper As New torvelin.dbonet.GClass1
+    Private dbHelper As New torvelin.dbonet.CommonClass
     Dim currentUser As String
-    Dim PageSize As Integer = dbHelper.method_9("PageSize")      '每页显示行数
+    Dim PageSize As Integer = dbHelper.GetConfigString("PageSize")      '每页显示行数
     Dim totalRecords, currentPage, totalPages As Integer
 
     Protected Sub SoftClass_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim 软件版本号 As Integer = 14
-        currentUser = dbHelper.method_34(Me.Page)
+        currentUser = dbHelper.CheckManagerCookies(Me.Page)
         If Not IsPostBack Then
             If Request("action") = "add" Then
                 Me.Page.RegisterStartupScript("", "<script>showDiloger('AddSoft.aspx',400,660,'软件分类添加');</script>")
@@ -34,7 +34,7 @@ Public Class SoftClass
         totalRecords = GetRecordCount()             '总记录数
         LabelAllRs.Text = totalRecords
         LabelPageSize.Text = PageSize
-        totalPages = dbHelper.method_53(totalRecords / PageSize)    '总页数
+        totalPages = dbHelper.GetCeiling(totalRecords / PageSize)    '总页数
         If mode = 1 Then
             '表示点击尾页
             currentPage = totalPages
@@ -56,35 +56,35 @@ Public Class SoftClass
         Dim 软件版本号 As Integer = 3
         Dim sql As String = ""
         Dim zongjilushu As Integer = 0
-        Dim ms As New torvelin.dbonet.GClass1
-        ms.method_8()    '开启连接
-        ms.method_4()   '开启事务
-        sql = method_2()
+        Dim ms As New torvelin.dbonet.CommonClass
+        ms.SetConfigConn()    '开启连接
+        ms.InitConn()   '开启事务
+        sql = GetSearchWhere()
         If sql <> "" Then
             sql = "where " & sql
         End If
-        Dim dr As SqlDataReader = ms.method_19("select count(r_id) as zongshu from [rjb] " & sql)
+        Dim dr As SqlDataReader = ms.GetReader("select count(r_id) as zongshu from [rjb] " & sql)
         If IsNothing(dr) Then
-            ms.method_6()    '回滚
+            ms.CloseConn()    '回滚
             Return 0
         End If
         If dr.Read = True Then
             zongjilushu = dr("zongshu").ToString.Trim
         End If
-        ms.method_6()    '回滚
+        ms.CloseConn()    '回滚
         dr.Close()
         dr.Dispose()
         Return zongjilushu
     End Function
 
-    Public Function method_2() As String
+    Public Function GetSearchWhere() As String
         Dim 软件版本号 As Integer = 17
         Dim where1 As String = ""
         If ttbSearch.Text <> "" Then
-            where1 = " (r_mc like '%" & dbHelper.method_33(ttbSearch.Text) & "%' or r_sbm like '%" & dbHelper.method_33(ttbSearch.Text) & "%' or r_bb like '%" & dbHelper.method_33(ttbSearch.Text) & "%' or r_gg like '%" & dbHelper.method_33(ttbSearch.Text) & "%')"
+            where1 = " (r_mc like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%' or r_sbm like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%' or r_bb like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%' or r_gg like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%')"
         End If
 
-        If dbHelper.method_42() <> 1 Then
+        If dbHelper.GetLevel() <> 1 Then
             If where1 = "" Then
                 where1 = "r_sszz='" & currentUser & "'"
             Else
@@ -96,14 +96,14 @@ Public Class SoftClass
     End Function
 
     Private Function GetPageTable(ByVal pageIndex As Integer, ByVal rowsPerPage As Integer) As DataTable
-        Dim ms As New torvelin.dbonet.GClass1
+        Dim ms As New torvelin.dbonet.CommonClass
         Dim SelStr As String = ""
         Dim ds As DataSet
-        SelStr = ms.method_23("[rjb]", method_2(), "r_id", rowsPerPage, pageIndex)
-        ms.method_8()    '开启连接
-        ms.method_4()   '开启事务
-        ds = ms.method_21(SelStr)
-        ms.method_6()    '回滚
+        SelStr = ms.GetPageSql("[rjb]", GetSearchWhere(), "r_id", rowsPerPage, pageIndex)
+        ms.SetConfigConn()    '开启连接
+        ms.InitConn()   '开启事务
+        ds = ms.GetDataSet(SelStr)
+        ms.CloseConn()    '回滚
         Return ds.Tables(0).Copy
     End Function
 
@@ -121,12 +121,12 @@ Public Class SoftClass
     End Sub
 
     Protected Sub LinkButtonUp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButtonUp.Click
-        currentPage = method_4() - 1
+        currentPage = GetNowPage() - 1
         BindList(0)
     End Sub
 
     Protected Sub LinkButtonDown_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButtonDown.Click
-        currentPage = method_4() + 1
+        currentPage = GetNowPage() + 1
         BindList(0)
     End Sub
 
@@ -135,11 +135,11 @@ Public Class SoftClass
     End Sub
 
     Protected Sub TextBoxGoTo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        If Not Integer.TryParse(TextBoxGoTo.Text, currentPage) Then currentPage = method_4()
+        If Not Integer.TryParse(TextBoxGoTo.Text, currentPage) Then currentPage = GetNowPage()
         BindList(0)
     End Sub
 
-    Public Function method_4() As Integer
+    Public Function GetNowPage() As Integer
         '获取当前页
         Dim strs() As String = Split(LabelNowAllPage.Text, "/")
         Return CInt(strs(0))
@@ -197,16 +197,16 @@ Public Class SoftClass
     End Function
     Protected Sub Buttonzhix_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Buttonzhix.Click
         Dim 软件版本号 As Integer = 15
-        Dim czbshi As String = dbHelper.method_33(DropDownListcz.SelectedValue)
+        Dim czbshi As String = dbHelper.CheckStr(DropDownListcz.SelectedValue)
         If czbshi = "1" Then
             Dim wherezz As String = ""
-            If dbHelper.method_42() <> 1 Then
+            If dbHelper.GetLevel() <> 1 Then
                 wherezz = " and r_sszz='" & currentUser & "'"
             End If
-            Dim ms As New torvelin.dbonet.GClass1
+            Dim ms As New torvelin.dbonet.CommonClass
             Dim zongshu As Integer = 0
-            ms.method_8()    '开启连接
-            ms.method_4()   '开启事务
+            ms.SetConfigConn()    '开启连接
+            ms.InitConn()   '开启事务
             Dim i As Integer
             Dim r_id As Integer
             Dim chkId As CheckBox
@@ -214,52 +214,52 @@ Public Class SoftClass
                 r_id = Convert.ToInt32(CType(rptList.Items(i).FindControl("hidId"), HiddenField).Value)
                 chkId = rptList.Items(i).FindControl("chkId")
                 If chkId.Checked Then
-                    ms.method_11("delete From [rjb] where r_id=" & r_id & wherezz)
+                    ms.Execute("delete From [rjb] where r_id=" & r_id & wherezz)
                     zongshu += 1
                 End If
             Next
-            ms.method_6()    '回滚
+            ms.CloseConn()    '回滚
             If zongshu > 0 Then
-                dbHelper.method_47(currentUser, "", "软件列表,删除选中数据:" & zongshu & "个")
-                dbHelper.method_51(Me.Page, "成功删除选中数据:" & zongshu & "个")
+                dbHelper.AdminsLog(currentUser, "", "软件列表,删除选中数据:" & zongshu & "个")
+                dbHelper.showmsg(Me.Page, "成功删除选中数据:" & zongshu & "个")
             Else
-                dbHelper.method_51(Me.Page, "至少选择一项.")
+                dbHelper.showmsg(Me.Page, "至少选择一项.")
             End If
         ElseIf czbshi = "2" Then
-            If dbHelper.method_42() <> 1 Then
-                dbHelper.method_51(Me.Page, "无权限执行此操作.")
-                dbHelper.method_52(Me.Page)
+            If dbHelper.GetLevel() <> 1 Then
+                dbHelper.showmsg(Me.Page, "无权限执行此操作.")
+                dbHelper.goback(Me.Page)
                 Exit Sub
             End If
-            If dbHelper.method_33(TextBoxshuzhi.Text) = "" Then
-                dbHelper.method_51(Me.Page, "请在输入框中输入作者账号.")
-                dbHelper.method_52(Me.Page)
+            If dbHelper.CheckStr(TextBoxshuzhi.Text) = "" Then
+                dbHelper.showmsg(Me.Page, "请在输入框中输入作者账号.")
+                dbHelper.goback(Me.Page)
                 Exit Sub
             End If
-            Dim ms As New torvelin.dbonet.GClass1
-            ms.method_8()    '开启连接
-            ms.method_4()   '开启事务
-            ms.method_11("delete From [rjb] where r_sszz='" & dbHelper.method_33(TextBoxshuzhi.Text) & "'")
-            ms.method_6()    '回滚
+            Dim ms As New torvelin.dbonet.CommonClass
+            ms.SetConfigConn()    '开启连接
+            ms.InitConn()   '开启事务
+            ms.Execute("delete From [rjb] where r_sszz='" & dbHelper.CheckStr(TextBoxshuzhi.Text) & "'")
+            ms.CloseConn()    '回滚
 
-            dbHelper.method_47(currentUser, "", "软件列表,删除作者" & dbHelper.method_33(TextBoxshuzhi.Text) & "的所有软件")
-            dbHelper.method_51(Me.Page, "成功删除作者" & dbHelper.method_33(TextBoxshuzhi.Text) & "的所有软件.")
+            dbHelper.AdminsLog(currentUser, "", "软件列表,删除作者" & dbHelper.CheckStr(TextBoxshuzhi.Text) & "的所有软件")
+            dbHelper.showmsg(Me.Page, "成功删除作者" & dbHelper.CheckStr(TextBoxshuzhi.Text) & "的所有软件.")
         ElseIf czbshi = "3" Then
-            If dbHelper.method_42() <> 1 Then
-                dbHelper.method_51(Me.Page, "无权限执行此操作.")
-                dbHelper.method_52(Me.Page)
+            If dbHelper.GetLevel() <> 1 Then
+                dbHelper.showmsg(Me.Page, "无权限执行此操作.")
+                dbHelper.goback(Me.Page)
                 Exit Sub
             End If
-            Dim ms As New torvelin.dbonet.GClass1
-            ms.method_8()    '开启连接
-            ms.method_4()   '开启事务
-            ms.method_11("delete From [rjb]")
-            ms.method_6()    '回滚
-            dbHelper.method_47(currentUser, "", "软件列表,清空所有软件")
-            dbHelper.method_51(Me.Page, "成功清空所有软件.")
+            Dim ms As New torvelin.dbonet.CommonClass
+            ms.SetConfigConn()    '开启连接
+            ms.InitConn()   '开启事务
+            ms.Execute("delete From [rjb]")
+            ms.CloseConn()    '回滚
+            dbHelper.AdminsLog(currentUser, "", "软件列表,清空所有软件")
+            dbHelper.showmsg(Me.Page, "成功清空所有软件.")
         Else
-            dbHelper.method_51(Me.Page, "请选择操作方式.")
+            dbHelper.showmsg(Me.Page, "请选择操作方式.")
         End If
-        dbHelper.method_52(Me.Page)
+        dbHelper.goback(Me.Page)
     End Sub
 End Class

@@ -6,7 +6,7 @@ Public Class UserApi
 
 #Region "请求函数"
     Private Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim PackNo As Integer = 11
         Dim ActionName As String = Trim(HttpContext.Current.Request.QueryString("action"))
         Select Case ActionName
@@ -111,7 +111,7 @@ Public Class UserApi
 #Region "公共函数"
     Public Function Param(ByVal Pname As String) As String
         Dim PackNo As Integer = 2
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim ReadType As String
         ReadType = Trim(GU.sysReadParam("VisitMode"))
         Dim tempstring As String = ""
@@ -137,7 +137,7 @@ Public Class UserApi
     End Structure
 
     Public Function LocalVariable() As LocalVars
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim Str As LocalVars
         Str.vercode = GU.sysReadParam("yhkyzm")
         Str.SessionID = "plyzxlcode" & GU.sysReadParam("")
@@ -183,7 +183,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function GetSoftInfo(ByVal AppCode As String) As SoftInfo
         Dim PackNo As Integer = 15
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim Str As SoftInfo
         Str = LocalStruct()
         Str.Referer = LCase(GU.CheckDataValid(AppCode))
@@ -249,7 +249,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function Communication(ByVal UserName As String, ByVal Mark As String, ByVal AppCode As String, ByVal Ed As String, ByVal Key As String, ByVal Sign As String) As String
         Dim PackNo As Integer = 2
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim JQM As String = GU.CheckDataValid(Mark)
         Dim SBM As String = GU.CheckDataValid(AppCode)
@@ -260,7 +260,7 @@ Public Class UserApi
             Return "31"
         End If
         If SBM.Length = 22 And SBM = "torvelinserversigndata" Then
-            Dim GU2 As New dbonet.GClass1
+            Dim GU2 As New dbonet.CommonClass
             Return GU2.ServerSignData(RU, JQM)
         End If
 
@@ -362,7 +362,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function GetInfo(ByVal AppCode As String) As String
         Dim PackNo As Integer = 1
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim SBM As String = GU.CheckDataValid(AppCode)
         Dim UStr As LocalVars = LocalVariable()
         GU.ConnOpen()
@@ -414,7 +414,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function GetStaticData(ByVal UserName As String, ByVal UserPwd As String, ByVal AppCode As String, ByVal Tp As String, ByVal Key As String, ByVal Sign As String) As String
         Dim PackNo As Integer = 8
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
         Dim SBM As String = GU.CheckDataValid(AppCode)
@@ -590,7 +590,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function GetExpireTime(ByVal UserName As String, ByVal Vercode As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 12
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         If RU = "" Or AppCode = "" Then
             Return "Error,信息不完整."
@@ -657,7 +657,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function Login(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal Mark As String, ByVal Vercode As String, ByVal CD As String, ByVal SignData As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 10
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         '安全过滤 Start
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
@@ -1023,7 +1023,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function Reg(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal MAC As String, ByVal HD As String, ByVal UStr As LocalVars, ByVal UX As SoftInfo) As String
         Dim PackNo As Integer = 1
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         GU.ConnOpen()
         If UX.RegStatus = 1 Then
             If GU.CheckDB("select y_id from yhb where y_jqm='" & Machine & "' and y_ssrj='" & UX.Referer & "'") Then
@@ -1219,7 +1219,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function TrialLogin(ByVal Mac As String, ByVal PCName As String, ByVal Machine As String, ByVal CD As String, ByVal SignData As String, ByVal Vercode As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 17
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim PCN As String = GU.CheckDataValid(PCName)
         Dim MACID As String = GU.CheckDataValid(Mac)
         Dim JQM As String = GU.CheckDataValid(Machine)
@@ -1495,7 +1495,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function Regin(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal GameName As String, ByVal Card As String, ByVal Vercode As String, ByVal AppCode As String, ByVal Agent As String) As String
         Dim PackNo As Integer = 9
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
         Dim JQM As String = GU.CheckDataValid(Machine)
@@ -1659,7 +1659,7 @@ Public Class UserApi
     Public Function CardReCharge(ByVal UserName As String, ByVal Card As String, ByVal Machine As String, ByVal Referee As String, ByVal Vercode As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 19
         Dim SubMoth As String = ""
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RC As String = GU.CheckDataValid(Card)
         Dim MID As String = GU.CheckDataValid(Machine)
@@ -1881,7 +1881,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function ChangeBinding(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal Mark As String, ByVal Vercode As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 15
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim binduser As String = GU.CheckDataValid(UserName)
         Dim bindpwd As String = GU.CheckDataValid(UserPwd)
         Dim machinecode As String = GU.CheckDataValid(Machine)
@@ -2029,7 +2029,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function UpdatePwd(ByVal UserName As String, ByVal UserPwd As String, ByVal NewUserPwd As String, ByVal VerCode As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 2
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
         Dim NRP As String = GU.CheckDataValid(NewUserPwd)
@@ -2093,7 +2093,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function OrderReCharge(ByVal UserName As String, ByVal Machine As String, ByVal ItemNo As String, ByVal OrderNo As String, ByVal Vercode As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 11
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim ItemID As String = GU.CheckDataValid(ItemNo)
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim MID As String = GU.CheckDataValid(Machine)
@@ -2258,7 +2258,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function ExitLogin(ByVal UserName As String, ByVal Mark As String, ByVal AppCode As String, ByVal Ed As String, ByVal Key As String, ByVal Sign As String) As String
         Dim PackNo As Integer = 11
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim JQM As String = GU.CheckDataValid(Mark)
         Dim SBM As String = GU.CheckDataValid(AppCode)
@@ -2375,7 +2375,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function Discount(ByVal UserName As String, ByVal UserPwd As String, ByVal Tally As String, ByVal AppCode As String, ByVal Key As String, ByVal Sign As String) As String
         Dim PackNo As Integer = 13
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
         Dim SBM As String = GU.CheckDataValid(AppCode)
@@ -2556,7 +2556,7 @@ Public Class UserApi
     ''' <returns></returns>
     Public Function CheckIP(ByVal UserName As String, ByVal JQM As String, ByVal AppCode As String) As String
         Dim PackNo As Integer = 5
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         Dim Ctr As String = "b_ip='" & GU.GetUserIP & "'"
         If UserName <> "" Then Ctr = Ctr & " or b_user='" & UserName & "'"
         If JQM <> "" Then Ctr = Ctr & " or b_jqm='" & JQM & "'"
@@ -2574,7 +2574,7 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <param name="Notes"></param>
     Public Sub AddLoginLog(ByVal LogType As String, ByVal AppCode As String, ByVal Notes As String)
-        Dim GU As New dbonet.GClass1
+        Dim GU As New dbonet.CommonClass
         If GU.sysReadParam("yhkriz") = "1" Then
             GU.AddLog(LogType, AppCode, Notes)
         End If

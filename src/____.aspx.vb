@@ -4,7 +4,7 @@ Imports System.Web.UI.WebControls
 
 Partial Public Class Tryclass
     Inherits System.Web.UI.Page
-    Dim objcmclass As New dbonet.GClass1
+    Dim objcmclass As New dbonet.CommonClass
     Dim manager_id As String
     Dim page_Size As Integer = CInt(objcmclass.GetConfigString("PageSize"))
     Dim rs_count As Integer
@@ -51,7 +51,7 @@ Partial Public Class Tryclass
         Dim rtn As Integer = 0
         Dim sql As String = ""
 
-        Dim objcmclass1 As New dbonet.GClass1
+        Dim objcmclass1 As New dbonet.CommonClass
         objcmclass1.connect()
         objcmclass1.openall()
 
@@ -79,7 +79,7 @@ Partial Public Class Tryclass
     End Function
 
     Private Function ButtonLoaddata(ByVal dangqian As Integer, ByVal jilu As Integer) As DataTable
-        Dim objcmclass1 As New dbonet.GClass1
+        Dim objcmclass1 As New dbonet.CommonClass
         Dim sql As String = ""
 
         sql = objcmclass1.GetCommSql("[sylb]", sqlcxData, "s_id", jilu, dangqian)
@@ -143,7 +143,7 @@ Partial Public Class Tryclass
     End Sub
 
     Private Sub DropDownListLoad()
-        Dim objcmclass1 As New dbonet.GClass1
+        Dim objcmclass1 As New dbonet.CommonClass
         objcmclass1.connect()
         objcmclass1.openall()
         Dim sql As String = ""
@@ -214,7 +214,7 @@ Partial Public Class Tryclass
                 sql = " and " & objcmclass.WhereSql("s_ssrj", "")
             End If
 
-            Dim objcmclass1 As New dbonet.GClass1
+            Dim objcmclass1 As New dbonet.CommonClass
 
             '循环删除
             Dim Delcount As Integer = 0
@@ -253,7 +253,7 @@ Partial Public Class Tryclass
                 Exit Sub
             End If
 
-            Dim objcmclass1 As New dbonet.GClass1
+            Dim objcmclass1 As New dbonet.CommonClass
             objcmclass1.connect()
             objcmclass1.openall()
             objcmclass1.delete("delete From [sylb] where s_ssrj='" & objcmclass.CheckSql(TextBoxshuzhi.Text) & "'")
@@ -266,7 +266,7 @@ Partial Public Class Tryclass
                 objcmclass.goback(Page)
                 Exit Sub
             End If
-            Dim objcmclass1 As New dbonet.GClass1
+            Dim objcmclass1 As New dbonet.CommonClass
             objcmclass1.connect()
             objcmclass1.openall()
             objcmclass1.delete("delete From [sylb]")

@@ -9,11 +9,11 @@ Imports torvelin.dbonet
 
 Partial Class Main_left1
     Inherits System.Web.UI.Page
-    Dim gfun As New GClass1
+    Dim gfun As New CommonClass
 
     Protected Sub Main_left1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If gfun.method_32(Page, "Admin", "leix") = "2" Then
-            Labeldqzh.Text = gfun.method_32(Page, "Admin", "dl_AdminName")
+        If gfun.GetCookie(Page, "Admin", "leix") = "2" Then
+            Labeldqzh.Text = gfun.GetCookie(Page, "Admin", "dl_AdminName")
         Else
             Response.Redirect("../Login.aspx")
             Response.End()

@@ -4,15 +4,15 @@ Imports System.Web.UI.WebControls
 
 Partial Public Class loglist
     Inherits System.Web.UI.Page
-    Dim gc1 As New dbonet.GClass1
+    Dim gc1 As New dbonet.CommonClass
     Dim adminuser As String
     Dim AllRecords As Integer
     Dim NowAllPage As Integer
-    Dim PageSize As Integer = gc1.method_9("PageSize")
+    Dim PageSize As Integer = gc1.GetConfigString("PageSize")
     Dim AllPage As Integer
     Protected Sub loglist_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         '账号
-        adminuser = gc1.method_34(Page)
+        adminuser = gc1.CheckManagerCookies(Page)
         If Not IsPostBack Then
 
             Call BindSoftwareList()
@@ -29,7 +29,7 @@ Partial Public Class loglist
 
         LabelAllRs.Text = AllRecords
         LabelPageSize.Text = PageSize
-        AllPage = gc1.method_53(AllRecords / PageSize)
+        AllPage = gc1.GetCeiling(AllRecords / PageSize)
         If flag = 1 Then
             NowAllPage = AllPage
         End If
@@ -52,24 +52,24 @@ Partial Public Class loglist
         Dim i As Integer = 6
         Dim mys As String = ""
         Dim count As Integer = 0
-        Dim gc As New dbonet.GClass1
-        gc.method_8()
-        gc.method_4()
+        Dim gc As New dbonet.CommonClass
+        gc.SetConfigConn()
+        gc.InitConn()
         mys = seachstr()
 
         If mys <> "" Then
             mys = "where " & mys
         End If
 
-        Dim mydr As SqlDataReader = gc.method_19("select count(l_id) as zongshu from [jdlog] " & mys)
+        Dim mydr As SqlDataReader = gc.GetReader("select count(l_id) as zongshu from [jdlog] " & mys)
         If IsNothing(mydr) Then
-            gc.method_6()
+            gc.CloseConn()
             Return 0
         End If
         If mydr.Read Then
             count = mydr.Item("zongshu").ToString.Trim
         End If
-        gc.method_6()
+        gc.CloseConn()
 
         mydr.Close()
         mydr.Dispose()
@@ -78,14 +78,14 @@ Partial Public Class loglist
 #End Region
 #Region "取得模糊查询的对话表"
     Private Function GetData(ByVal page As Integer, ByVal count As Integer) As System.Data.DataTable
-        Dim gc As New dbonet.GClass1
+        Dim gc As New dbonet.CommonClass
         Dim selectstr As String = ""
-        selectstr = gc.method_23("[jdlog]", seachstr, "l_id", count, page)
-        gc.method_8()
-        gc.method_4()
-        Dim mydata As DataSet = gc.method_21(selectstr)
+        selectstr = gc.GetPageSql("[jdlog]", seachstr, "l_id", count, page)
+        gc.SetConfigConn()
+        gc.InitConn()
+        Dim mydata As DataSet = gc.GetDataSet(selectstr)
 
-        gc.method_6()
+        gc.CloseConn()
 
         Return mydata.Tables(0).Copy
     End Function
@@ -93,21 +93,21 @@ Partial Public Class loglist
         Dim i As Integer = 17
         Dim mys As String = ""
         If ttbSearch.Text <> "" Then
-            mys = " (l_ip like '%" & gc1.method_33(ttbSearch.Text) & "%' or l_user like '%" & gc1.method_33(ttbSearch.Text) & "%' or l_mark like '%" & gc1.method_33(ttbSearch.Text) & "%')"
+            mys = " (l_ip like '%" & gc1.CheckStr(ttbSearch.Text) & "%' or l_user like '%" & gc1.CheckStr(ttbSearch.Text) & "%' or l_mark like '%" & gc1.CheckStr(ttbSearch.Text) & "%')"
         End If
-        If gc1.method_42() <> 1 Then
+        If gc1.GetLevel() <> 1 Then
             If mys = "" Then
-                mys = gc1.method_43("l_ssrj", gc1.method_33(DropDownListrj.SelectedValue))
+                mys = gc1.SSRjWhere("l_ssrj", gc1.CheckStr(DropDownListrj.SelectedValue))
             Else
-                mys = gc1.method_43("l_ssrj", gc1.method_33(DropDownListrj.SelectedValue)) & " and " & mys
+                mys = gc1.SSRjWhere("l_ssrj", gc1.CheckStr(DropDownListrj.SelectedValue)) & " and " & mys
             End If
         Else
 
             If DropDownListrj.SelectedValue <> "" Then
                 If mys = "" Then
-                    mys = "l_ssrj='" & gc1.method_33(DropDownListrj.SelectedValue) & "'"
+                    mys = "l_ssrj='" & gc1.CheckStr(DropDownListrj.SelectedValue) & "'"
                 Else
-                    mys = "l_ssrj='" & gc1.method_33(DropDownListrj.SelectedValue) & "' and " & mys
+                    mys = "l_ssrj='" & gc1.CheckStr(DropDownListrj.SelectedValue) & "' and " & mys
                 End If
             End If
 
@@ -136,20 +136,20 @@ Partial Public Class loglist
     End Sub
     Private Sub BindSoftwareList()
         Dim i As Integer = 12
-        Dim gc As New dbonet.GClass1
+        Dim gc As New dbonet.CommonClass
 
-        gc.method_8()
+        gc.SetConfigConn()
 
-        gc.method_4()
+        gc.InitConn()
         Dim sql As String = ""
 
-        If gc1.method_42() <> 1 Then
+        If gc1.GetLevel() <> 1 Then
             sql = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] where r_sszz='" & adminuser & "' order by r_id desc"
         Else
             sql = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc"
         End If
 
-        Dim ds As DataSet = gc.method_21(sql)
+        Dim ds As DataSet = gc.GetDataSet(sql)
         Dim dr As DataRow = Nothing
         dr = ds.Tables(0).NewRow()
         dr("f") = "全部软件"
@@ -164,7 +164,7 @@ Partial Public Class loglist
         DropDownListrj.DataBind()
         DropDownListrj.SelectedValue = ""
         '关闭连接
-        gc.method_6()
+        gc.CloseConn()
         '清除DataSet
         ds.Clear()
         ds.Dispose()
@@ -221,123 +221,123 @@ Partial Public Class loglist
     End Function
     Protected Sub Buttonzhix_Click(sender As Object, e As EventArgs) Handles Buttonzhix.Click
         Dim i As Integer = 15
-        Dim selecti As String = gc1.method_33(DropDownListcz.SelectedValue)
+        Dim selecti As String = gc1.CheckStr(DropDownListcz.SelectedValue)
         If selecti = "1" Then
             Dim mysfd As String = ""
-            If gc1.method_42() <> 1 Then
-                mysfd = " and " & gc1.method_43("l_ssrj", "")
+            If gc1.GetLevel() <> 1 Then
+                mysfd = " and " & gc1.SSRjWhere("l_ssrj", "")
             End If
 
-            Dim gcz As New dbonet.GClass1
+            Dim gcz As New dbonet.CommonClass
             Dim count As Integer = 0
-            gcz.method_8()
-            gcz.method_4()
+            gcz.SetConfigConn()
+            gcz.InitConn()
             For cc As Integer = 0 To rptList.Items.Count - 1
                 Dim lid As Integer = Convert.ToInt32(CType(rptList.Items(cc).FindControl("hidId"), HiddenField).Value)
                 Dim myCheckBox As CheckBox = CType(rptList.Items(cc).FindControl("chkId"), CheckBox)
                 If myCheckBox.Checked = True Then
 
 
-                    gcz.method_11("delete From [jdlog] where l_id=" & lid & mysfd)
+                    gcz.Execute("delete From [jdlog] where l_id=" & lid & mysfd)
 
                     count = count + 1
                 End If
             Next
-            gcz.method_6()
+            gcz.CloseConn()
             If count > 0 Then
-                gc1.method_47(adminuser, "", "客户日志,删除选中日志:" & count & "个")
-                gc1.method_51(Page, "成功删除选中日志:" & count & "个")
+                gc1.AdminsLog(adminuser, "", "客户日志,删除选中日志:" & count & "个")
+                gc1.showmsg(Page, "成功删除选中日志:" & count & "个")
             Else
-                gc1.method_51(Page, "至少选择一项.")
+                gc1.showmsg(Page, "至少选择一项.")
             End If
         ElseIf selecti = "2" Then
-            If gc1.method_33(TextBoxshuzhi.Text) = "" Then
-                gc1.method_51(Page, "请在输入框中输入软件识别码.")
-                gc1.method_52(Page)
+            If gc1.CheckStr(TextBoxshuzhi.Text) = "" Then
+                gc1.showmsg(Page, "请在输入框中输入软件识别码.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            If gc1.method_44(gc1.method_33(TextBoxshuzhi.Text)) = False Then
-                gc1.method_51(Page, "无权限操作此软件.")
-                gc1.method_52(Page)
+            If gc1.RjQuanxian(gc1.CheckStr(TextBoxshuzhi.Text)) = False Then
+                gc1.showmsg(Page, "无权限操作此软件.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            Dim gcz As New dbonet.GClass1
-            gcz.method_8()
-            gcz.method_4()
-            gcz.method_11("delete From [jdlog] where l_ssrj='" & gc1.method_33(TextBoxshuzhi.Text) & "'")
+            Dim gcz As New dbonet.CommonClass
+            gcz.SetConfigConn()
+            gcz.InitConn()
+            gcz.Execute("delete From [jdlog] where l_ssrj='" & gc1.CheckStr(TextBoxshuzhi.Text) & "'")
 
-            gcz.method_6()
-            gc1.method_47(adminuser, gc1.method_33(TextBoxshuzhi.Text), "客户日志,删除此软件的所有日志")
-            gc1.method_51(Page, "成功删除软件识别码为[" & gc1.method_33(TextBoxshuzhi.Text) & "]的所有日志.")
+            gcz.CloseConn()
+            gc1.AdminsLog(adminuser, gc1.CheckStr(TextBoxshuzhi.Text), "客户日志,删除此软件的所有日志")
+            gc1.showmsg(Page, "成功删除软件识别码为[" & gc1.CheckStr(TextBoxshuzhi.Text) & "]的所有日志.")
         ElseIf selecti = "3" Then
-            If gc1.method_33(TextBoxshuzhi.Text) = "" Then
-                gc1.method_51(Page, "请在输入框中输入操作账号.")
-                gc1.method_52(Page)
+            If gc1.CheckStr(TextBoxshuzhi.Text) = "" Then
+                gc1.showmsg(Page, "请在输入框中输入操作账号.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            If gc1.method_44(gc1.method_33(DropDownListrj.SelectedValue)) = False Then
-                gc1.method_51(Page, "无权限操作此软件.")
-                gc1.method_52(Page)
+            If gc1.RjQuanxian(gc1.CheckStr(DropDownListrj.SelectedValue)) = False Then
+                gc1.showmsg(Page, "无权限操作此软件.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            Dim gcz As New dbonet.GClass1
-            gcz.method_8()
-            gcz.method_4()
-            gcz.method_11("delete From [jdlog] where l_user='" & gc1.method_33(TextBoxshuzhi.Text) & "' and l_ssrj='" & gc1.method_33(DropDownListrj.SelectedValue) & "'")
-            gcz.method_6()
-            gc1.method_47(adminuser, gc1.method_33(DropDownListrj.SelectedValue), "客户日志,删除操作账号为[" & gc1.method_33(TextBoxshuzhi.Text) & "]的所有日志")
-            gc1.method_51(Page, "成功删除操作账号为[" & gc1.method_33(TextBoxshuzhi.Text) & "],所属软件为[" & gc1.method_33(DropDownListrj.SelectedValue) & "]的所有日志.")
+            Dim gcz As New dbonet.CommonClass
+            gcz.SetConfigConn()
+            gcz.InitConn()
+            gcz.Execute("delete From [jdlog] where l_user='" & gc1.CheckStr(TextBoxshuzhi.Text) & "' and l_ssrj='" & gc1.CheckStr(DropDownListrj.SelectedValue) & "'")
+            gcz.CloseConn()
+            gc1.AdminsLog(adminuser, gc1.CheckStr(DropDownListrj.SelectedValue), "客户日志,删除操作账号为[" & gc1.CheckStr(TextBoxshuzhi.Text) & "]的所有日志")
+            gc1.showmsg(Page, "成功删除操作账号为[" & gc1.CheckStr(TextBoxshuzhi.Text) & "],所属软件为[" & gc1.CheckStr(DropDownListrj.SelectedValue) & "]的所有日志.")
         ElseIf selecti = "4" Then
-            If gc1.method_44(gc1.method_33(DropDownListrj.SelectedValue)) = False Then
-                gc1.method_51(Page, "无权限操作此软件.")
-                gc1.method_52(Page)
+            If gc1.RjQuanxian(gc1.CheckStr(DropDownListrj.SelectedValue)) = False Then
+                gc1.showmsg(Page, "无权限操作此软件.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            Dim gcz As New dbonet.GClass1
+            Dim gcz As New dbonet.CommonClass
 
-            gcz.method_8()
-            gcz.method_4()
-            gcz.method_11("delete From [jdlog] where DATEDIFF(DD,l_time,getdate())>1 and l_ssrj='" & gc1.method_33(DropDownListrj.SelectedValue) & "'")
-            gcz.method_6()
-            gc1.method_47(adminuser, gc1.method_33(DropDownListrj.SelectedValue), "客户日志,删除过期日志")
-            gc1.method_51(Page, "成功删除过期日志,所属软件为[" & gc1.method_33(DropDownListrj.SelectedValue) & "]的所有日志.")
+            gcz.SetConfigConn()
+            gcz.InitConn()
+            gcz.Execute("delete From [jdlog] where DATEDIFF(DD,l_time,getdate())>1 and l_ssrj='" & gc1.CheckStr(DropDownListrj.SelectedValue) & "'")
+            gcz.CloseConn()
+            gc1.AdminsLog(adminuser, gc1.CheckStr(DropDownListrj.SelectedValue), "客户日志,删除过期日志")
+            gc1.showmsg(Page, "成功删除过期日志,所属软件为[" & gc1.CheckStr(DropDownListrj.SelectedValue) & "]的所有日志.")
         ElseIf selecti = "5" Then
-            If gc1.method_42() <> 1 Then
-                gc1.method_51(Page, "无权限执行此操作.")
-                gc1.method_52(Page)
+            If gc1.GetLevel() <> 1 Then
+                gc1.showmsg(Page, "无权限执行此操作.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            Dim gcz As New dbonet.GClass1
+            Dim gcz As New dbonet.CommonClass
 
-            gcz.method_8()
-            gcz.method_4()
-            gcz.method_11("delete From [jdlog]")
+            gcz.SetConfigConn()
+            gcz.InitConn()
+            gcz.Execute("delete From [jdlog]")
 
 
-            gcz.method_6()
-            gc1.method_47(adminuser, "", "客户日志,清空所有软件的全部日志")
-            gc1.method_51(Page, "成功清空所有软件的全部日志.")
+            gcz.CloseConn()
+            gc1.AdminsLog(adminuser, "", "客户日志,清空所有软件的全部日志")
+            gc1.showmsg(Page, "成功清空所有软件的全部日志.")
         ElseIf selecti = "6" Then
-            If gc1.method_42() <> 1 Then
-                gc1.method_51(Page, "无权限执行此操作.")
-                gc1.method_52(Page)
+            If gc1.GetLevel() <> 1 Then
+                gc1.showmsg(Page, "无权限执行此操作.")
+                gc1.goback(Page)
                 Exit Sub
             End If
-            Dim gcz As New dbonet.GClass1
+            Dim gcz As New dbonet.CommonClass
 
-            gcz.method_8()
-            gcz.method_4()
-            gcz.method_11("drop table [jdlog]")
-            gcz.method_11("CREATE TABLE [jdlog] ([l_id] integer IDENTITY (1,1) not null,[l_time] datetime null ,[l_ssrj] nvarchar(50) null ,[l_ip] nvarchar(50) null ,[l_user] nvarchar(50) null ,[l_mark] nvarchar(255) null ) ON [Primary]")
-            gcz.method_11("ALTER TABLE [jdlog] WITH NOCHECK ADD CONSTRAINT [PK_jdlog] PRIMARY KEY  CLUSTERED ([l_id]) ON [PRIMARY]")
+            gcz.SetConfigConn()
+            gcz.InitConn()
+            gcz.Execute("drop table [jdlog]")
+            gcz.Execute("CREATE TABLE [jdlog] ([l_id] integer IDENTITY (1,1) not null,[l_time] datetime null ,[l_ssrj] nvarchar(50) null ,[l_ip] nvarchar(50) null ,[l_user] nvarchar(50) null ,[l_mark] nvarchar(255) null ) ON [Primary]")
+            gcz.Execute("ALTER TABLE [jdlog] WITH NOCHECK ADD CONSTRAINT [PK_jdlog] PRIMARY KEY  CLUSTERED ([l_id]) ON [PRIMARY]")
 
 
-            gcz.method_6()
-            gc1.method_47(adminuser, "", "客户日志,重建日志列表")
-            gc1.method_51(Page, "成功重建日志列表.")
+            gcz.CloseConn()
+            gc1.AdminsLog(adminuser, "", "客户日志,重建日志列表")
+            gc1.showmsg(Page, "成功重建日志列表.")
         Else
-            gc1.method_51(Page, "请选择操作方式.")
+            gc1.showmsg(Page, "请选择操作方式.")
         End If
-        gc1.method_52(Page)
+        gc1.goback(Page)
     End Sub
 End Class

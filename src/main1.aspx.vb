@@ -9,16 +9,16 @@ Imports torvelin.dbonet
 
 Partial Class Main_main1
     Inherits System.Web.UI.Page
-    Dim gfun As New GClass1
+    Dim gfun As New CommonClass
 
     Protected Sub Main_main1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not IsPostBack Then
             Dim zh As String = ""
             Dim mm As String = ""
 
-            If gfun.method_32(Page, "Admin", "leix") = "2" Then
-                zh = gfun.method_32(Page, "Admin", "dl_AdminName")
-                mm = gfun.method_32(Page, "Admin", "dl_AdminPassword")
+            If gfun.GetCookie(Page, "Admin", "leix") = "2" Then
+                zh = gfun.GetCookie(Page, "Admin", "dl_AdminName")
+                mm = gfun.GetCookie(Page, "Admin", "dl_AdminPassword")
             Else
                 Response.Redirect("../Login.aspx")
                 Response.End()
@@ -41,12 +41,12 @@ Partial Class Main_main1
             bz = ""
 
 
-            gfun.method_8()
-            gfun.method_4()
+            gfun.SetConfigConn()
+            gfun.InitConn()
             Dim sdr As SqlDataReader
-            sdr = gfun.method_19("Select * From [glb] where g_zh='" & zh.Replace("'", "''") & "' and [g_mm]='" & mm.Replace("'", "''") & "' and g_zt=0")
+            sdr = gfun.GetReader("Select * From [glb] where g_zh='" & zh.Replace("'", "''") & "' and [g_mm]='" & mm.Replace("'", "''") & "' and g_zt=0")
             If IsNothing(sdr) Then
-                gfun.method_6()
+                gfun.CloseConn()
 
                 Response.Redirect("../Login.aspx")
                 Response.End()
@@ -76,7 +76,7 @@ Partial Class Main_main1
                 xf = sdr("g_yxf").ToString.Trim
                 bz = sdr("g_bz").ToString.Trim
             Else
-                gfun.method_6()
+                gfun.CloseConn()
                 sdr.Close()
                 sdr.Dispose()
 
@@ -84,7 +84,7 @@ Partial Class Main_main1
                 Response.End()
             End If
 
-            gfun.method_6()
+            gfun.CloseConn()
             sdr.Close()
             sdr.Dispose()
 

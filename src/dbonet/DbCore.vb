@@ -6,7 +6,7 @@ Namespace dbonet
     ''' <summary>
     ''' The one place of the helper layer's operations: connection, commands, transaction, escaping, MD5,
     ''' cookie, alert, logs, paging SQL, settings and the logged-in account's role checks.
-    ''' DbHelper, GClass1, GFunction, DbAccess, ClDbo, DBClass, iface and GClass inherit it and add the
+    ''' DbHelper, CommonClass, GFunction, DbAccess, ClDbo, DBClass, iface and GClass inherit it and add the
     ''' names their pages call, each a one-line member.
     ''' </summary>
     Public Class DbCore

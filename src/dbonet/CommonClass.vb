@@ -1,6 +1,6 @@
 Namespace dbonet
     ''' <summary>The names its pages call for the operations of DbCore.</summary>
-    Public Class GClass1
+    Public Class CommonClass
         Inherits DbCore
 
         '---- the client API's names (UserApi)
@@ -144,10 +144,6 @@ Namespace dbonet
 
         '---- the console pages' names
         '-- connection: create (step 1), open (step 2), close
-        Public Sub method_8()
-            CoreCreate()
-        End Sub
-
         Public Sub SetConfigConn()
             CoreCreate()
         End Sub
@@ -166,10 +162,6 @@ Namespace dbonet
 
         Public Sub connect()
             CoreCreate()
-        End Sub
-
-        Public Sub method_4()
-            CoreOpen()
         End Sub
 
         Public Sub InitConn()
@@ -192,10 +184,6 @@ Namespace dbonet
             CoreOpen()
         End Sub
 
-        Public Sub method_6()
-            CoreClose()
-        End Sub
-
         Public Sub CloseConn()
             CoreClose()
         End Sub
@@ -216,46 +204,18 @@ Namespace dbonet
             CoreClose()
         End Sub
 
-        '-- transaction (method_0/conncommit: commit a pending one, if any)
-        Public Sub method_12()
-            CoreBegin()
-        End Sub
-
-        Public Sub method_13()
-            CoreCommit()
-        End Sub
-
-        Public Sub method_14()
-            CoreRollback()
-        End Sub
-
-        Public Sub method_0()
-            CoreCommit()
-        End Sub
-
+        '-- transaction (conncommit: commit a pending one, if any)
         Public Sub conncommit()
             CoreCommit()
         End Sub
 
         '-- commands
-        Public Function method_16(ByVal sql As String) As Boolean
-            Return CoreExists(sql)
-        End Function
-
-        Public Function method_17(ByVal sql As String) As Boolean
-            Return CoreExists(sql)
-        End Function
-
         Public Function PridebexGetSqlExist(ByVal sql As String) As Boolean
             Return CoreExists(sql)
         End Function
 
         Public Function readselect(ByVal sql As String) As Boolean
             Return CoreExists(sql)
-        End Function
-
-        Public Function method_19(ByVal sql As String) As SqlClient.SqlDataReader
-            Return CoreReader(sql)
         End Function
 
         Public Function GetReader(ByVal sql As String) As SqlClient.SqlDataReader
@@ -278,10 +238,6 @@ Namespace dbonet
             Return CoreReader(sql)
         End Function
 
-        Public Function method_21(ByVal sql As String) As DataSet
-            Return CoreDataSet(sql)
-        End Function
-
         Public Function GetDataSet(ByVal sql As String) As DataSet
             Return CoreDataSet(sql)
         End Function
@@ -296,10 +252,6 @@ Namespace dbonet
 
         Public Function getds(ByVal sql As String) As DataSet
             Return CoreDataSet(sql)
-        End Function
-
-        Public Function method_11(ByVal sql As String) As Integer
-            Return CoreNonQuery(sql)
         End Function
 
         Public Function Execute(ByVal sql As String) As Integer
@@ -332,7 +284,7 @@ Namespace dbonet
         End Function
 
         '-- paging
-        Public Function method_23(ByVal table As String, ByVal where As String, ByVal key As String, ByVal pageSize As Integer, ByVal pageNo As Integer) As String
+        Public Function GetPageSql(ByVal table As String, ByVal where As String, ByVal key As String, ByVal pageSize As Integer, ByVal pageNo As Integer) As String
             Return CorePageSql(table, where, key, pageSize, pageNo)
         End Function
 
@@ -349,10 +301,6 @@ Namespace dbonet
         End Function
 
         ''' <summary>Page count: the callers pass records / pageSize.</summary>
-        Public Function method_53(ByVal x As Double) As Integer
-            Return CorePageCount(x, 1)
-        End Function
-
         Public Function GetCeiling(ByVal x As Double) As Integer
             Return CorePageCount(x, 1)
         End Function
@@ -366,10 +314,6 @@ Namespace dbonet
         End Function
 
         '-- settings
-        Public Function method_9(ByVal key As String) As String
-            Return CoreSetting(key)
-        End Function
-
         Public Function PageSize(ByVal key As String) As String
             Return CoreSetting(key)
         End Function
@@ -383,10 +327,6 @@ Namespace dbonet
         End Function
 
         '-- text
-        Public Function method_33(ByVal s As Object) As String
-            Return CoreQuote(s)
-        End Function
-
         Public Function CheckStr(ByVal s As Object) As String
             Return CoreQuote(s)
         End Function
@@ -407,7 +347,7 @@ Namespace dbonet
             Return CoreQuote(s)
         End Function
 
-        Public Function method_58(ByVal s As Object) As Boolean
+        Public Function IsNumber(ByVal s As Object) As Boolean
             Return CoreIsNumber(s)
         End Function
 
@@ -419,22 +359,9 @@ Namespace dbonet
             Return CoreIsNumber(s)
         End Function
 
-        Public Function method_31(ByVal s As String) As String
-            Return CoreMD5(s)
-        End Function
-
-        '-- outside call (SignSoft)
-        Public Function method_49(ByVal url As String, ByVal body As String) As String
-            Return CorePost(url, body)
-        End Function
-
         '-- cookie and the logged-in account
-        Public Function method_32(ByVal page As Page, ByVal cookie As String, ByVal key As String) As String
+        Public Function GetCookie(ByVal page As Page, ByVal cookie As String, ByVal key As String) As String
             Return CoreCookie(page, cookie, key)
-        End Function
-
-        Public Function method_34(ByVal page As Page) As String
-            Return CoreAdminLogin(page)
         End Function
 
         Public Function CheckMMLogin(ByVal page As Page) As String
@@ -458,12 +385,12 @@ Namespace dbonet
         End Function
 
         ''' <summary>The account may add agents (glb.g_tjzd).</summary>
-        Public Function method_41() As Boolean
+        Public Function CanAddAgent() As Boolean
             Dim v As Object = CoreField("g_tjzd")
             Return Not IsDBNull(v) AndAlso CStr(v) <> "" AndAlso CBool(v)
         End Function
 
-        Public Function method_42() As Integer
+        Public Function GetLevel() As Integer
             Return CoreIsAdmin()
         End Function
 
@@ -483,10 +410,6 @@ Namespace dbonet
             Return CoreIsAdmin()
         End Function
 
-        Public Function method_43(ByVal column As String, ByVal selected As String) As String
-            Return CoreSoftWhere(column, selected)
-        End Function
-
         Public Function SSRjWhere(ByVal column As String, ByVal selected As String) As String
             Return CoreSoftWhere(column, selected)
         End Function
@@ -497,10 +420,6 @@ Namespace dbonet
 
         Public Function WhereSql(ByVal column As String, ByVal selected As String) As String
             Return CoreSoftWhere(column, selected)
-        End Function
-
-        Public Function method_44(ByVal softCode As String) As Boolean
-            Return CoreMaySoft(softCode)
         End Function
 
         Public Function RjQuanxian(ByVal softCode As String) As Boolean
@@ -516,10 +435,6 @@ Namespace dbonet
         End Function
 
         '-- admin log (adlog)
-        Public Sub method_47(ByVal user As String, ByVal softCode As String, ByVal text As String)
-            CoreAdminLog(user, softCode, text)
-        End Sub
-
         Public Sub AdminsLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
             CoreAdminLog(user, softCode, text)
         End Sub
@@ -537,10 +452,6 @@ Namespace dbonet
         End Sub
 
         '-- alert, then the list page reloads (all callers are list pages)
-        Public Sub method_51(ByVal page As Page, ByVal message As String)
-            CoreAlert(page, message)
-        End Sub
-
         Public Sub showmsg(ByVal page As Page, ByVal message As String)
             CoreAlert(page, message)
         End Sub
@@ -555,10 +466,6 @@ Namespace dbonet
 
         Public Sub Free(ByVal page As Page, ByVal message As String)
             CoreAlert(page, message)
-        End Sub
-
-        Public Sub method_52(ByVal page As Page)
-            CoreReload(page)
         End Sub
 
         Public Sub CloseWindow(ByVal page As Page)
