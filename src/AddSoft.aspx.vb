@@ -6,7 +6,6 @@ Public Class AddSoft
     Dim g As New torvelin.dbonet.DbHelper
     Dim user As String
     Protected Sub AddSoft_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim intlimit As Integer = 16
         user = g.CheckUserLimit(Page)
 
         If Not IsPostBack Then
@@ -17,7 +16,6 @@ Public Class AddSoft
     End Sub
 
     Protected Sub ButtonServe_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
-        Dim intlimit As Integer = 8
         Dim gazhong As New dbonet.DbHelper
 
         Dim sy As String = gazhong.CheckStr(TextBoxr_sy.Text)

@@ -13,7 +13,6 @@ Public Class AddStrain
 
     '绑定软件
     Private Sub BindData()
-        Dim myrid As Integer = 3
         Dim pSql As New dbonet.ClDbo
         pSql.ModeOpen()
         pSql.ConOpen()
@@ -37,7 +36,6 @@ Public Class AddStrain
 
     '添加卡种
     Protected Sub ButtonServe_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
-        Dim myrid As Integer = 10
 
         Dim sjNumber As String = mSql.GetStringNumber(TextBoxsj.Text)
         Dim jgNumber As String = mSql.GetStringNumber(TextBoxjg.Text)

@@ -6,7 +6,6 @@ Public Class AddUser
     Private needAuth As String
 
     Protected Sub AddUser_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim myrid As Integer = 12
         needAuth = mSql.GetAuthority(Me.Page)
         If Not IsPostBack Then
             BindData()
@@ -15,7 +14,6 @@ Public Class AddUser
     End Sub
     '绑定软件
     Private Sub BindData()
-        Dim myrid As Integer = 2
         Dim pSql As New dbonet.ClDbo
         pSql.ModeOpen()
         pSql.ConOpen()
@@ -40,7 +38,6 @@ Public Class AddUser
 
     '添加用户账号
     Protected Sub ButtonServe_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
-        Dim myrid As Integer = 9
         If mSql.GetStringNumber(TextBoxzh.Text) = "" Or mSql.GetStringNumber(TextBoxmm.Text) = "" Or mSql.GetStringNumber(DropDownListrj.SelectedValue) = "" Then
             mSql.MsgBox(Me.Page, "填写信息不完整.")
             Exit Sub

@@ -18,7 +18,6 @@ Public Class Manager
     End Sub
 
     Private Sub BindList(ByVal ByPage As Integer) ''ByPage=0不跳转页码
-        Dim pageid As Integer = 17
         intRecordCount = GetRecordCount()
         LabelAllRs.Text = intRecordCount
         LabelPageSize.Text = intPageSize
@@ -37,7 +36,6 @@ Public Class Manager
         rptList.DataBind()
     End Sub
     Private Function GetRecordCount() As Integer
-        Dim pageid As Integer = 1
         Dim strWhere As String = ""
         Dim rstCount As Integer = 0
         Dim fsql As New dbonet.DbHelper
@@ -64,7 +62,6 @@ Public Class Manager
     End Function
 
     Public Function GetStrWhere() As String
-        Dim pageid As Integer = 16
         Dim strWhere As String = ""
         If Not fsql.Trimss(ttbSearch.Text) = "" Then
             strWhere = " (g_zh like '%" & SqlStr(fsql.Trimss(ttbSearch.Text)) & "%' or g_bz like '%" & SqlStr(fsql.Trimss(ttbSearch.Text)) & "%' or g_ssrj like '%" & SqlStr(fsql.Trimss(ttbSearch.Text)) & "%' or g_sjdl like '%" & SqlStr(fsql.Trimss(ttbSearch.Text)) & "%')"
@@ -133,7 +130,6 @@ Public Class Manager
 
 
     Protected Function Getg_zt(ByVal n As Object) As String
-        Dim pageid As Integer = 14
         If n = False Then
             Return "正常"
         Else
@@ -141,7 +137,6 @@ Public Class Manager
         End If
     End Function
     Protected Function Getg_lx(ByVal n As Object) As String
-        Dim pageid As Integer = 16
         If n = 0 Then
             Return "代理商"
         ElseIf n = 1 Then
@@ -153,7 +148,6 @@ Public Class Manager
         End If
     End Function
     Protected Function Getg_tjzd(ByVal n As Object) As String
-        Dim pageid As Integer = 7
         If n = False Then
             Return "禁止"
         Else
@@ -162,7 +156,6 @@ Public Class Manager
     End Function
 
     Protected Sub Buttonzhix_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Buttonzhix.Click
-        Dim pageid As Integer = 3
         Dim czzhi As String = fsql.Trimss(DropDownListcz.SelectedValue)
         If czzhi = "1" Then
             Dim wheresql As String = ""

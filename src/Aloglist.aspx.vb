@@ -23,7 +23,6 @@ Partial Public Class Aloglist
     End Sub
 
     Private Sub ShowOplog(ByVal flag As Integer) '0停留 1跳转到末页
-        Dim RowSum As Integer = 4
 
         AllRs = CountReCallnum()
 
@@ -51,7 +50,6 @@ Partial Public Class Aloglist
     End Sub
 
     Private Function CountReCallnum() As Integer
-        Dim RowSum As Integer = 3
         Dim WhereSQL As String = ""
         Dim AllRs As Integer = 0
         Dim GetDataReader As SqlClient.SqlDataReader
@@ -103,7 +101,6 @@ Partial Public Class Aloglist
     End Function
 
     Function WhereSQLit() As String
-        Dim RowSum As Integer = 17
         Dim WhereSQL As String = ""
 
         If ttbSearch.Text <> "" Then
@@ -153,7 +150,6 @@ Partial Public Class Aloglist
     End Sub
 
     Private Sub ShowDropDownListrj()
-        Dim RowSum As Integer = 6
 
         Dim mydata As New torvelin.dbonet.DbAccess()
 
@@ -234,7 +230,6 @@ Partial Public Class Aloglist
     End Function
 
     Protected Sub Buttonzhix_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonzhix.Click
-        Dim RowSum As Integer = 8
 
         Dim czzt As String = db.sqlit(DropDownListcz.SelectedValue)
         If czzt = "1" Then

@@ -8,7 +8,6 @@ Partial Public Class AutManager
     Dim conn As New torvelin.dbonet.CommonClass
     Dim Logname As String
     Protected Sub AutManager_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim times As Integer = 15
         Logname = conn.CheckManagerCookies(Me.Page)
 
         If Not IsPostBack Then
@@ -39,7 +38,6 @@ Partial Public Class AutManager
 
     End Sub
     Private Sub BindSoftwareTree(ByVal ssrj As String)
-        Dim times As Integer = 2
         Dim conndl As New torvelin.dbonet.CommonClass
         conndl.SetConfigConn()
         conndl.InitConn()
@@ -76,7 +74,6 @@ Partial Public Class AutManager
     End Sub
 
     Protected Sub ButtonServe_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
-        Dim times As Integer = 11
         Dim strJieguo As String = ""
         Dim carry As String = ""
         Dim categoriesStr As New StringBuilder()

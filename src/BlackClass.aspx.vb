@@ -9,7 +9,6 @@ Public Partial Class BlackClass
     Dim intAllPage As Integer               '总页数
 
     Protected Sub BlackClass_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        Dim times As Integer = 12
         LogerName = conn.CheckManagerCookies(Page)
         If IsPostBack = False Then
             If Request.Item("action") = "add" Then
@@ -22,7 +21,6 @@ Public Partial Class BlackClass
     End Sub
     '数据查询
     Private Sub BindData(Optional ByVal Tolast As Integer = 0)
-        Dim times As Integer = 17
         intAllRs = GetRecordCount()
         LabelAllRs.Text = intAllRs
         LabelPageSize.Text = dblPageSize
@@ -44,7 +42,6 @@ Public Partial Class BlackClass
     End Sub
 
     Private Function GetRecordCount() As Integer
-        Dim times As Integer = 16
         Dim zongshu As Integer = 0
         Dim strsqlpz As String = ""
         Dim conn1 As New torvelin.dbonet.CommonClass
@@ -69,7 +66,6 @@ Public Partial Class BlackClass
     End Function
 
     Public Function GetWhereClause() As String
-        Dim times As Integer = 17
         Dim strstr As String = ""
         If conn.CheckStr(ttbSearch.Text) <> "" Then
             strstr = " (b_user like '%" & conn.CheckStr(ttbSearch.Text) & "%' or b_jqm like '%" & conn.CheckStr(ttbSearch.Text) & "%' or b_ip like '%" & conn.CheckStr(ttbSearch.Text) & "%' or b_so like '%" & conn.CheckStr(ttbSearch.Text) & "%')"
@@ -110,7 +106,6 @@ Public Partial Class BlackClass
     End Sub
 
     Private Sub BindSoftwareList()
-        Dim times As Integer = 18
         Dim conn1 As New torvelin.dbonet.CommonClass
         conn1.SetConfigConn()
         conn1.InitConn()
@@ -178,7 +173,6 @@ Public Partial Class BlackClass
     End Function
 
     Protected Sub Buttonzhix_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Buttonzhix.Click
-        Dim times As Integer = 11
         Dim op As String = conn.CheckStr(DropDownListcz.SelectedValue)
         If op = "1" Then
             Dim sqlpz As String = ""

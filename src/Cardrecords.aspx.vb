@@ -24,7 +24,6 @@ Partial Class Cardrecords
     End Sub
 
     Private Sub ArticleBind(ByVal isEnd As Integer)
-        Dim iuf As Integer = 15
         allRs = TotalRecord()
         LabelAllRs.Text = allRs
         LabelPageSize.Text = pageSize
@@ -51,7 +50,6 @@ Partial Class Cardrecords
 
     '获取总记录数
     Private Function TotalRecord() As Integer
-        Dim iuf As Integer = 2
         Dim strWhere As String = ""
         Dim zongshu As Integer = 0
         Dim gjb As New torvelin.dbonet.CommonClass
@@ -95,7 +93,6 @@ Partial Class Cardrecords
 
     '获取检索SQL
     Public Function SearchSqlWhere() As String
-        Dim iuf As Integer = 15
         Dim strWhere As String = ""
 
         If ttbSearch.Text <> "" Then
@@ -157,7 +154,6 @@ Partial Class Cardrecords
 
     '绑定软件下拉列表
     Private Sub bindDL()
-        Dim iuf As Integer = 11
         Dim gjb As New torvelin.dbonet.CommonClass
         gjb.SetConfigConn()
         gjb.InitConn()
@@ -231,7 +227,6 @@ Partial Class Cardrecords
     End Function
 
     Protected Sub Buttonzhix_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonzhix.Click
-        Dim iuf As Integer = 8
         Dim init As String = gjb.CheckStr(DropDownListcz.SelectedValue)
         If init = "1" Then
             Dim ssrjstr As String = ""

@@ -16,7 +16,6 @@ Partial Public Class Dl_AddMoney
     End Sub
 
     Protected Sub Buttonjiakuan_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonjiakuan.Click
-        Dim MethodID As Integer = 6
         If TextBoxzh.Text = "" Then
 
             myconn.SubMessagebox(Me.Page, "请填写子代账号.")
@@ -71,7 +70,6 @@ Partial Public Class Dl_AddMoney
 
 
     Protected Sub Buttonjiank_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonjiank.Click
-        Dim MethodID As Integer = 14
 
         If TextBoxzh.Text = "" Then
             myconn.SubMessagebox(Me.Page, "请填写子代账号.")

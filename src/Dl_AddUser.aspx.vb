@@ -19,7 +19,6 @@ Partial Public Class Dl_AddUser
 
    
     Private Sub InitDropDownlist()
-        Dim MethodID As Integer = 15
 
         Dim dt As New DataTable()
         Dim dcName As DataColumn = New DataColumn("f", GetType(System.String))
@@ -77,7 +76,6 @@ Partial Public Class Dl_AddUser
 
 
     Protected Sub ButtonServe_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
-        Dim MethodID As Integer = 9
 
         Dim Dl_SSRJ As String = myconn.SqlFilter(DropDownListrj.SelectedValue)
 

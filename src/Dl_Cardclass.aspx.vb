@@ -131,7 +131,7 @@ Partial Public Class Dl_Cardclass
             Response.Redirect("../Login.aspx")
             Response.End()
         End If
-        Dim i, u As Integer
+        Dim u As Integer
         While ardr.Read
             add1 = ardr("r_sbm").ToString.Trim
             Dim sbms() As String = Split(kjhkj.gflfsnum, ", ")
@@ -260,7 +260,6 @@ Partial Public Class Dl_Cardclass
     Protected Sub Buttonzxqj_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonzxqj.Click
         Dim dfe As String = kjhkj.s(DropDownListqjcz.SelectedValue)
         Dim dfsdf As String = kjhkj.s(TextBoxqj.Text)
-        Dim ddsd As String = kjhkj.s(DropDownListrj.SelectedValue)
         If dfe = "4" Then
             If dfsdf = "" Then
                  kjhkj.RengMessageBox(Page, "请在输入框中输入软件识别码.")

@@ -113,7 +113,7 @@ NewKM:
 
     Private Function CheckSqlstr(ByVal strSearch As String) As Integer
         strSearch = LCase(strSearch)
-        Dim strWord As String, strArray As String
+        Dim strArray As String
         strArray = "exec|select|drop|alter|exists|union|and|or|xor|order|mid|asc|execute|xp_cmdshell|insert|update|delete|join|declare|char|sp_oacreate|wscript.shell|xp_regwrite|'|;|--"
         Dim strwordArray() As String
         strwordArray = Split(strArray, "|")

@@ -146,8 +146,8 @@ Partial Public Class Dl_Manager
         Return CInt(mystr(0))
     End Function
 
-    Protected Function Getg_zt(ByVal object_0 As Object) As String
-        If object_0 = False Then
+    Protected Function Getg_zt(ByVal value As Object) As String
+        If value = False Then
             Return "正常"
         Else
             Return "<font color='#FF0000'>锁定</font>"
@@ -155,8 +155,8 @@ Partial Public Class Dl_Manager
 
     End Function
 
-    Protected Function Getg_tjzd(ByVal object_0 As Object) As String
-        If object_0 = False Then
+    Protected Function Getg_tjzd(ByVal value As Object) As String
+        If value = False Then
             Return "禁止"
         Else
             Return "<font color='#FF0000'>允许</font>"

@@ -7,7 +7,6 @@ Public Class EditUser
     Private c_myname As String
 
     Protected Sub EditUser_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim myFunctionId As Integer = 15
         c_myname = _dboface.GetMyname(Page) '取出自己的用户名
 
         If Not IsPostBack Then
@@ -67,7 +66,6 @@ Public Class EditUser
     End Sub
 
     Protected Sub ButtonServe_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonServe.Click
-        Dim myFunctionId As Integer = 16
         '读表单
         If _dboface.SqlString(TextBoxzh.Text) = "" Or _dboface.SqlString(TextBoxmm.Text) = "" Or _dboface.SqlString(DropDownListrj.SelectedValue) = "" Then
             _dboface.JsAlert(Page, "填写信息不完整.")
@@ -138,7 +136,6 @@ Public Class EditUser
 
     End Sub
     Public Function CheckTrue(ByVal Bools As Boolean) As String
-        Dim myFunctionId As Integer = 1
         If Bools = True Then
             Return "1"
         Else
@@ -146,7 +143,6 @@ Public Class EditUser
         End If
     End Function
     Private Sub GetRjist()
-        Dim myFunctionId As Integer = 13
         Dim _dbone As New dbonet.iface
         _dbone.InitConnection()
         '打开数据库读取软件

@@ -3,7 +3,6 @@ Public Class Main_Index
     Inherits System.Web.UI.Page
     Dim gc1 As New dbonet.CommonClass
     Protected Sub Main_Index_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim i As Integer = 17
         Dim leix As String = gc1.GetCookie(Page, "Admin", "leix")
         If leix = "1" Then
         Else

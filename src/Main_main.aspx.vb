@@ -8,7 +8,6 @@ Partial Public Class Main_main
     Private fsql As New dbonet.DbHelper
 
     Protected Sub Main_main_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Dim pageid As Integer = 10
         If Not IsPostBack Then
             Dim username As String = ""
             Dim password As String = ""

@@ -3,7 +3,6 @@ Partial Public Class Main_top
     Inherits System.Web.UI.Page
     Dim fsql As New dbonet.DbHelper
     Protected Sub Main_top_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Dim pageid As Integer = 19
         If fsql.CookieValue(Me.Page, "Admin", "leix") <> "1" Then
             Response.Redirect("../Login.aspx")
             Response.End()

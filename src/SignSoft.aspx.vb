@@ -12,7 +12,6 @@ Partial Public Class SignSoft
 
     Dim currentUser As String
     Protected Sub SignSoft_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim 软件版本号 As Integer = 14
         currentUser = dbHelper.CheckManagerCookies(Me.Page)
 
         Dim sjm As String = ""

@@ -14,7 +14,6 @@ Public Class SoftClass
     Dim totalRecords, currentPage, totalPages As Integer
 
     Protected Sub SoftClass_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim 软件版本号 As Integer = 14
         currentUser = dbHelper.CheckManagerCookies(Me.Page)
         If Not IsPostBack Then
             If Request("action") = "add" Then
@@ -30,7 +29,6 @@ Public Class SoftClass
         '3.2 获得总页数
         '3.3 获得当前页
         '4、构造SQL语句，绑定
-        Dim 软件版本号 As Integer = 2
         totalRecords = GetRecordCount()             '总记录数
         LabelAllRs.Text = totalRecords
         LabelPageSize.Text = PageSize
@@ -53,7 +51,6 @@ Public Class SoftClass
     Private Function GetRecordCount() As Integer
         '1.用户的权限，系统管理员可以查看所有用户
         '2.求总记录数
-        Dim 软件版本号 As Integer = 3
         Dim sql As String = ""
         Dim zongjilushu As Integer = 0
         Dim ms As New torvelin.dbonet.CommonClass
@@ -78,7 +75,6 @@ Public Class SoftClass
     End Function
 
     Public Function GetSearchWhere() As String
-        Dim 软件版本号 As Integer = 17
         Dim where1 As String = ""
         If ttbSearch.Text <> "" Then
             where1 = " (r_mc like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%' or r_sbm like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%' or r_bb like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%' or r_gg like '%" & dbHelper.CheckStr(ttbSearch.Text) & "%')"
@@ -146,7 +142,6 @@ Public Class SoftClass
     End Function
 
     Protected Function Getr_zt(ByVal value As Object) As String
-        Dim 软件版本号 As Integer = 8
         If value.ToString() = "0" Then
             Return "免费开放"
         ElseIf value.ToString() = "1" Then
@@ -156,7 +151,6 @@ Public Class SoftClass
         End If
     End Function
     Protected Function Getr_zcms(ByVal value As Object) As String
-        Dim 软件版本号 As Integer = 9
         If value.ToString() = "0" Then
             Return "关闭注册"
         ElseIf value.ToString() = "1" Then
@@ -170,7 +164,6 @@ Public Class SoftClass
         End If
     End Function
     Protected Function Getr_bdms(ByVal value As Object) As String
-        Dim 软件版本号 As Integer = 0
         If value.ToString() = "0" Then
             Return "关闭绑定"
         ElseIf value.ToString() = "1" Then
@@ -182,7 +175,6 @@ Public Class SoftClass
         End If
     End Function
     Protected Function Getr_jbms(ByVal value As Object) As String
-        Dim 软件版本号 As Integer = 12
         If value.ToString() = "0" Then
             Return "关闭解绑"
         ElseIf value.ToString() = "1" Then
@@ -196,7 +188,6 @@ Public Class SoftClass
         End If
     End Function
     Protected Sub Buttonzhix_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Buttonzhix.Click
-        Dim 软件版本号 As Integer = 15
         Dim czbshi As String = dbHelper.CheckStr(DropDownListcz.SelectedValue)
         If czbshi = "1" Then
             Dim wherezz As String = ""

@@ -51,7 +51,6 @@ Partial Public Class StrainClass
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function fenyezong() As Integer
-        Dim rone As Integer = 0 '总数
         Dim sc As String = "" '查询语句
         Dim rs As Integer = 0 '取出总记录数
         Dim sdata As New dbonet.DbHelper '数据操作类
@@ -75,7 +74,6 @@ Partial Public Class StrainClass
     ''' <returns></returns>
     ''' <remarks></remarks>
     Function pPromise() As String
-        Dim rone As Integer = 0
         Dim sc As String = ""
         '生成查询语句
         If ttbSearch.Text <> "" Then

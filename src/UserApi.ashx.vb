@@ -7,7 +7,6 @@ Public Class UserApi
 #Region "请求函数"
     Private Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
         Dim GU As New dbonet.CommonClass
-        Dim PackNo As Integer = 11
         Dim ActionName As String = Trim(HttpContext.Current.Request.QueryString("action"))
         Select Case ActionName
             Case "Validcode"
@@ -110,7 +109,6 @@ Public Class UserApi
 
 #Region "公共函数"
     Public Function Param(ByVal Pname As String) As String
-        Dim PackNo As Integer = 2
         Dim GU As New dbonet.CommonClass
         Dim ReadType As String
         ReadType = Trim(GU.sysReadParam("VisitMode"))
@@ -182,7 +180,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function GetSoftInfo(ByVal AppCode As String) As SoftInfo
-        Dim PackNo As Integer = 15
         Dim GU As New dbonet.CommonClass
         Dim Str As SoftInfo
         Str = LocalStruct()
@@ -248,7 +245,6 @@ Public Class UserApi
     ''' <param name="Sign"></param>
     ''' <returns></returns>
     Public Function Communication(ByVal UserName As String, ByVal Mark As String, ByVal AppCode As String, ByVal Ed As String, ByVal Key As String, ByVal Sign As String) As String
-        Dim PackNo As Integer = 2
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim JQM As String = GU.CheckDataValid(Mark)
@@ -361,7 +357,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function GetInfo(ByVal AppCode As String) As String
-        Dim PackNo As Integer = 1
         Dim GU As New dbonet.CommonClass
         Dim SBM As String = GU.CheckDataValid(AppCode)
         Dim UStr As LocalVars = LocalVariable()
@@ -413,7 +408,6 @@ Public Class UserApi
     ''' <param name="Sign">数据验证签名</param>
     ''' <returns></returns>
     Public Function GetStaticData(ByVal UserName As String, ByVal UserPwd As String, ByVal AppCode As String, ByVal Tp As String, ByVal Key As String, ByVal Sign As String) As String
-        Dim PackNo As Integer = 8
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
@@ -589,7 +583,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function GetExpireTime(ByVal UserName As String, ByVal Vercode As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 12
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         If RU = "" Or AppCode = "" Then
@@ -656,7 +649,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function Login(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal Mark As String, ByVal Vercode As String, ByVal CD As String, ByVal SignData As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 10
         Dim GU As New dbonet.CommonClass
         '安全过滤 Start
         Dim RU As String = GU.CheckDataValid(UserName)
@@ -823,7 +815,6 @@ Public Class UserApi
         End If
         If DR.Read Then
             Dim Dq As Date = CDate(DR("y_dq"))
-            Dim Pwd As String = CStr(DR("y_mm"))
             Dim Tn As Date = Now()
             If RU <> DR("y_zh") Or RP <> DR("y_mm") Then
                 GU.WriteLogEnd()
@@ -1022,7 +1013,6 @@ Public Class UserApi
     ''' </summary>
     ''' <returns></returns>
     Public Function Reg(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal MAC As String, ByVal HD As String, ByVal UStr As LocalVars, ByVal UX As SoftInfo) As String
-        Dim PackNo As Integer = 1
         Dim GU As New dbonet.CommonClass
         GU.ConnOpen()
         If UX.RegStatus = 1 Then
@@ -1218,7 +1208,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function TrialLogin(ByVal Mac As String, ByVal PCName As String, ByVal Machine As String, ByVal CD As String, ByVal SignData As String, ByVal Vercode As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 17
         Dim GU As New dbonet.CommonClass
         Dim PCN As String = GU.CheckDataValid(PCName)
         Dim MACID As String = GU.CheckDataValid(Mac)
@@ -1494,7 +1483,6 @@ Public Class UserApi
     ''' <param name="Agent"></param>
     ''' <returns></returns>
     Public Function Regin(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal GameName As String, ByVal Card As String, ByVal Vercode As String, ByVal AppCode As String, ByVal Agent As String) As String
-        Dim PackNo As Integer = 9
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
@@ -1657,7 +1645,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function CardReCharge(ByVal UserName As String, ByVal Card As String, ByVal Machine As String, ByVal Referee As String, ByVal Vercode As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 19
         Dim SubMoth As String = ""
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
@@ -1880,7 +1867,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function ChangeBinding(ByVal UserName As String, ByVal UserPwd As String, ByVal Machine As String, ByVal Mark As String, ByVal Vercode As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 15
         Dim GU As New dbonet.CommonClass
         Dim binduser As String = GU.CheckDataValid(UserName)
         Dim bindpwd As String = GU.CheckDataValid(UserPwd)
@@ -2028,7 +2014,6 @@ Public Class UserApi
     ''' <param name="UserPwd"></param>
     ''' <returns></returns>
     Public Function UpdatePwd(ByVal UserName As String, ByVal UserPwd As String, ByVal NewUserPwd As String, ByVal VerCode As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 2
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
@@ -2092,7 +2077,6 @@ Public Class UserApi
     ''' <param name="AppCode"></param>
     ''' <returns></returns>
     Public Function OrderReCharge(ByVal UserName As String, ByVal Machine As String, ByVal ItemNo As String, ByVal OrderNo As String, ByVal Vercode As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 11
         Dim GU As New dbonet.CommonClass
         Dim ItemID As String = GU.CheckDataValid(ItemNo)
         Dim RU As String = GU.CheckDataValid(UserName)
@@ -2138,7 +2122,6 @@ Public Class UserApi
             Dim AppSecret As String = CStr(DR("z_appsecret"))
             Dim SessionKey As String = CStr(DR("z_skey"))
             Dim ApiUrl As String = CStr(DR("z_papi"))
-            Dim Notes As String = CStr(DR("z_bz"))
             GU.WriteLogEnd()
             DR.Close()
             DR.Dispose()
@@ -2257,7 +2240,6 @@ Public Class UserApi
     ''' <param name="Sign">签名 md5加密</param>
     ''' <returns></returns>
     Public Function ExitLogin(ByVal UserName As String, ByVal Mark As String, ByVal AppCode As String, ByVal Ed As String, ByVal Key As String, ByVal Sign As String) As String
-        Dim PackNo As Integer = 11
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim JQM As String = GU.CheckDataValid(Mark)
@@ -2374,7 +2356,6 @@ Public Class UserApi
     ''' <param name="Tally">要扣除的点数</param>
     ''' <returns></returns>
     Public Function Discount(ByVal UserName As String, ByVal UserPwd As String, ByVal Tally As String, ByVal AppCode As String, ByVal Key As String, ByVal Sign As String) As String
-        Dim PackNo As Integer = 13
         Dim GU As New dbonet.CommonClass
         Dim RU As String = GU.CheckDataValid(UserName)
         Dim RP As String = GU.CheckDataValid(UserPwd)
@@ -2555,7 +2536,6 @@ Public Class UserApi
     ''' </summary>
     ''' <returns></returns>
     Public Function CheckIP(ByVal UserName As String, ByVal JQM As String, ByVal AppCode As String) As String
-        Dim PackNo As Integer = 5
         Dim GU As New dbonet.CommonClass
         Dim Ctr As String = "b_ip='" & GU.GetUserIP & "'"
         If UserName <> "" Then Ctr = Ctr & " or b_user='" & UserName & "'"
@@ -2586,7 +2566,6 @@ Public Class UserApi
     ''' <param name="SQL_Time"></param>
     ''' <returns></returns>
     Public Function SR(SQL_Time As String) As String
-        Dim PackNo As Integer = 11
         If Not IsDate(SQL_Time) Then
             SQL_Time = Now()
         End If

@@ -24,7 +24,6 @@ Partial Public Class loglist
     End Sub
     '页码信息加载
     Private Sub TosPage(ByVal flag As Integer)
-        Dim i As Integer = 6
         AllRecords = SelectRecords()
 
         LabelAllRs.Text = AllRecords
@@ -49,7 +48,6 @@ Partial Public Class loglist
     End Sub
 #Region "取得记录数"
     Private Function SelectRecords() As Integer
-        Dim i As Integer = 6
         Dim mys As String = ""
         Dim count As Integer = 0
         Dim gc As New dbonet.CommonClass
@@ -90,7 +88,6 @@ Partial Public Class loglist
         Return mydata.Tables(0).Copy
     End Function
     Public Function seachstr() As String
-        Dim i As Integer = 17
         Dim mys As String = ""
         If ttbSearch.Text <> "" Then
             mys = " (l_ip like '%" & gc1.CheckStr(ttbSearch.Text) & "%' or l_user like '%" & gc1.CheckStr(ttbSearch.Text) & "%' or l_mark like '%" & gc1.CheckStr(ttbSearch.Text) & "%')"
@@ -135,7 +132,6 @@ Partial Public Class loglist
         Call TosPage(0)
     End Sub
     Private Sub BindSoftwareList()
-        Dim i As Integer = 12
         Dim gc As New dbonet.CommonClass
 
         gc.SetConfigConn()
@@ -220,7 +216,6 @@ Partial Public Class loglist
         Return strs(0)
     End Function
     Protected Sub Buttonzhix_Click(sender As Object, e As EventArgs) Handles Buttonzhix.Click
-        Dim i As Integer = 15
         Dim selecti As String = gc1.CheckStr(DropDownListcz.SelectedValue)
         If selecti = "1" Then
             Dim mysfd As String = ""

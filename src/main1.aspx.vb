@@ -52,8 +52,6 @@ Partial Class Main_main1
                 Response.End()
             End If
             If sdr.Read() Then
-                Dim guid As String = sdr("g_id").ToString.Trim
-                Dim xzh As String = sdr("g_zh").ToString.Trim
 
                 If Convert.ToInt32(sdr("g_lx")) = 1 Then
                     lx = "管理员"
