@@ -11,37 +11,35 @@ Public Class ValidateCode
         Return BitConverter.ToInt32(bytes, 0) And Integer.MaxValue
     End Function
     Public Function CreateRandomCode(ByVal codeCount As Integer) As String
-        Dim num() As Integer
-        Dim num2() As Integer
-        Dim num5 As Integer
-        ReDim num(codeCount)
-        ReDim num2(codeCount)
+        Dim numbers() As Integer
+        Dim digits() As Integer
+        Dim index As Integer
+        ReDim numbers(codeCount)
+        ReDim digits(codeCount)
         Dim result As String = ""
-        Dim i As Integer
-        i = NewSeed()
-        Dim r As New Random(i)
-        Dim long1 As Integer = Int(r.Next(0, Integer.MaxValue - (10000 * (codeCount))))
-        Dim num10(codeCount) As Integer
-        For num5 = 0 To codeCount - 1
-            long1 = long1 + 10000
-            num10(num5) = long1
+        Dim r As New Random(NewSeed())
+        Dim seed As Integer = r.Next(0, Integer.MaxValue - (10000 * (codeCount)))
+        Dim seeds(codeCount) As Integer
+        For index = 0 To codeCount - 1
+            seed = seed + 10000
+            seeds(index) = seed
         Next
         '构造codeCount个数字
-        For num5 = 0 To codeCount - 1
-            Dim ro As New Random(num10(num5))
-            Dim int1 As Integer = CInt(1 * Int(Math.Pow(10, CType(codeCount, Double))))
-            num(num5) = ro.Next(int1, Integer.MaxValue)
+        For index = 0 To codeCount - 1
+            Dim ro As New Random(seeds(index))
+            Dim minimum As Integer = CInt(Math.Pow(10, codeCount))
+            numbers(index) = ro.Next(minimum, Integer.MaxValue)
         Next
         ' Pick one random digit from each number
-        For num5 = 0 To codeCount - 1
-            Dim strro As String = num(num5).ToString
+        For index = 0 To codeCount - 1
+            Dim strro As String = numbers(index).ToString
             Dim len As Integer = strro.Length
             Dim ro As New Random(NewSeed())
             Dim pos As Integer = ro.Next(0, len)
-            num2(num5) = Integer.Parse(strro.Substring(pos, 1))
+            digits(index) = Integer.Parse(strro.Substring(pos, 1))
         Next
-        For num5 = 0 To codeCount - 1
-            result = result & num2(num5).ToString()
+        For index = 0 To codeCount - 1
+            result = result & digits(index).ToString()
         Next
         Return result
     End Function
@@ -114,8 +112,6 @@ Public Class ValidateCode
             HttpContext.Current.Response.BinaryWrite(ms.ToArray())
             ms.Dispose()
 
-        Catch
-            Throw
         Finally
 
             g.Dispose()
