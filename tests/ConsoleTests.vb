@@ -18,7 +18,7 @@ Public Class ConsoleTests
         Assert.Equal("admin", b.Label("Labeldqzh"))
         For Each link As String In {"Main_main.aspx", "SoftClass.aspx", "SoftClass.aspx?action=add", "StrainClass.aspx?action=add", "Cardclass.aspx?action=add",
                                    "Userclass.aspx?action=add", "Admin_user_infolist.aspx", "AddManager.aspx", "BlackClass.aspx?action=add",
-                                   "Cardrecords.aspx", "____.aspx", "loglist.aspx", "Aloglist.aspx"}
+                                   "Cardrecords.aspx", "Tryclass.aspx", "loglist.aspx", "Aloglist.aspx"}
             Assert.Contains("href=""" & link & """ target=""main""", b.Html)
         Next
         Assert.Contains("href=""../Login.aspx""", b.Html)

@@ -50,7 +50,7 @@ Public Class RecordTests
     <InlineData("loglist", "jdlog", "l_ssrj", "l_mark", "l_time")>
     <InlineData("Aloglist", "adlog", "d_ssrj", "d_mark", "d_time")>
     <InlineData("BlackClass", "jdblack", "b_ssrj", "b_user", "")>
-    <InlineData("____", "sylb", "s_ssrj", "s_jqm", "s_zhsysj")>
+    <InlineData("Tryclass", "sylb", "s_ssrj", "s_jqm", "s_zhsysj")>
     Public Sub ListSearchesFiltersAndPages(ByVal page As String, ByVal table As String, ByVal softCol As String, ByVal textCol As String, ByVal timeCol As String)
         Dim s As String = Site.NewSoft("admin")
         For i As Integer = 1 To 16
@@ -92,7 +92,7 @@ Public Class RecordTests
     <InlineData("loglist", "jdlog", "l_ssrj", "l_mark", "请在输入框中输入操作账号.", "5,6")>
     <InlineData("Aloglist", "adlog", "d_ssrj", "d_mark", "请在输入框中输入操作账号.", "5,6")>
     <InlineData("BlackClass", "jdblack", "b_ssrj", "b_user", "", "3")>
-    <InlineData("____", "sylb", "s_ssrj", "s_jqm", "", "3")>
+    <InlineData("Tryclass", "sylb", "s_ssrj", "s_jqm", "", "3")>
     Public Sub AuthorIsHeldToOwnSoftware(ByVal page As String, ByVal table As String, ByVal softCol As String, ByVal textCol As String, ByVal op3Empty As String, ByVal adminOps As String)
         Dim author As String = Nothing
         Dim b As Site = Site.AuthorSite(author)
@@ -239,10 +239,10 @@ Public Class RecordTests
         Dim one As Integer = Row("sylb", "s_id", "s_jqm", "one" & s, "s_ssrj", s)
         Row("sylb", "s_id", "s_jqm", "two" & s, "s_ssrj", s)
         Dim b As Site = Site.AdminSite()
-        Open(b, "____", s)
+        Open(b, "Tryclass", s)
         Assert.Equal("成功删除选中数据:1个", Exec(b, "1", "", one))
         Assert.Equal(1, Count("sylb", "s_ssrj", s))
-        Open(b, "____", s)
+        Open(b, "Tryclass", s)
         Assert.Equal("成功清空所有软件的全部试用记录.", ClearAll(b, "3", "sylb", "s_id", "s_ssrj", s))
         Assert.Equal(0, Count("sylb", "s_ssrj", s))
     End Sub

@@ -13,7 +13,7 @@
     <li><a href="Admin_user_infolist.aspx" target="main">管理列表</a> <a href="AddManager.aspx" target="main">添加</a></li>
     <li><a href="BlackClass.aspx" target="main">黑名单</a> <a href="BlackClass.aspx?action=add" target="main">添加</a></li>
     <li><a href="Cardrecords.aspx" target="main">充值记录</a></li>
-    <li><a href="____.aspx" target="main">试用记录</a></li>
+    <li><a href="Tryclass.aspx" target="main">试用记录</a></li>
     <li><a href="loglist.aspx" target="main">客户端日志</a></li>
     <li><a href="Aloglist.aspx" target="main">管理日志</a></li>
     <li><a href="../Login.aspx" target="_top">退出</a></li>
