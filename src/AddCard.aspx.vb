@@ -59,7 +59,7 @@ Partial Public Class AddCard
         Dim readDb As New dbonet.CommonClass
         readDb.SetConfigConn()
         readDb.InitConn()
-        Dim reader As SqlDataReader = CType(readDb.GetReader(sql), SqlDataReader)
+        Dim reader As SqlDataReader = readDb.GetReader(sql)
         If IsNothing(reader) Then
             readDb.CloseConn()
             helper.showmsg(Me.Page, "此卡种不可用.")

@@ -64,7 +64,7 @@ Partial Public Class Aloglist
             WhereSQL = "where " & WhereSQL
         End If
 
-        GetDataReader = CType((mydata.get_Reader("select count(d_id) as zongshu from [adlog] " & WhereSQL)), SqlClient.SqlDataReader)
+        GetDataReader = mydata.get_Reader("select count(d_id) as zongshu from [adlog] " & WhereSQL)
 
         If IsNothing(GetDataReader) Then
             mydata.Close()

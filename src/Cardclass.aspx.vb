@@ -51,7 +51,7 @@ Public Class Cardclass
         If Not wstr = "" Then
             wstr = "where " & wstr
         End If
-        sqldatareader = CType(Sqlhelper.Select_Datareader("select count(k_id) as zongshu from [kb] " & wstr), SqlDataReader)
+        sqldatareader = Sqlhelper.Select_Datareader("select count(k_id) as zongshu from [kb] " & wstr)
         If IsNothing(sqldatareader) Then
             Sqlhelper.close_transaction()
             Return 0

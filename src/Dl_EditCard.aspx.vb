@@ -10,7 +10,7 @@ Public Class Dl_EditCard
             Dim Connection As New dbonet.DbHelper
             Connection.dbstart()
             Connection.dbopen()
-            Dim Reader As SqlDataReader = CType(Connection.runsql("select k_km,k_bz from [kb] where k_id=" & kid & " and k_zkr='" & Sjdl & "'"), SqlDataReader)
+            Dim Reader As SqlDataReader = Connection.runsql("select k_km,k_bz from [kb] where k_id=" & kid & " and k_zkr='" & Sjdl & "'")
             If IsNothing(Reader) Then
                 Connection.dbclose()
                 GetValue.JS_Alert(Me.Page, "读取数据错误.")
@@ -45,7 +45,7 @@ Public Class Dl_EditCard
         Dim km As String
         Connection.dbstart()
         Connection.dbopen()
-        Dim Reader As SqlDataReader = CType(Connection.runsql("select k_ssrj from [kb] where  k_km='" & GetValue.Sqlinput(TextBoxkm.Text) & "' and k_id=" & RequestId() & " and k_zkr='" & Sjdl & "'"), SqlDataReader)
+        Dim Reader As SqlDataReader = Connection.runsql("select k_ssrj from [kb] where  k_km='" & GetValue.Sqlinput(TextBoxkm.Text) & "' and k_id=" & RequestId() & " and k_zkr='" & Sjdl & "'")
         If IsNothing(Reader) Then
             Connection.dbclose()
             GetValue.JS_Alert(Me.Page, "原始卡密不存在.")

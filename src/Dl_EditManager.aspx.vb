@@ -10,7 +10,7 @@ Public Class Dl_EditManager
             Dim Connection As New dbonet.DbHelper
             Connection.dbstart()
             Connection.dbopen()
-            Dim Reader As SqlDataReader = CType(Connection.runsql("select * from [glb] where g_id=" & kid & " and g_sjdl='" & Sjdl & "'"), SqlDataReader)
+            Dim Reader As SqlDataReader = Connection.runsql("select * from [glb] where g_id=" & kid & " and g_sjdl='" & Sjdl & "'")
             If IsNothing(Reader) Then
                 Connection.dbclose()
                 GetValue.JS_Alert(Me.Page, "读取数据错误.")

@@ -10,7 +10,7 @@ Public Class Dl_EditUser
             Dim Connection As New dbonet.DbHelper
             Connection.dbstart()
             Connection.dbopen()
-            Dim Reader As SqlDataReader = CType(Connection.runsql("select * from [yhb] where y_id=" & uid & " and y_ssdl='" & Sjdl & "'"), SqlDataReader)
+            Dim Reader As SqlDataReader = Connection.runsql("select * from [yhb] where y_id=" & uid & " and y_ssdl='" & Sjdl & "'")
             If IsNothing(Reader) Then
                 Connection.dbclose()
                 GetValue.JS_Alert(Me.Page, "读取数据错误.")

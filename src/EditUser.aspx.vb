@@ -29,7 +29,7 @@ Public Class EditUser
             Dim _Dbhelp As New dbonet.iface
             _Dbhelp.InitConnection()
             _Dbhelp.OpenConnection()
-            Dim DataReader As SqlDataReader = CType(_Dbhelp.ExecuteReader("select * from [yhb] where y_id=" & y_id & rjtj), SqlDataReader)
+            Dim DataReader As SqlDataReader = _Dbhelp.ExecuteReader("select * from [yhb] where y_id=" & y_id & rjtj)
             If IsNothing(DataReader) = True Then
                 _Dbhelp.CloseConnection()
                 _dboface.JsAlert(Page, "读取数据错误")

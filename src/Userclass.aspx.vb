@@ -27,7 +27,7 @@ Public Class Userclass
         AllRs = GetRs()
         LabelAllRs.Text = AllRs
         LabelPageSize.Text = PageSize
-        AllPage = m_dbo.GetBack(CType(AllRs / PageSize, Double))
+        AllPage = m_dbo.GetBack(AllRs / PageSize)
         If [nothing] = 1 Then
             NowPage = AllPage
         End If
