@@ -10,15 +10,15 @@ Imports System.Web.UI.HtmlControls
 Imports torvelin.dbonet
 Partial Public Class Dl_Cardclass
     Inherits System.Web.UI.Page
-    Private kjhkj As New dbonet.DbHelper
+    Private helper As New dbonet.DbHelper
     Dim Admin As String
-    Dim PageSize As Integer = kjhkj.Gs("PageSize")
+    Dim PageSize As Integer = helper.GetConfig("PageSize")
     Dim AllRs As Integer
     Dim AllPagesize As Integer
     Dim nowallPage As Integer
 
     Protected Sub Dl_Cardclass_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Admin = kjhkj.getadminion(Me.Page)
+        Admin = helper.GetLogin(Me.Page)
         If Page.IsPostBack = False Then
             If Request("action") = "add" Then
                 Page.RegisterStartupScript("", "<script>showDiloger('Dl_AddCard.aspx',470,345,'添加充值卡');</script>")
@@ -29,12 +29,12 @@ Partial Public Class Dl_Cardclass
     End Sub
 
 
-    Private Sub Listclass(ByVal istP As Integer)
+    Private Sub Listclass(ByVal GoTopage As Integer)
         AllRs = GetRecordCount()
         LabelAllRs.Text = AllRs
         LabelPageSize.Text = PageSize
-        AllPagesize = kjhkj.gx(AllRs / PageSize)
-        If istP = 1 Then
+        AllPagesize = helper.PageCeiling(AllRs / PageSize)
+        If GoTopage = 1 Then
             nowallPage = AllPagesize
         End If
         If nowallPage < 1 Then
@@ -49,42 +49,42 @@ Partial Public Class Dl_Cardclass
     End Sub
     Private Function GetRecordCount() As Integer
         Dim sTempSql As String = ""
-        Dim io As Integer = 0
-        Dim kcmk As New dbonet.DbHelper
-        kcmk.wjkaishi()
-        kcmk.yundongcmk()
+        Dim total As Integer = 0
+        Dim db As New dbonet.DbHelper
+        db.InitConnection()
+        db.OpenDB()
         sTempSql = searchsql()
         If sTempSql <> "" Then
             sTempSql = "where " & sTempSql
         End If
         Dim mdr As SqlClient.SqlDataReader
-        mdr = kcmk.wjend("select count(k_id) as zongshu from [kb] " & sTempSql)
+        mdr = db.SqlQueryReader("select count(k_id) as zongshu from [kb] " & sTempSql)
         If IsNothing(mdr) = True Then
-            kcmk.JsyundongCMK()
+            db.CloseDB()
             mdr?.Close()
             mdr?.Dispose()
             Return 0
         End If
         If mdr.Read Then
-            io = mdr("zongshu").ToString.Trim
+            total = mdr("zongshu").ToString.Trim
         End If
-        kcmk.JsyundongCMK()
+        db.CloseDB()
         mdr.Close()
         mdr.Dispose()
-        Return io
+        Return total
     End Function
 
     Function searchsql() As String
         Dim sTempStr As String = ""
         If ttbSearch.Text <> "" Then
-            sTempStr = " (k_km like '%" & kjhkj.s(ttbSearch.Text) & "%' or k_bz like '%" & kjhkj.s(ttbSearch.Text) & "%')"
+            sTempStr = " (k_km like '%" & helper.SqlFilter(ttbSearch.Text) & "%' or k_bz like '%" & helper.SqlFilter(ttbSearch.Text) & "%')"
         End If
 
         If DropDownListrj.SelectedValue <> "" Then
             If sTempStr = "" Then
-                sTempStr = "k_ssrj='" & kjhkj.s(DropDownListrj.SelectedValue) & "'"
+                sTempStr = "k_ssrj='" & helper.SqlFilter(DropDownListrj.SelectedValue) & "'"
             Else
-                sTempStr = "k_ssrj='" & kjhkj.s(DropDownListrj.SelectedValue) & "' and " & sTempStr
+                sTempStr = "k_ssrj='" & helper.SqlFilter(DropDownListrj.SelectedValue) & "' and " & sTempStr
             End If
         End If
 
@@ -98,14 +98,14 @@ Partial Public Class Dl_Cardclass
     End Function
 
     Private Function GetRecordFromPage(ByVal PageCurrent As Integer, ByVal PageSize As Integer) As DataTable
-        Dim kcmk As New dbonet.DbHelper
+        Dim db As New dbonet.DbHelper
         Dim sTempSql As String = ""
-        sTempSql = kcmk.GetRecordFromPage("[kb]", searchsql, "k_id", PageSize, PageCurrent)
-        kcmk.wjkaishi()
-        kcmk.yundongcmk()
-        Dim kjdr As DataSet = kcmk.wjDataSet(sTempSql)
-        kcmk.JsyundongCMK()
-        Return kjdr.Tables(0).Copy
+        sTempSql = db.GetRecordFromPage("[kb]", searchsql, "k_id", PageSize, PageCurrent)
+        db.InitConnection()
+        db.OpenDB()
+        Dim ds As DataSet = db.SqlQueryDataSet(sTempSql)
+        db.CloseDB()
+        Return ds.Tables(0).Copy
     End Function
 
     Protected Sub DropDownList1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -118,14 +118,14 @@ Partial Public Class Dl_Cardclass
         Dim dsbm As New DataColumn("r_sbm", GetType(String))
         dttmp1.Columns.Add(dccf)
         dttmp1.Columns.Add(dsbm)
-        Dim kjdr As New dbonet.DbHelper
+        Dim db As New dbonet.DbHelper
         Dim ardr As SqlClient.SqlDataReader
         Dim add1 As String = ""
-        kjdr.wjkaishi()
-        kjdr.yundongcmk()
-        ardr = kjdr.wjend("select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc")
+        db.InitConnection()
+        db.OpenDB()
+        ardr = db.SqlQueryReader("select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc")
         If IsNothing(ardr) Then '想检查记录集是否为空
-            kjdr.JsyundongCMK()
+            db.CloseDB()
             ardr?.Close()
             ardr?.Dispose()
             Response.Redirect("../Login.aspx")
@@ -134,7 +134,7 @@ Partial Public Class Dl_Cardclass
         Dim u As Integer
         While ardr.Read
             add1 = ardr("r_sbm").ToString.Trim
-            Dim sbms() As String = Split(kjhkj.gflfsnum, ", ")
+            Dim sbms() As String = Split(helper.GetDLRJ, ", ")
             For u = 0 To UBound(sbms)
                 If sbms(u) = add1 Then
 
@@ -149,7 +149,7 @@ Partial Public Class Dl_Cardclass
         dtrrc(0) = "全部软件"
         dtrrc(1) = ""
         dttmp1.Rows.Add(dtrrc)
-        kjdr.JsyundongCMK()
+        db.CloseDB()
         ardr.Close()
         ardr.Dispose()
 
@@ -208,89 +208,89 @@ Partial Public Class Dl_Cardclass
 
 
     Protected Sub Buttonzhix_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonzhix.Click
-        Dim dfe As String = kjhkj.s(DropDownListxzcz.SelectedValue)
-        Dim dty As Integer = 0
-        If dfe = "2" Then
-            Dim kjhkjsj As New dbonet.DbHelper
-            kjhkjsj.wjkaishi()
-            kjhkjsj.yundongcmk()
-            Dim i, hjjjs As Integer
+        Dim action As String = helper.SqlFilter(DropDownListxzcz.SelectedValue)
+        Dim count As Integer = 0
+        If action = "2" Then
+            Dim db As New dbonet.DbHelper
+            db.InitConnection()
+            db.OpenDB()
+            Dim i, cardId As Integer
             For i = 0 To rptList.Items.Count - 1
-                hjjjs = Convert.ToInt32(CType(rptList.Items.Item(i).FindControl("hidId"), HiddenField).Value)
+                cardId = Convert.ToInt32(CType(rptList.Items.Item(i).FindControl("hidId"), HiddenField).Value)
                 Dim chkId As CheckBox = DirectCast(rptList.Items(i).FindControl("chkId"), CheckBox)
                 If chkId.Checked = True Then
-                    kjhkjsj.wjbegin("update [kb] Set k_fk=2 where k_id=" & hjjjs & " and k_fk=1 and k_zkr='" & Admin & "'")
-                    dty += 1
+                    db.SqlExecute("update [kb] Set k_fk=2 where k_id=" & cardId & " and k_fk=1 and k_zkr='" & Admin & "'")
+                    count += 1
                 End If
             Next
-            kjhkjsj.JsyundongCMK()
-            If dty > 0 Then
-                kjhkj.WriteUserLogs(Admin, "", "充值卡,成功封停选中充值卡:" & dty & "个")
-                kjhkj.RengMessageBox(Page, "成功封停选中充值卡:" & dty & "个")
+            db.CloseDB()
+            If count > 0 Then
+                helper.WriteUserLogs(Admin, "", "充值卡,成功封停选中充值卡:" & count & "个")
+                helper.ShowMessage(Page, "成功封停选中充值卡:" & count & "个")
             Else
-                 kjhkj.RengMessageBox(Page, "至少选择一项.")
+                 helper.ShowMessage(Page, "至少选择一项.")
             End If
-        ElseIf dfe = "4" Then
-            Dim kjhkjsj As New dbonet.DbHelper
-            kjhkjsj.wjkaishi()
-            kjhkjsj.yundongcmk()
-            Dim i, hjjjs As Integer
+        ElseIf action = "4" Then
+            Dim db As New dbonet.DbHelper
+            db.InitConnection()
+            db.OpenDB()
+            Dim i, cardId As Integer
             For i = 0 To rptList.Items.Count - 1
-                hjjjs = Convert.ToInt32(CType(rptList.Items.Item(i).FindControl("hidId"), HiddenField).Value)
+                cardId = Convert.ToInt32(CType(rptList.Items.Item(i).FindControl("hidId"), HiddenField).Value)
                 Dim chkId As CheckBox = DirectCast(rptList.Items(i).FindControl("chkId"), CheckBox)
                 If chkId.Checked = True Then
-                    kjhkjsj.wjbegin("update [kb] Set k_fk=1 where k_id=" & hjjjs & " and k_fk=2 and k_zkr='" & Admin & "'")
-                    dty += 1
+                    db.SqlExecute("update [kb] Set k_fk=1 where k_id=" & cardId & " and k_fk=2 and k_zkr='" & Admin & "'")
+                    count += 1
                 End If
             Next
-            kjhkjsj.JsyundongCMK()
-            If dty > 0 Then
-                kjhkj.WriteUserLogs(Admin, "", "充值卡,成功解封选中充值卡:" & dty & "个")
-                kjhkj.RengMessageBox(Page, "成功解封选中充值卡:" & dty & "个")
+            db.CloseDB()
+            If count > 0 Then
+                helper.WriteUserLogs(Admin, "", "充值卡,成功解封选中充值卡:" & count & "个")
+                helper.ShowMessage(Page, "成功解封选中充值卡:" & count & "个")
             Else
-                 kjhkj.RengMessageBox(Page, "至少选择一项.")
+                 helper.ShowMessage(Page, "至少选择一项.")
             End If
         Else
-             kjhkj.RengMessageBox(Page, "请选择操作方式.")
+             helper.ShowMessage(Page, "请选择操作方式.")
              
         End If
-        kjhkj.tzsjcshzh(Page)
+        helper.SetPageHref(Page)
     End Sub
 
     Protected Sub Buttonzxqj_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Buttonzxqj.Click
-        Dim dfe As String = kjhkj.s(DropDownListqjcz.SelectedValue)
-        Dim dfsdf As String = kjhkj.s(TextBoxqj.Text)
-        If dfe = "4" Then
-            If dfsdf = "" Then
-                 kjhkj.RengMessageBox(Page, "请在输入框中输入软件识别码.")
-                 kjhkj.tzsjcshzh(Page)
+        Dim action As String = helper.SqlFilter(DropDownListqjcz.SelectedValue)
+        Dim softCode As String = helper.SqlFilter(TextBoxqj.Text)
+        If action = "4" Then
+            If softCode = "" Then
+                 helper.ShowMessage(Page, "请在输入框中输入软件识别码.")
+                 helper.SetPageHref(Page)
                 Exit Sub
             End If
-            Dim kjhkjsj As New dbonet.DbHelper
-            kjhkjsj.wjkaishi()
-            kjhkjsj.yundongcmk()
-            kjhkjsj.wjbegin("update [kb] Set k_fk=2 where k_ssrj='" & dfsdf & "' and k_fk=1 and k_zkr='" & Admin & "'")
-            kjhkjsj.JsyundongCMK()
-            kjhkj.WriteUserLogs(Admin, dfsdf, "充值卡,封停软件识别码为[" & dfsdf & "]的所有充值卡")
-            kjhkj.RengMessageBox(Page, "成功封停软件识别码为[" & dfsdf & "]的所有充值卡.")
-        ElseIf dfe = "5" Then
-            If dfsdf = "" Then
-                 kjhkj.RengMessageBox(Page, "请在输入框中输入软件识别码.")
-                 kjhkj.tzsjcshzh(Page)
+            Dim db As New dbonet.DbHelper
+            db.InitConnection()
+            db.OpenDB()
+            db.SqlExecute("update [kb] Set k_fk=2 where k_ssrj='" & softCode & "' and k_fk=1 and k_zkr='" & Admin & "'")
+            db.CloseDB()
+            helper.WriteUserLogs(Admin, softCode, "充值卡,封停软件识别码为[" & softCode & "]的所有充值卡")
+            helper.ShowMessage(Page, "成功封停软件识别码为[" & softCode & "]的所有充值卡.")
+        ElseIf action = "5" Then
+            If softCode = "" Then
+                 helper.ShowMessage(Page, "请在输入框中输入软件识别码.")
+                 helper.SetPageHref(Page)
                 Exit Sub
             End If
-            Dim kjhkjsj As New dbonet.DbHelper
-            kjhkjsj.wjkaishi()
-            kjhkjsj.yundongcmk()
-            kjhkjsj.wjbegin("update [kb] Set k_fk=1 where k_ssrj='" & dfsdf & "' and k_fk=2 and k_zkr='" & Admin & "'")
-            kjhkjsj.JsyundongCMK()
-            kjhkj.WriteUserLogs(Admin, dfsdf, "充值卡,解封软件识别码为[" & dfsdf & "]的所有充值卡")
-            kjhkj.RengMessageBox(Page, "成功解封软件识别码为[" & dfsdf & "]的所有充值卡.")
+            Dim db As New dbonet.DbHelper
+            db.InitConnection()
+            db.OpenDB()
+            db.SqlExecute("update [kb] Set k_fk=1 where k_ssrj='" & softCode & "' and k_fk=2 and k_zkr='" & Admin & "'")
+            db.CloseDB()
+            helper.WriteUserLogs(Admin, softCode, "充值卡,解封软件识别码为[" & softCode & "]的所有充值卡")
+            helper.ShowMessage(Page, "成功解封软件识别码为[" & softCode & "]的所有充值卡.")
         Else
-             kjhkj.RengMessageBox(Page, "请选择操作方式.")
+             helper.ShowMessage(Page, "请选择操作方式.")
              
         End If
-        kjhkj.tzsjcshzh(Page)
+        helper.SetPageHref(Page)
     End Sub
 
 End Class

@@ -16,10 +16,6 @@ Namespace dbonet
             CoreCreate()
         End Sub
 
-        Public Sub wjkaishi()
-            CoreCreate()
-        End Sub
-
         Public Sub sqlcon()
             CoreCreate()
         End Sub
@@ -42,10 +38,6 @@ Namespace dbonet
         End Sub
 
         Public Sub ConnectDatabase()
-            CoreOpen()
-        End Sub
-
-        Public Sub yundongcmk()
             CoreOpen()
         End Sub
 
@@ -147,10 +139,6 @@ Namespace dbonet
             CoreClose()
         End Sub
 
-        Public Sub JsyundongCMK()
-            CoreClose()
-        End Sub
-
         Public Sub close_transaction()
             CoreClose()
         End Sub
@@ -178,10 +166,6 @@ Namespace dbonet
         End Function
 
         Public Function Select_Datareader(ByVal sql As String) As SqlClient.SqlDataReader
-            Return CoreReader(sql)
-        End Function
-
-        Public Function wjend(ByVal sql As String) As SqlClient.SqlDataReader
             Return CoreReader(sql)
         End Function
 
@@ -221,10 +205,6 @@ Namespace dbonet
             Return CoreDataSet(sql)
         End Function
 
-        Public Function wjDataSet(ByVal sql As String) As DataSet
-            Return CoreDataSet(sql)
-        End Function
-
         Public Function sqldset(ByVal sql As String) As DataSet
             Return CoreDataSet(sql)
         End Function
@@ -250,10 +230,6 @@ Namespace dbonet
         End Function
 
         Public Function Update_Tran(ByVal sql As String) As Integer
-            Return CoreNonQuery(sql)
-        End Function
-
-        Public Function wjbegin(ByVal sql As String) As Integer
             Return CoreNonQuery(sql)
         End Function
 
@@ -384,10 +360,6 @@ Namespace dbonet
             Return CoreQuote(s)
         End Function
 
-        Public Function s(ByVal text As Object) As String
-            Return CoreQuote(text)
-        End Function
-
         Public Function Freplace1(ByVal s As Object) As String
             Return CoreQuote(s)
         End Function
@@ -446,10 +418,6 @@ Namespace dbonet
             Return CorePageCount(pages, 1)
         End Function
 
-        Public Function gx(ByVal pages As Double) As Integer
-            Return CorePageCount(pages, 1)
-        End Function
-
         Public Function dj(ByVal pages As Double) As Integer
             Return CorePageCount(pages, 1)
         End Function
@@ -464,10 +432,6 @@ Namespace dbonet
         End Function
 
         Public Function SystemReturn(ByVal key As String) As String
-            Return CoreSetting(key)
-        End Function
-
-        Public Function Gs(ByVal key As String) As String
             Return CoreSetting(key)
         End Function
 
@@ -515,10 +479,6 @@ Namespace dbonet
         End Function
 
         Public Function Fgettopage(ByVal page As Page) As String
-            Return CoreAgentLogin(page)
-        End Function
-
-        Public Function getadminion(ByVal page As Page) As String
             Return CoreAgentLogin(page)
         End Function
 
@@ -575,10 +535,6 @@ Namespace dbonet
         End Function
 
         Public Function Fapplication() As String
-            Return CoreField("g_ssrj").ToString()
-        End Function
-
-        Public Function gflfsnum() As String
             Return CoreField("g_ssrj").ToString()
         End Function
 
@@ -700,10 +656,6 @@ Namespace dbonet
             CoreAlert(page, message)
         End Sub
 
-        Public Sub RengMessageBox(ByVal page As Page, ByVal message As String)
-            CoreAlert(page, message)
-        End Sub
-
         Public Sub jsmuen(ByVal page As Page)
             CoreReload(page)
         End Sub
@@ -720,8 +672,5 @@ Namespace dbonet
             CoreReload(page)
         End Sub
 
-        Public Sub tzsjcshzh(ByVal page As Page)
-            CoreReload(page)
-        End Sub
     End Class
 End Namespace
