@@ -21,14 +21,14 @@ Partial Public Class Dl_AddCard
     Private Sub BindDl()
         Dim gbl As New torvelin.dbonet.DbHelper
 
-        Dim seks As String = ""
+        Dim softWhere As String = ""
 
-        Dim dangqians As String = ""
+        Dim softCode As String = ""
 
         gbl.connectionsucai()
         gbl.dbopensucai()
 
-        Dim rs As SqlDataReader = gbl.GCGR("select r_sbm from [rjb] order by r_id desc")
+        Dim rs As SqlDataReader = gbl.SqlQueryReader("select r_sbm from [rjb] order by r_id desc")
         If IsNothing(rs) Then
             gbl.dbclosesucai()
             rs?.Close()
@@ -37,19 +37,19 @@ Partial Public Class Dl_AddCard
             Response.End()
         End If
         Do While rs.Read
-            dangqians = rs("r_sbm").ToString.Trim
+            softCode = rs("r_sbm").ToString.Trim
 
-            Dim zss As String = gtp.GetKzSsrjDl
+            Dim softList As String = gtp.GetKzSsrjDl
 
-            Dim zaa() As String = Split(zss, ", ")
-            Dim aa As Integer
-            For aa = 0 To UBound(zaa)
-                If zaa(aa) = dangqians Then
+            Dim softCodes() As String = Split(softList, ", ")
+            Dim i As Integer
+            For i = 0 To UBound(softCodes)
+                If softCodes(i) = softCode Then
 
-                    If seks = "" Then
-                        seks = "a_klssrj='" & dangqians & "'"
+                    If softWhere = "" Then
+                        softWhere = "a_klssrj='" & softCode & "'"
                     Else
-                        seks = seks & " or a_klssrj='" & dangqians & "'"
+                        softWhere = softWhere & " or a_klssrj='" & softCode & "'"
                     End If
 
                 End If
@@ -60,8 +60,8 @@ Partial Public Class Dl_AddCard
         rs.Close()
         rs.Dispose()
 
-        If seks = "" Then
-            seks = "a_klssrj=''"
+        If softWhere = "" Then
+            softWhere = "a_klssrj=''"
         End If
 
 
@@ -70,7 +70,7 @@ Partial Public Class Dl_AddCard
         gbl21.connectionsucai()
         gbl21.dbopensucai()
 
-        Dim ds As DataSet = gbl21.GCDS("select a_klmc,(a_klmc+'-'+a_klssrj) as f from [ajg] where (a_zt=0 or (a_zt=2 and a_klssdl='" & dl & "')) and (" & seks & ") order by a_id desc")
+        Dim ds As DataSet = gbl21.SqlQueryDataSet("select a_klmc,(a_klmc+'-'+a_klssrj) as f from [ajg] where (a_zt=0 or (a_zt=2 and a_klssdl='" & dl & "')) and (" & softWhere & ") order by a_id desc")
 
         DropDownListkz.DataTextField = "f"
         DropDownListkz.DataValueField = "a_klmc"
@@ -97,7 +97,7 @@ Partial Public Class Dl_AddCard
         gbl.connectionsucai()
         gbl.dbopensucai()
 
-        Dim rs As SqlDataReader = gbl.GCGR("select * from [ajg] where a_klmc='" & gtp.SqlEncode(DropDownListkz.SelectedValue) & "' and (a_zt=0 or (a_zt=2 and a_klssdl='" & dl & "'))")
+        Dim rs As SqlDataReader = gbl.SqlQueryReader("select * from [ajg] where a_klmc='" & gtp.SqlEncode(DropDownListkz.SelectedValue) & "' and (a_zt=0 or (a_zt=2 and a_klssdl='" & dl & "'))")
 
         If IsNothing(rs) Then
             gbl.dbclosesucai()
@@ -108,45 +108,45 @@ Partial Public Class Dl_AddCard
         End If
 
         If rs.Read Then
-            Dim ids As Integer = rs("a_klsj")
-            Dim typess As Integer = rs("a_klws")
+            Dim days As Integer = rs("a_klsj")
+            Dim lengthType As Integer = rs("a_klws")
 
 
-            Dim os As String = rs("a_klssrj")
-            Dim momey As Double = rs("a_kljg")
+            Dim software As String = rs("a_klssrj")
+            Dim price As Double = rs("a_kljg")
 
-            Dim pre As String = rs("a_klkt").ToString.Trim
-            Dim zhouwei As Integer = rs("a_klds")
+            Dim prefix As String = rs("a_klkt").ToString.Trim
+            Dim points As Integer = rs("a_klds")
 
-            Dim xhj As Integer = rs("a_kljbcs")
-            Dim myfjsx As String = rs("a_klfjsx").ToString.Trim
+            Dim unbindCount As Integer = rs("a_kljbcs")
+            Dim extraAttributes As String = rs("a_klfjsx").ToString.Trim
             gbl.dbclosesucai()
             rs.Close()
             rs.Dispose()
 
-            If ids > 9000 Then
+            If days > 9000 Then
                 gtp.JsTips(Page, "卡种时间不能大于9000天.")
                 Exit Sub
             End If
 
-            Dim xxu As Integer = 0
+            Dim found As Integer = 0
 
-            Dim zarrys() As String = Split(gtp.GetKzSsrjDl, ", ")
-            Dim yy As Integer
+            Dim softCodes() As String = Split(gtp.GetKzSsrjDl, ", ")
+            Dim i As Integer
 
-            For yy = 0 To UBound(zarrys)
-                If zarrys(yy) = os Then
+            For i = 0 To UBound(softCodes)
+                If softCodes(i) = software Then
 
-                    GoTo xxxw
+                    GoTo softFound
                 End If
             Next
 
-            GoTo xzt
-xxxw:
-            xxu = 1
-xzt:
+            GoTo softChecked
+softFound:
+            found = 1
+softChecked:
 
-            If xxu = 0 Then
+            If found = 0 Then
                 gtp.JsTips(Page, "此卡种不可用.")
                 Exit Sub
             End If
@@ -158,7 +158,7 @@ xzt:
                 gtp.JsTips(Page, "代理等级错误，请联系管理员.")
                 Exit Sub
             End If
-            Dim needmoney As Double = CInt(NumberBoxsl.Text) * momey * gtp.GetDaili / 10
+            Dim needmoney As Double = CInt(NumberBoxsl.Text) * price * gtp.GetDaili / 10
             If needmoney < 0 Then
                 gtp.JsTips(Page, "系统计算价格错误，请联系管理员.")
                 Exit Sub
@@ -178,24 +178,24 @@ xzt:
             Dim gbl2 As New torvelin.dbonet.DbHelper
 
 
-            Dim lens As Integer
-            Dim xlxu As Integer
+            Dim codeLength As Integer
+            Dim cardMode As Integer
 
-            If typess = 0 Then
-                lens = 32 - pre.Length
-                xlxu = 0
-            ElseIf typess = 1 Then
-                lens = 16 - pre.Length
-                xlxu = 0
-            ElseIf typess = 3 Then
-                lens = 32 - pre.Length
-                xlxu = 3
-            ElseIf typess = 2 Then
-                lens = 32 - pre.Length
-                xlxu = 1
+            If lengthType = 0 Then
+                codeLength = 32 - prefix.Length
+                cardMode = 0
+            ElseIf lengthType = 1 Then
+                codeLength = 16 - prefix.Length
+                cardMode = 0
+            ElseIf lengthType = 3 Then
+                codeLength = 32 - prefix.Length
+                cardMode = 3
+            ElseIf lengthType = 2 Then
+                codeLength = 32 - prefix.Length
+                cardMode = 1
             End If
 
-            If lens < 1 Then
+            If codeLength < 1 Then
                 gtp.JsTips(Page, "此卡种位数错误.")
                 Exit Sub
             End If
@@ -204,7 +204,7 @@ xzt:
             gbl2.connectionsucai()
             gbl2.dbopensucai()
             gbl2.dbastarttransactionsucai()
-            If gbl2.GCU("update glb set g_yue=g_yue-" & needmoney & ",g_yxf=g_yxf+" & needmoney & " where g_zh='" & dl & "' and g_id=" & gtp.GetUid & " and g_yue>=" & needmoney) <= 0 Then
+            If gbl2.SqlExecute("update glb set g_yue=g_yue-" & needmoney & ",g_yxf=g_yxf+" & needmoney & " where g_zh='" & dl & "' and g_id=" & gtp.GetUid & " and g_yue>=" & needmoney) <= 0 Then
                 gbl2.dbarollbacksucai()
                 gbl2.dbclosesucai()
                 gtp.JsTips(Page, "系统处理金额错误，请联系管理员.")
@@ -212,64 +212,64 @@ xzt:
 
             End If
 
-            Dim chongzks As String = ""
-            Dim bsc_cw_qx5 As Boolean = False
+            Dim cardList As String = ""
+            Dim failed As Boolean = False
 
-            Dim kms As String
+            Dim cardNo As String
 
 
-            Dim o As Integer
-            For o = 1 To NumberBoxsl.Text
-sucaykm:
-                If xlxu = 1 Then
-                    kms = pre & NumberStr(lens)
-                ElseIf xlxu = 3 Then
-                    kms = pre & NumberStrnumber1(lens)
+            Dim index As Integer
+            For index = 1 To NumberBoxsl.Text
+newCardNo:
+                If cardMode = 1 Then
+                    cardNo = prefix & NumberStr(codeLength)
+                ElseIf cardMode = 3 Then
+                    cardNo = prefix & NumberStrnumber1(codeLength)
                 Else
-                    kms = pre & NumberStrnumber(lens)
+                    cardNo = prefix & NumberStrnumber(codeLength)
                 End If
 
-                If SqlZht(Mid(kms, Len(pre) + 1)) = 1 Then
-                    GoTo sucaykm
-                End If
-
-
-                If gbl2.GCRET("select k_id from [kb] where k_km='" & kms & "' and k_ssrj='" & os & "'") = True Then
-                    GoTo sucaykm
-                ElseIf gbl2.GCRET("select y_id from [yhb] where y_zh='" & kms & "' and  y_ssrj='" & os & "'") = True Then
-                    GoTo sucaykm
+                If SqlZht(Mid(cardNo, Len(prefix) + 1)) = 1 Then
+                    GoTo newCardNo
                 End If
 
 
-                If gbl2.GCU("insert into kb (k_km,k_sj,k_zkr,k_ssrj,k_bz,k_fk,k_zksj,k_ds,k_jbcs,k_fjsx) values ('" & kms & "','" & ids & "','" & dl & "','" & os & "','" & gtp.SqlEncode(TextBoxbz.Text) & "',1,GetDate()," & zhouwei & "," & xhj & ",'" & myfjsx & "')") > 0 Then
-                    If chongzks = "" Then
-                        chongzks = kms
+                If gbl2.IsExist("select k_id from [kb] where k_km='" & cardNo & "' and k_ssrj='" & software & "'") = True Then
+                    GoTo newCardNo
+                ElseIf gbl2.IsExist("select y_id from [yhb] where y_zh='" & cardNo & "' and  y_ssrj='" & software & "'") = True Then
+                    GoTo newCardNo
+                End If
+
+
+                If gbl2.SqlExecute("insert into kb (k_km,k_sj,k_zkr,k_ssrj,k_bz,k_fk,k_zksj,k_ds,k_jbcs,k_fjsx) values ('" & cardNo & "','" & days & "','" & dl & "','" & software & "','" & gtp.SqlEncode(TextBoxbz.Text) & "',1,GetDate()," & points & "," & unbindCount & ",'" & extraAttributes & "')") > 0 Then
+                    If cardList = "" Then
+                        cardList = cardNo
                     Else
-                        chongzks = chongzks & vbCrLf & kms
+                        cardList = cardList & vbCrLf & cardNo
                     End If
                 Else
-                    GoTo tioi
+                    GoTo insertFailed
 
                 End If
 
             Next
 
-            GoTo jmps
-tioi:
-            bsc_cw_qx5 = True
-jmps:
+            GoTo cardsDone
+insertFailed:
+            failed = True
+cardsDone:
 
 
-            If bsc_cw_qx5 = True Then
+            If failed = True Then
                 gbl2.dbarollbacksucai()
                 gbl2.dbclosesucai()
                 gtp.JsTips(Page, "生成充值卡失败,请联系管理员.")
             Else
                 gbl2.dbacommittransactionsucai()
                 gbl2.dbclosesucai()
-                TextBoxczk.Text = chongzks
+                TextBoxczk.Text = cardList
                 gtp.JsTips(Page, "生成充值卡成功.")
-                gtp.AddRiZhi(dl, os, "生成充值卡[数量:" & NumberBoxsl.Text & "类型:" & DropDownListkz.SelectedValue & "]")
+                gtp.AddRiZhi(dl, software, "生成充值卡[数量:" & NumberBoxsl.Text & "类型:" & DropDownListkz.SelectedValue & "]")
             End If
 
 
@@ -291,62 +291,62 @@ jmps:
     End Function
 
     Private Function NumberStrnumber(ByVal count As Integer)
-        Dim aa As String = ""
+        Dim result As String = ""
 
-        Dim bb As String = "A,B,C,D,E,F,G,H,I,J,K,L,M,N,O,P,Q,R,T,U,V,W,X,Y,Z,1,2,3,4,5,6,7,8,9,0"
+        Dim chars As String = "A,B,C,D,E,F,G,H,I,J,K,L,M,N,O,P,Q,R,T,U,V,W,X,Y,Z,1,2,3,4,5,6,7,8,9,0"
 
         Dim i As Integer
         For i = 1 To count
-            aa = aa & Split(bb, ",")(SecureIndex(34 - 0 + 1))
+            result = result & Split(chars, ",")(SecureIndex(34 - 0 + 1))
         Next
-        Return aa
+        Return result
     End Function
 
     Private Function NumberStr(ByVal count As Integer)
-        Dim aa As String = ""
+        Dim result As String = ""
 
-        Dim bb As String = "A,B,C,D,E,F,G,H,I,J,K,L,M,N,O,P,Q,R,T,U,V,W,X,Y,Z"
+        Dim chars As String = "A,B,C,D,E,F,G,H,I,J,K,L,M,N,O,P,Q,R,T,U,V,W,X,Y,Z"
 
         Dim i As Integer
         For i = 1 To count
-            aa = aa & Split(bb, ",")(SecureIndex(24 - 0 + 1))
+            result = result & Split(chars, ",")(SecureIndex(24 - 0 + 1))
         Next
-        Return aa
+        Return result
     End Function
 
     Private Function NumberStrnumber1(ByVal count As Integer)
-        Dim aa As String = ""
+        Dim result As String = ""
 
-        Dim bb As String = "1,2,3,4,5,6,7,8,9,0"
+        Dim chars As String = "1,2,3,4,5,6,7,8,9,0"
 
         Dim i As Integer
         For i = 1 To count
-            aa = aa & Split(bb, ",")(SecureIndex(9 - 0 + 1))
+            result = result & Split(chars, ",")(SecureIndex(9 - 0 + 1))
         Next
-        Return aa
+        Return result
     End Function
 
     Private Function SqlZht(ByVal str As String) As Integer
-        Dim sqls As Integer = 0
-        Dim str_con As String = LCase(str)
-        Dim comp_str As String
-        comp_str = "exec|select|drop|alter|exists|union|and|or|xor|order|mid|asc|execute|xp_cmdshell|insert|update|delete|join|declare|char|sp_oacreate|wscript.shell|xp_regwrite|'|;|--"
+        Dim found As Integer = 0
+        Dim text As String = LCase(str)
+        Dim keywordList As String
+        keywordList = "exec|select|drop|alter|exists|union|and|or|xor|order|mid|asc|execute|xp_cmdshell|insert|update|delete|join|declare|char|sp_oacreate|wscript.shell|xp_regwrite|'|;|--"
 
-        Dim arr_str As String()
-        arr_str = Split(comp_str, "|")
-        Dim i2 As Integer
-        For i2 = 0 To UBound(arr_str)
-            If InStr(str_con, arr_str(i2)) <> 0 Then
-                GoTo xx1
+        Dim keywords As String()
+        keywords = Split(keywordList, "|")
+        Dim i As Integer
+        For i = 0 To UBound(keywords)
+            If InStr(text, keywords(i)) <> 0 Then
+                GoTo keywordFound
             End If
         Next
 
-        GoTo xx2
-xx1:
-        sqls = 1
-xx2:
+        GoTo checked
+keywordFound:
+        found = 1
+checked:
 
-        Return sqls
+        Return found
     End Function
 
     Protected Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click

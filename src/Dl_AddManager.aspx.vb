@@ -56,7 +56,7 @@ Partial Public Class Dl_AddManager
             Exit Sub
         End If
 
-        If gbl.GCRE("select g_id from [glb] where g_zh='" & xh & "'") = True Then
+        If gbl.IsExist("select g_id from [glb] where g_zh='" & xh & "'") = True Then
             gtp.JsTips(Page, "此账号已经存在.")
             Exit Sub
         End If
@@ -65,7 +65,7 @@ Partial Public Class Dl_AddManager
 
         Dim SQLstring As String = "insert into glb (g_zh,g_mm,g_dj,g_yue,g_yxf,g_bz,g_zt,g_lx,g_ssrj,g_tjzd,g_sjdl) values ('" & xh & "','" & gbl.GetMD5(mm) & "'," & djs & ",0,0,'" & gtp.SqlEncode(TextBoxbz.Text) & "'," & zts.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0,'" & zdl & "'," & zds.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & dl & "')"
 
-        If gbl.GCU(SQLstring) > 0 Then
+        If gbl.SqlExecute(SQLstring) > 0 Then
             gtp.AddRiZhi(dl, "", "添加子代理账号成功")
             gtp.JsTips(Page, "添加成功.")
         Else

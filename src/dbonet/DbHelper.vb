@@ -181,10 +181,6 @@ Namespace dbonet
             Return CoreReader(sql)
         End Function
 
-        Public Function GCGR(ByVal sql As String) As SqlClient.SqlDataReader
-            Return CoreReader(sql)
-        End Function
-
         Public Function DbExecuteForRecord(ByVal sql As String) As SqlClient.SqlDataReader
             Return CoreReader(sql)
         End Function
@@ -210,10 +206,6 @@ Namespace dbonet
         End Function
 
         Public Function QueryDs(ByVal sql As String) As DataSet
-            Return CoreDataSet(sql)
-        End Function
-
-        Public Function GCDS(ByVal sql As String) As DataSet
             Return CoreDataSet(sql)
         End Function
 
@@ -245,10 +237,6 @@ Namespace dbonet
             Return CoreNonQuery(sql)
         End Function
 
-        Public Function GCU(ByVal sql As String) As Integer
-            Return CoreNonQuery(sql)
-        End Function
-
         Public Function SqlExecute(ByVal sql As String) As Integer
             Return CoreNonQuery(sql)
         End Function
@@ -274,14 +262,6 @@ Namespace dbonet
         End Function
 
         Public Function checkdata(ByVal sql As String) As Boolean
-            Return CoreExists(sql)
-        End Function
-
-        Public Function GCRE(ByVal sql As String) As Boolean
-            Return CoreExists(sql)
-        End Function
-
-        Public Function GCRET(ByVal sql As String) As Boolean
             Return CoreExists(sql)
         End Function
 
