@@ -156,8 +156,8 @@ Public Partial Class Dl_Cardrecords
         dt11.Columns.Add(col11) '增加列实例到表中
         dt11.Columns.Add(col12) '增加列实例到表中
         Dim gf11 As New torvelin.dbonet.GFunction
-        Dim sHtml11 As String
-        sHtml11 = ""
+        Dim softCode As String
+        softCode = ""
         gf11.DbConn()
         gf11.OpenDB()
         Dim dbo_jq11 As SqlClient.SqlDataReader = gf11.ExeReader("select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc")
@@ -168,14 +168,14 @@ Public Partial Class Dl_Cardrecords
 
         End If
         While dbo_jq11.Read
-            sHtml11 = dbo_jq11("r_sbm").ToString.Trim
+            softCode = dbo_jq11("r_sbm").ToString.Trim
             Dim arrStr As String() = Split(gf.Login_sxrjlb(), ", ")
             Dim myRow11 As DataRow, i As Integer
             For i = 0 To UBound(arrStr)
-                If arrStr(i) = sHtml11 Then
+                If arrStr(i) = softCode Then
                     myRow11 = dt11.NewRow
                     myRow11(0) = dbo_jq11("f").ToString.Trim
-                    myRow11(1) = sHtml11
+                    myRow11(1) = softCode
                     dt11.Rows.Add(myRow11)
                 End If
             Next

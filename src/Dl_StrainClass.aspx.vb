@@ -153,27 +153,27 @@ Public Class Dl_StrainClass
         co_r = Split(LabelNowAllPage.Text, "/")
         Return CInt(co_r(0))
     End Function
-    Protected Function Geta_zt(ByVal object_a_zt) As String        '根据a_zt返回状态
+    Protected Function Geta_zt(ByVal value) As String        '根据a_zt返回状态
         Dim ProcSm = 11
-        If object_a_zt = "0" Then
+        If value = "0" Then
             Return "全部可用"
-        ElseIf object_a_zt = "1" Then
+        ElseIf value = "1" Then
             Return "<font color='#0000FF'>管理可用</font>"
-        ElseIf object_a_zt = "2" Then
+        ElseIf value = "2" Then
             Return "<font color='#0000FF'>代理可用</font>"
         Else
             Return "<font color='#FF0000'>关闭使用</font>"
         End If
     End Function
-    Protected Function Geta_klws(ByVal object_a_klws) As String        '根据a_klws返回卡密位数
+    Protected Function Geta_klws(ByVal value) As String        '根据a_klws返回卡密位数
         Dim ProcSm = 13
-        If object_a_klws = 0 Then
+        If value = 0 Then
             Return "32位[字母+数字]"
-        ElseIf object_a_klws = 1 Then
+        ElseIf value = 1 Then
             Return "16位[字母+数字]"
-        ElseIf object_a_klws = 2 Then
+        ElseIf value = 2 Then
             Return "32位[-纯字母--]"
-        ElseIf object_a_klws = 3 Then
+        ElseIf value = 3 Then
             Return "32位[-纯数字--]"
         Else
             Return "未知错误"

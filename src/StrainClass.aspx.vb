@@ -173,17 +173,17 @@ Partial Public Class StrainClass
         Return CInt(strr(0))
     End Function
 
-    Protected Function Geta_zt(ByVal object_0 As Object) As String
-        If object_0 = "0" Then Return "全部可用"
-        If object_0 = "1" Then Return "<font color='#0000FF'>管理可用</font>"
-        If object_0 = "2" Then Return "<font color='#0000FF'>代理可用</font>"
+    Protected Function Geta_zt(ByVal value As Object) As String
+        If value = "0" Then Return "全部可用"
+        If value = "1" Then Return "<font color='#0000FF'>管理可用</font>"
+        If value = "2" Then Return "<font color='#0000FF'>代理可用</font>"
         Return "<font color='#FF0000'>关闭使用</font>"
     End Function
-    Protected Function Geta_klws(ByVal object_0 As Object) As String
-        If (object_0 = 0) Then Return "32位[字母+数字]"
-        If (object_0 = 1) Then Return "16位[字母+数字]"
-        If (object_0 = 2) Then Return "32位[-纯字母--]"
-        If (object_0 = 3) Then Return "32位[-纯数字--]"
+    Protected Function Geta_klws(ByVal value As Object) As String
+        If (value = 0) Then Return "32位[字母+数字]"
+        If (value = 1) Then Return "16位[字母+数字]"
+        If (value = 2) Then Return "32位[-纯字母--]"
+        If (value = 3) Then Return "32位[-纯数字--]"
         Return "未知错误"
     End Function
     '执行操作
