@@ -63,9 +63,9 @@ Public Class AddSoft
             Exit Sub
         End If
         gazhong.OpenDB()
-        Dim gggg As Boolean
-        gggg = gazhong.GetOneResult("select r_id from [rjb] where r_sbm='" & sbm & "'")
-        If gggg Then
+        Dim exists As Boolean
+        exists = gazhong.GetOneResult("select r_id from [rjb] where r_sbm='" & sbm & "'")
+        If exists Then
             g.ShowMessage(Page, "此软件识别码已经存在.")
             gazhong.CloseDB()
             Exit Sub

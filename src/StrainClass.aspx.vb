@@ -196,24 +196,24 @@ Partial Public Class StrainClass
             End If
             Dim lin As Integer
             Dim id As Integer
-            Dim RsId As CheckBox
+            Dim chk As CheckBox
             Dim lxd As New dbonet.DbHelper
-            Dim experience_click As Integer = 0
+            Dim deleted As Integer = 0
             lxd.sqlcon()
             lxd.sqllink()
             For lin = 0 To Me.rptList.Items.Count - 1
                 id = Convert.ToInt32((CType(Me.rptList.Items(lin). _
                     FindControl("hidId"), HiddenField)).Value)
-                RsId = CType(Me.rptList.Items(lin).FindControl("chkId"), CheckBox)
-                If RsId.Checked = True Then
+                chk = CType(Me.rptList.Items(lin).FindControl("chkId"), CheckBox)
+                If chk.Checked = True Then
                     lxd.sqlnonquery("delete From [ajg] where a_id=" & id & sczizu)
-                    experience_click = experience_click + 1
+                    deleted = deleted + 1
                 End If
             Next
             lxd.sqlclose()
-            If experience_click > 0 Then
-                lx.CreateLog(Smic, "", "卡种列表,删除选中数据:" & experience_click & "个")
-                lx.RegHead(Me.Page, "成功删除选中数据:" & experience_click & "个")
+            If deleted > 0 Then
+                lx.CreateLog(Smic, "", "卡种列表,删除选中数据:" & deleted & "个")
+                lx.RegHead(Me.Page, "成功删除选中数据:" & deleted & "个")
             Else
                 lx.RegHead(Me.Page, "至少选择一项.")
             End If
