@@ -5,13 +5,13 @@ Imports torvelin.dbonet
 Public Class Cardclass
     Inherits System.Web.UI.Page
     Dim common As New DbHelper
-    Private useIP As String
+    Private manager As String
     Private PageSize As Integer = common.SystemReturn("PageSize") '//分页控件每页要显示的记录数    
     Private NowPage As Integer '//要显示的页数(Dropdownlist中保存显示的是第几页)
     Private AllRs As Integer '//总记录数(用做GetPage和ShowPageNum 传值)
     Private AllPage As Integer  '//总页数(用做GetPage和ShowPageNum 传值)
     Protected Sub Cardclass_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        useIP = common.GetIP(Page)
+        manager = common.CheckUserLimit(Page)
         If Not IsPostBack Then
             If Request("action") = "add" Then
                 Page.RegisterStartupScript("", "<script>showDiloger('AddCard.aspx',500,345,'添加充值卡');</script>")
@@ -110,7 +110,7 @@ Public Class Cardclass
         MySelect.OpenTransaction()
         Dim Strselect As String = ""
         If common.CheckISAdmin <> 1 Then
-            Strselect = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] where r_sszz='" & useIP & "' order by r_id desc"
+            Strselect = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] where r_sszz='" & manager & "' order by r_id desc"
         Else
             Strselect = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc"
         End If
@@ -195,7 +195,7 @@ Public Class Cardclass
             Next
             mysel.close_transaction()
             If tishishu > 0 Then
-                common.TbAddLogs(useIP, "", "充值卡,成功删除选中充值卡:" & tishishu & "个")
+                common.TbAddLogs(manager, "", "充值卡,成功删除选中充值卡:" & tishishu & "个")
                 common.ResponseTips(Me.Page, "成功删除选中充值卡:" & tishishu & "个")
             Else
                 common.ResponseTips(Me.Page, "至少选择一项.")
@@ -214,7 +214,7 @@ Public Class Cardclass
             Next
             myup.close_transaction()
             If tishishu > 0 Then
-                common.TbAddLogs(useIP, "", "充值卡,成功封停选中充值卡:" & tishishu & "个")
+                common.TbAddLogs(manager, "", "充值卡,成功封停选中充值卡:" & tishishu & "个")
                 common.ResponseTips(Me.Page, "成功封停选中充值卡:" & tishishu & "个")
             Else
                 common.ResponseTips(Me.Page, "至少选择一项.")
@@ -233,7 +233,7 @@ Public Class Cardclass
             Next
             myup.close_transaction()
             If tishishu > 0 Then
-                common.TbAddLogs(useIP, "", "充值卡,成功深封选中充值卡:" & tishishu & "个")
+                common.TbAddLogs(manager, "", "充值卡,成功深封选中充值卡:" & tishishu & "个")
                 common.ResponseTips(Me.Page, "成功深封选中充值卡:" & tishishu & "个")
             Else
                 common.ResponseTips(Me.Page, "至少选择一项.")
@@ -252,7 +252,7 @@ Public Class Cardclass
             Next
             myup.close_transaction()
             If tishishu > 0 Then
-                common.TbAddLogs(useIP, "", "充值卡,成功解封选中充值卡:" & tishishu & "个")
+                common.TbAddLogs(manager, "", "充值卡,成功解封选中充值卡:" & tishishu & "个")
                 common.ResponseTips(Me.Page, "成功解封选中充值卡:" & tishishu & "个")
             Else
                 common.ResponseTips(Me.Page, "至少选择一项.")
@@ -289,7 +289,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("update [kb] Set k_fk=3 where k_zkr='" & qjtext & "' and k_ssrj='" & czrj & "'")
             up.close_transaction()
-            common.TbAddLogs(useIP, czrj, "充值卡,深度封停代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡")
+            common.TbAddLogs(manager, czrj, "充值卡,深度封停代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡")
             common.ResponseTips(Me.Page, "成功深度封停代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡.")
         ElseIf qjczfs = "2" Then
             If qjtext = "" Then
@@ -313,7 +313,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("update [kb] Set k_fk=1 where k_zkr='" & qjtext & "' and k_ssrj='" & czrj & "'")
             up.close_transaction()
-            common.TbAddLogs(useIP, czrj, "充值卡,解封代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡")
+            common.TbAddLogs(manager, czrj, "充值卡,解封代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡")
             common.ResponseTips(Me.Page, "成功解封代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡.")
         ElseIf qjczfs = "3" Then
             If qjtext = "" Then
@@ -337,7 +337,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("delete From [kb] where k_zkr='" & qjtext & "' and k_ssrj='" & czrj & "'")
             up.close_transaction()
-            common.TbAddLogs(useIP, czrj, "充值卡,删除代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡")
+            common.TbAddLogs(manager, czrj, "充值卡,删除代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡")
             common.ResponseTips(Me.Page, "成功删除代理帐号为[" & qjtext & "],所属软件为[" & czrj & "]的所有充值卡.")
 
         ElseIf qjczfs = "4" Then
@@ -356,7 +356,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("update [kb] Set k_fk=3 where k_ssrj='" & qjtext & "'")
             up.close_transaction()
-            common.TbAddLogs(useIP, qjtext, "充值卡,深封软件识别码为[" & qjtext & "]的所有充值卡")
+            common.TbAddLogs(manager, qjtext, "充值卡,深封软件识别码为[" & qjtext & "]的所有充值卡")
             common.ResponseTips(Me.Page, "成功深封软件识别码为[" & qjtext & "]的所有充值卡.")
         ElseIf qjczfs = "5" Then
             If qjtext = "" Then
@@ -374,7 +374,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("update [kb] Set k_fk=1 where k_ssrj='" & qjtext & "'")
             up.close_transaction()
-            common.TbAddLogs(useIP, qjtext, "充值卡,解封软件识别码为[" & qjtext & "]的所有充值卡")
+            common.TbAddLogs(manager, qjtext, "充值卡,解封软件识别码为[" & qjtext & "]的所有充值卡")
             common.ResponseTips(Me.Page, "成功解封软件识别码为[" & qjtext & "]的所有充值卡.")
         ElseIf qjczfs = "6" Then
 
@@ -393,7 +393,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("delete From [kb] where k_ssrj='" & qjtext & "'")
             up.close_transaction()
-            common.TbAddLogs(useIP, qjtext, "充值卡,删除软件识别码为[" & qjtext & "]的所有充值卡")
+            common.TbAddLogs(manager, qjtext, "充值卡,删除软件识别码为[" & qjtext & "]的所有充值卡")
             common.ResponseTips(Me.Page, "成功删除软件识别码为[" & qjtext & "]的所有充值卡.")
         ElseIf qjczfs = "7" Then
             If common.CheckISAdmin <> 1 Then
@@ -406,7 +406,7 @@ Public Class Cardclass
             up.OpenTransaction()
             up.Update_Tran("delete From [kb]")
             up.close_transaction()
-            common.TbAddLogs(useIP, "", "充值卡,清空所有软件的全部充值卡")
+            common.TbAddLogs(manager, "", "充值卡,清空所有软件的全部充值卡")
             common.ResponseTips(Me.Page, "成功清空所有软件的全部充值卡.")
         Else
             common.ResponseTips(Me.Page, "请选择操作方式.")

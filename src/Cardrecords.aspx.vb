@@ -255,12 +255,12 @@ Partial Class Cardrecords
         ElseIf init = "2" Then
             If gjb.CheckStr(TextBoxshuzhi.Text) = "" Then
                 gjb.showmsg(Me.Page, "请在输入框中输入软件识别码.")
-                gjb.CloseWindow(Me.Page)
+                gjb.goback(Me.Page)
                 Exit Sub
             End If
             If gjb.RjQuanxian(gjb.CheckStr(TextBoxshuzhi.Text)) = False Then
                 gjb.showmsg(Me.Page, "无权限操作此软件.")
-                gjb.CloseWindow(Me.Page)
+                gjb.goback(Me.Page)
                 Exit Sub
             End If
             Dim delGjb As New torvelin.dbonet.CommonClass
@@ -273,12 +273,12 @@ Partial Class Cardrecords
         ElseIf init = "3" Then
             If gjb.CheckStr(TextBoxshuzhi.Text) = "" Then
                 gjb.showmsg(Me.Page, "请在输入框中输入代理账号.")
-                gjb.CloseWindow(Me.Page)
+                gjb.goback(Me.Page)
                 Exit Sub
             End If
             If gjb.RjQuanxian(gjb.CheckStr(DropDownListrj.SelectedValue)) = False Then
                 gjb.showmsg(Me.Page, "无权限操作此软件.")
-                gjb.CloseWindow(Me.Page)
+                gjb.goback(Me.Page)
                 Exit Sub
             End If
             Dim delGjb As New torvelin.dbonet.CommonClass
@@ -291,7 +291,7 @@ Partial Class Cardrecords
         ElseIf init = "4" Then
             If gjb.RejurdeLogin <> 1 Then
                 gjb.showmsg(Me.Page, "无权限执行此操作.")
-                gjb.CloseWindow(Me.Page)
+                gjb.goback(Me.Page)
                 Exit Sub
             End If
             Dim delGjb As New torvelin.dbonet.CommonClass
@@ -304,7 +304,7 @@ Partial Class Cardrecords
         Else
             gjb.showmsg(Me.Page, "请选择操作方式.")
         End If
-        gjb.CloseWindow(Me.Page)
+        gjb.goback(Me.Page)
 
 
     End Sub

@@ -13,7 +13,7 @@ Public Class Dl_AutManager
     Dim stplb As String
 
     Protected Sub Dl_AutManager_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        stplb = aso.Fgettopage(Page)
+        stplb = aso.GetLogin(Page)
         ' The tree is built only on the first request; the save postback relies on view state to
         ' restore the nodes and their check states.
         If IsPostBack = False Then
@@ -114,7 +114,7 @@ Public Class Dl_AutManager
         ' The row must match both the numeric id and stplb. If no row is affected, the save is
         ' reported as failed.
         If dkutz.fExecute("update glb set g_ssrj='" & Replace(strqx, "'", "''") & "' where g_id=" & idnum & " and g_sjdl='" & Replace(stplb, "'", "''") & "'") > 0 Then
-            aso.FActomain(stplb, "", "管理列表,授权软件保存成功")
+            aso.AddLog(stplb, "", "管理列表,授权软件保存成功")
             aso.FShowMsg(Page, "保存成功.")
         Else
             aso.FShowMsg(Page, "保存失败.")

@@ -31,7 +31,7 @@ Public Class Dl_EditCard
         Connection.dbstart()
         Connection.dbopen()
         If Connection.ExecuteSql("update kb set k_bz='" & GetValue.Sqlinput(TextBoxbz.Text) & "' where k_id=" & RequestId() & " and k_zkr='" & Sjdl & "'") > 0 Then
-            GetValue.RecordIP(Sjdl, "", "充值卡列表,修改备注")
+            GetValue.AddLog(Sjdl, "", "充值卡列表,修改备注")
             GetValue.JS_Alert(Me.Page, "修改备注成功.")
         Else
             GetValue.JS_Alert(Me.Page, "修改备注失败.")
@@ -74,7 +74,7 @@ NewKM:
 
         Connection.dbopen()
         If Connection.ExecuteSql("update kb set k_km='" & UCase(km) & "' where k_id=" & RequestId() & " and k_zkr='" & Sjdl & "'") > 0 Then
-            GetValue.RecordIP(Sjdl, "", "充值卡列表,更换卡密")
+            GetValue.AddLog(Sjdl, "", "充值卡列表,更换卡密")
             TextBoxkm.Text = UCase(km)
             GetValue.JS_Alert(Me.Page, "更换卡密成功.")
         Else

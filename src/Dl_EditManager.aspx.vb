@@ -82,14 +82,14 @@ Public Class Dl_EditManager
         End If
         If newmm <> "" Then
             If Connection.ExecuteSql("update glb set g_zh='" & zh & "',g_mm='" & newmm & "',g_dj=" & dj & ",g_tjzd=" & GetValue.Sqlinput(Zd) & ",g_bz='" & GetValue.Sqlinput(TextBoxbz.Text) & "',g_zt=" & GetValue.Sqlinput(RadioButtonListzt.SelectedValue) & " where g_id=" & RequestId() & " and g_sjdl='" & Sjdl & "'") > 0 Then
-                GetValue.RecordIP(Sjdl, "", "管理列表,编辑保存子代理成功")
+                GetValue.AddLog(Sjdl, "", "管理列表,编辑保存子代理成功")
                 GetValue.JS_Alert(Me.Page, "保存成功.")
             Else
                 GetValue.JS_Alert(Me.Page, "保存失败.")
             End If
         Else
             If Connection.ExecuteSql("update glb set g_zh='" & zh & "',g_dj=" & dj & ",g_bz='" & GetValue.Sqlinput(TextBoxbz.Text) & "',g_zt=" & GetValue.Sqlinput(RadioButtonListzt.SelectedValue) & ",g_tjzd=" & GetValue.Sqlinput(Zd) & " where g_id=" & RequestId() & " and g_sjdl='" & Sjdl & "'") > 0 Then
-                GetValue.RecordIP(Sjdl, "", "管理列表,编辑保存子代理成功")
+                GetValue.AddLog(Sjdl, "", "管理列表,编辑保存子代理成功")
                 GetValue.JS_Alert(Me.Page, "保存成功.")
             Else
                 GetValue.JS_Alert(Me.Page, "保存失败.")

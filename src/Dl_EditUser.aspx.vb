@@ -51,7 +51,7 @@ Public Class Dl_EditUser
         Connection.AddData("y_bz", GetValue.Sqlinput(TextBoxyxh.Text))
         Connection.AddData("y_zx", GetValue.Sqlinput(RadioButtonListzx.SelectedValue))
         If Connection.ExecuteSql("update yhb set " & Connection.UpdateData() & " where y_id=" & RequestId() & " and y_ssdl='" & Sjdl & "'") > 0 Then
-            GetValue.RecordIP(Sjdl, "", "会员列表,编辑保存成功")
+            GetValue.AddLog(Sjdl, "", "会员列表,编辑保存成功")
             GetValue.JS_Alert(Me.Page, "保存数据成功.")
         Else
             GetValue.JS_Alert(Me.Page, "保存数据失败.")

@@ -30,7 +30,7 @@ Public Class EditSoft
 
             If IsNothing(sqldr) Then
                 dbonet1.connend()
-                dbonet.SweetAlert(Page, "读取数据错误")
+                dbonet.showmsg(Page, "读取数据错误")
                 Exit Sub
             End If
             If sqldr.Read Then
@@ -120,16 +120,16 @@ Public Class EditSoft
         Dim sbm As String = ""
         sbm = dbonet1.noinject(TextBoxr_sbm.Text)
         If sbm.Length > 10 Then
-            dbonet.SweetAlert(Page, "软件识别码长度不能超过10位.")
+            dbonet.showmsg(Page, "软件识别码长度不能超过10位.")
             Exit Sub
         End If
         If sbm = "" Then
-            dbonet.SweetAlert(Page, "软件识别码不能为空.")
+            dbonet.showmsg(Page, "软件识别码不能为空.")
             Exit Sub
         End If
 
         If dbonet1.noinject(TextBoxr_mc.Text) = "" Then
-            dbonet.SweetAlert(Page, "软件名称不能为空.")
+            dbonet.showmsg(Page, "软件名称不能为空.")
             Exit Sub
         End If
 
@@ -142,7 +142,7 @@ Public Class EditSoft
         Dim optnum As Long
         For Each optval As String In New String() {r_zt, r_zcms, r_bdms, r_szby, r_gxfs, r_xyzt, r_more, r_jbms}
             If Long.TryParse(optval, optnum) = False Then
-                dbonet.SweetAlert(Page, "保存失败.")
+                dbonet.showmsg(Page, "保存失败.")
                 Exit Sub
             End If
         Next
@@ -158,7 +158,7 @@ Public Class EditSoft
         dbonet1.conn()
 
         If dbonet1.readselect("select r_id from [rjb] where r_sbm='" & sbm & "' and r_id<>" & id) = True Then
-            dbonet.SweetAlert(Page, "此软件识别码已经存在.")
+            dbonet.showmsg(Page, "此软件识别码已经存在.")
             Exit Sub
         End If
 
@@ -187,9 +187,9 @@ Public Class EditSoft
         mos = dbonet1.runsql(sql)
         If mos > 0 Then
             dbonet.writebooklog(F_user, sbm, "软件列表,编辑保存成功")
-            dbonet.SweetAlert(Page, "保存成功.")
+            dbonet.showmsg(Page, "保存成功.")
         Else
-            dbonet.SweetAlert(Page, "保存失败.")
+            dbonet.showmsg(Page, "保存失败.")
         End If
         dbonet1.conncommit()
         dbonet1.connend()

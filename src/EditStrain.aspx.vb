@@ -81,7 +81,7 @@ Partial Public Class EditStrain
             myuse.MsgBox(Me.Page, "填写信息不完整.")
             Exit Sub
         End If
-        If Not myuse.miyaofeng(myuse.Safe(DropDownListrj.SelectedValue)) Then
+        If Not myuse.AllowRj(myuse.Safe(DropDownListrj.SelectedValue)) Then
             myuse.MsgBox(Me.Page, "无权限操作此软件.")
             Exit Sub
         End If

@@ -5,7 +5,7 @@ Partial Public Class StrainClass
     Inherits System.Web.UI.Page
     Dim lx As New dbonet.DbHelper '数据操作类
     Dim Smic As String '代理识别码
-    Dim Pages As Integer = lx.dv("PageSize") '每页记录数，固定不可为空
+    Dim Pages As Integer = lx.GetConfig("PageSize") '每页记录数，固定不可为空
     Dim PageInt As Integer '循环页数
     Dim RsInt As Integer '总记录数
     Dim NowPageInt As Integer '当前页数
@@ -32,7 +32,7 @@ Partial Public Class StrainClass
         RsInt = fenyezong()
         LabelAllRs.Text = RsInt
         LabelPageSize.Text = Pages
-        PageInt = lx.dj(RsInt / Pages)
+        PageInt = lx.PageCeiling(RsInt / Pages)
         If showend = 1 Then NowPageInt = PageInt
         If NowPageInt < 1 Then
             NowPageInt = 1
@@ -81,9 +81,9 @@ Partial Public Class StrainClass
         End If
         If lx.sqlguanliyuan <> 1 Then
             If sc = "" Then
-                sc = lx.smicnull("a_klssrj", lx.psc(DropDownListrj.SelectedValue))
+                sc = lx.SqlWhereString("a_klssrj", lx.psc(DropDownListrj.SelectedValue))
             Else
-                sc = lx.smicnull("a_klssrj", lx.psc(DropDownListrj.SelectedValue)) & " and " & sc
+                sc = lx.SqlWhereString("a_klssrj", lx.psc(DropDownListrj.SelectedValue)) & " and " & sc
             End If
             Return sc
         End If
@@ -192,7 +192,7 @@ Partial Public Class StrainClass
         If SelectType = "1" Then '删除选中
             Dim sczizu As String = ""
             If lx.sqlguanliyuan <> 1 Then
-                sczizu = " and " & lx.smicnull("a_klssrj", "")
+                sczizu = " and " & lx.SqlWhereString("a_klssrj", "")
             End If
             Dim lin As Integer
             Dim id As Integer
@@ -213,41 +213,41 @@ Partial Public Class StrainClass
             lxd.sqlclose()
             If deleted > 0 Then
                 lx.CreateLog(Smic, "", "卡种列表,删除选中数据:" & deleted & "个")
-                lx.RegHead(Me.Page, "成功删除选中数据:" & deleted & "个")
+                lx.ShowMessage(Me.Page, "成功删除选中数据:" & deleted & "个")
             Else
-                lx.RegHead(Me.Page, "至少选择一项.")
+                lx.ShowMessage(Me.Page, "至少选择一项.")
             End If
         ElseIf SelectType = "2" Then  '删除此软件所有卡种
-            If lx.psc(TextBoxshuzhi.Text) = "" Then lx.RegHead(Me.Page, "请在输入框中输入软件识别码.") : lx.RegBack(Me.Page) : Exit Sub
-            If lx.readsqljurisdiction(lx.psc(TextBoxshuzhi.Text)) = False Then lx.RegHead(Me.Page, "无权限操作此软件.") : lx.RegBack(Me.Page) : Exit Sub
+            If lx.psc(TextBoxshuzhi.Text) = "" Then lx.ShowMessage(Me.Page, "请在输入框中输入软件识别码.") : lx.RegBack(Me.Page) : Exit Sub
+            If lx.readsqljurisdiction(lx.psc(TextBoxshuzhi.Text)) = False Then lx.ShowMessage(Me.Page, "无权限操作此软件.") : lx.RegBack(Me.Page) : Exit Sub
             Dim sjk As New dbonet.DbHelper
             sjk.sqlcon()
             sjk.sqllink()
             sjk.sqlnonquery("delete From [ajg] where a_klssrj='" & lx.psc(TextBoxshuzhi.Text) & "'")
             sjk.sqlclose()
             lx.CreateLog(Smic, TextBoxshuzhi.Text, "卡种列表,删除所属软件为[" & lx.psc(TextBoxshuzhi.Text) & "]的所有卡种")
-            lx.RegHead(Me.Page, "成功删除所属软件为[" & lx.psc(TextBoxshuzhi.Text) & "]的所有卡种.")
+            lx.ShowMessage(Me.Page, "成功删除所属软件为[" & lx.psc(TextBoxshuzhi.Text) & "]的所有卡种.")
         ElseIf SelectType = "3" Then '删除指定代理下的所有卡种
-            If lx.psc(TextBoxshuzhi.Text) = "" Then lx.RegHead(Me.Page, "请在输入框中输入代理账号.") : lx.RegBack(Me.Page) : Exit Sub
-            If lx.readsqljurisdiction(lx.psc(DropDownListrj.SelectedValue)) = False Then lx.RegHead(Me.Page, "无权限操作此软件.") : lx.RegBack(Me.Page) : Exit Sub
+            If lx.psc(TextBoxshuzhi.Text) = "" Then lx.ShowMessage(Me.Page, "请在输入框中输入代理账号.") : lx.RegBack(Me.Page) : Exit Sub
+            If lx.readsqljurisdiction(lx.psc(DropDownListrj.SelectedValue)) = False Then lx.ShowMessage(Me.Page, "无权限操作此软件.") : lx.RegBack(Me.Page) : Exit Sub
             Dim lxd As New dbonet.DbHelper
             lxd.sqlcon()
             lxd.sqllink()
             lxd.sqlnonquery("delete From [ajg] where a_klssdl='" & lx.psc(TextBoxshuzhi.Text) & "' and a_klssrj='" & lx.psc(DropDownListrj.SelectedValue) & "'")
             lxd.sqlclose()
             lx.CreateLog(Smic, lx.psc(DropDownListrj.SelectedValue), "卡种列表,删除所属代理为[" & lx.psc(TextBoxshuzhi.Text) & "]的所有卡种")
-            lx.RegHead(Me.Page, "成功删除所属代理为[" & lx.psc(TextBoxshuzhi.Text) & "],所属软件为[" & lx.psc(DropDownListrj.SelectedValue) & "]的所有卡种.")
+            lx.ShowMessage(Me.Page, "成功删除所属代理为[" & lx.psc(TextBoxshuzhi.Text) & "],所属软件为[" & lx.psc(DropDownListrj.SelectedValue) & "]的所有卡种.")
         ElseIf SelectType = "4" Then
-            If lx.sqlguanliyuan <> 1 Then lx.RegHead(Me.Page, "无权限执行此操作.") : lx.RegBack(Me.Page) : Exit Sub
+            If lx.sqlguanliyuan <> 1 Then lx.ShowMessage(Me.Page, "无权限执行此操作.") : lx.RegBack(Me.Page) : Exit Sub
             Dim sjk As New dbonet.DbHelper
             sjk.sqlcon()
             sjk.sqllink()
             sjk.sqlnonquery("delete From [ajg]")
             sjk.sqlclose()
             lx.CreateLog(Smic, "", "卡种列表,清空所有卡种")
-            lx.RegHead(Me.Page, "成功清空所有卡种.")
+            lx.ShowMessage(Me.Page, "成功清空所有卡种.")
         Else
-            lx.RegHead(Me.Page, "请选择操作方式.")
+            lx.ShowMessage(Me.Page, "请选择操作方式.")
         End If
         lx.RegBack(Me.Page)
     End Sub

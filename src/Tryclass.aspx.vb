@@ -101,7 +101,7 @@ Partial Public Class Tryclass
             sql &= "s_mac like '%" & objcmclass.CheckSql(ttbSearch.Text) & "%')"
         End If
 
-        If objcmclass.LimitHost <> 1 Then
+        If objcmclass.GetLevel <> 1 Then
             If sql = "" Then
                 sql &= objcmclass.WhereSql("s_ssrj", objcmclass.CheckSql(DropDownListrj.SelectedValue))
             Else
@@ -148,7 +148,7 @@ Partial Public Class Tryclass
         objcmclass1.openall()
         Dim sql As String = ""
 
-        If objcmclass.LimitHost <> 1 Then
+        If objcmclass.GetLevel <> 1 Then
             sql = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] where r_sszz='" & Replace(manager_id, "'", "''") & "' order by r_id desc"
         Else
             sql = "select r_sbm,(r_mc+'-'+r_sbm) as f from [rjb] order by r_id desc"
@@ -210,7 +210,7 @@ Partial Public Class Tryclass
         If czfs = "1" Then
 
             Dim sql As String = ""
-            If objcmclass.LimitHost <> 1 Then
+            If objcmclass.GetLevel <> 1 Then
                 sql = " and " & objcmclass.WhereSql("s_ssrj", "")
             End If
 
@@ -234,21 +234,21 @@ Partial Public Class Tryclass
             objcmclass1.close()
 
             If Delcount > 0 Then
-                objcmclass.CheckHostLog(manager_id, "", "试用列表,删除选中数据:" & Delcount & "个")
-                objcmclass.Free(Page, "成功删除选中数据:" & Delcount & "个")
+                objcmclass.AdminsLog(manager_id, "", "试用列表,删除选中数据:" & Delcount & "个")
+                objcmclass.showmsg(Page, "成功删除选中数据:" & Delcount & "个")
             Else
-                objcmclass.Free(Page, "至少选择一项.")
+                objcmclass.showmsg(Page, "至少选择一项.")
             End If
         ElseIf czfs = "2" Then
 
             If objcmclass.CheckSql(TextBoxshuzhi.Text) = "" Then
-                objcmclass.Free(Page, "请在输入框中输入软件识别码.")
+                objcmclass.showmsg(Page, "请在输入框中输入软件识别码.")
                 objcmclass.goback(Page)
                 Exit Sub
             End If
 
-            If objcmclass.CheckHost(objcmclass.CheckSql(TextBoxshuzhi.Text)) = False Then
-                objcmclass.Free(Page, "无权限操作此软件.")
+            If objcmclass.RjQuanxian(objcmclass.CheckSql(TextBoxshuzhi.Text)) = False Then
+                objcmclass.showmsg(Page, "无权限操作此软件.")
                 objcmclass.goback(Page)
                 Exit Sub
             End If
@@ -258,11 +258,11 @@ Partial Public Class Tryclass
             objcmclass1.openall()
             objcmclass1.delete("delete From [sylb] where s_ssrj='" & objcmclass.CheckSql(TextBoxshuzhi.Text) & "'")
             objcmclass1.close()
-            objcmclass.CheckHostLog(manager_id, objcmclass.CheckSql(TextBoxshuzhi.Text), "试用列表,删除此识别码所有记录")
-            objcmclass.Free(Page, "成功删除软件识别码为[" & objcmclass.CheckSql(TextBoxshuzhi.Text) & "]的所有试用记录.")
+            objcmclass.AdminsLog(manager_id, objcmclass.CheckSql(TextBoxshuzhi.Text), "试用列表,删除此识别码所有记录")
+            objcmclass.showmsg(Page, "成功删除软件识别码为[" & objcmclass.CheckSql(TextBoxshuzhi.Text) & "]的所有试用记录.")
         ElseIf czfs = "3" Then
-            If objcmclass.LimitHost <> 1 Then
-                objcmclass.Free(Page, "无权限执行此操作.")
+            If objcmclass.GetLevel <> 1 Then
+                objcmclass.showmsg(Page, "无权限执行此操作.")
                 objcmclass.goback(Page)
                 Exit Sub
             End If
@@ -271,10 +271,10 @@ Partial Public Class Tryclass
             objcmclass1.openall()
             objcmclass1.delete("delete From [sylb]")
             objcmclass1.close()
-            objcmclass.CheckHostLog(manager_id, "", "试用列表,清空所有软件的全部试用记录")
-            objcmclass.Free(Page, "成功清空所有软件的全部试用记录.")
+            objcmclass.AdminsLog(manager_id, "", "试用列表,清空所有软件的全部试用记录")
+            objcmclass.showmsg(Page, "成功清空所有软件的全部试用记录.")
         Else
-            objcmclass.Free(Page, "请选择操作方式.")
+            objcmclass.showmsg(Page, "请选择操作方式.")
         End If
         objcmclass.goback(Page)
     End Sub

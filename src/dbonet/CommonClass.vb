@@ -406,10 +406,6 @@ Namespace dbonet
             Return CoreIsAdmin()
         End Function
 
-        Public Function LimitHost() As Integer
-            Return CoreIsAdmin()
-        End Function
-
         Public Function SSRjWhere(ByVal column As String, ByVal selected As String) As String
             Return CoreSoftWhere(column, selected)
         End Function
@@ -430,10 +426,6 @@ Namespace dbonet
             Return CoreMaySoft(softCode)
         End Function
 
-        Public Function CheckHost(ByVal softCode As String) As Boolean
-            Return CoreMaySoft(softCode)
-        End Function
-
         '-- admin log (adlog)
         Public Sub AdminsLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
             CoreAdminLog(user, softCode, text)
@@ -447,10 +439,6 @@ Namespace dbonet
             CoreAdminLog(user, softCode, text)
         End Sub
 
-        Public Sub CheckHostLog(ByVal user As String, ByVal softCode As String, ByVal text As String)
-            CoreAdminLog(user, softCode, text)
-        End Sub
-
         '-- alert, then the list page reloads (all callers are list pages)
         Public Sub showmsg(ByVal page As Page, ByVal message As String)
             CoreAlert(page, message)
@@ -458,18 +446,6 @@ Namespace dbonet
 
         Public Sub PridebexMessage(ByVal page As Page, ByVal message As String)
             CoreAlert(page, message)
-        End Sub
-
-        Public Sub SweetAlert(ByVal page As Page, ByVal message As String)
-            CoreAlert(page, message)
-        End Sub
-
-        Public Sub Free(ByVal page As Page, ByVal message As String)
-            CoreAlert(page, message)
-        End Sub
-
-        Public Sub CloseWindow(ByVal page As Page)
-            CoreReload(page)
         End Sub
 
         Public Sub goback(ByVal page As Page)

@@ -294,10 +294,6 @@ Namespace dbonet
             Return CoreSoftWhere(column, selected)
         End Function
 
-        Public Function smicnull(ByVal column As String, ByVal selected As String) As String
-            Return CoreSoftWhere(column, selected)
-        End Function
-
         Public Function dengluquanxianstr(ByVal column As String, ByVal selected As String) As String
             Return CoreSoftWhere(column, selected)
         End Function
@@ -398,10 +394,6 @@ Namespace dbonet
             Return CorePageCount(pages, 1)
         End Function
 
-        Public Function dj(ByVal pages As Double) As Integer
-            Return CorePageCount(pages, 1)
-        End Function
-
         Public Function GetBack(ByVal pages As Double) As Integer
             Return CorePageCount(pages, 1)
         End Function
@@ -412,10 +404,6 @@ Namespace dbonet
         End Function
 
         Public Function SystemReturn(ByVal key As String) As String
-            Return CoreSetting(key)
-        End Function
-
-        Public Function dv(ByVal key As String) As String
             Return CoreSetting(key)
         End Function
 
@@ -431,10 +419,6 @@ Namespace dbonet
         End Function
 
         Public Function CheckUserLimit(ByVal page As Page) As String
-            Return CoreAdminLogin(page)
-        End Function
-
-        Public Function GetIP(ByVal page As Page) As String
             Return CoreAdminLogin(page)
         End Function
 
@@ -455,10 +439,6 @@ Namespace dbonet
         End Function
 
         Public Function GetZH(ByVal page As Page) As String
-            Return CoreAgentLogin(page)
-        End Function
-
-        Public Function Fgettopage(ByVal page As Page) As String
             Return CoreAgentLogin(page)
         End Function
 
@@ -495,10 +475,6 @@ Namespace dbonet
         End Function
 
         Public Function readsqljurisdiction(ByVal softCode As String) As Boolean
-            Return CoreMaySoft(softCode)
-        End Function
-
-        Public Function miyaofeng(ByVal softCode As String) As Boolean
             Return CoreMaySoft(softCode)
         End Function
 
@@ -583,14 +559,6 @@ Namespace dbonet
             CoreAdminLog(user, softCode, text)
         End Sub
 
-        Public Sub FActomain(ByVal user As String, ByVal softCode As String, ByVal text As String)
-            CoreAdminLog(user, softCode, text)
-        End Sub
-
-        Public Sub RecordIP(ByVal user As String, ByVal softCode As String, ByVal text As String)
-            CoreAdminLog(user, softCode, text)
-        End Sub
-
         Public Sub WriteUserLogs(ByVal user As String, ByVal softCode As String, ByVal text As String)
             CoreAdminLog(user, softCode, text)
         End Sub
@@ -605,10 +573,6 @@ Namespace dbonet
         End Sub
 
         Public Sub ResponseTips(ByVal page As Page, ByVal message As String)
-            CoreAlert(page, message)
-        End Sub
-
-        Public Sub RegHead(ByVal page As Page, ByVal message As String)
             CoreAlert(page, message)
         End Sub
 
