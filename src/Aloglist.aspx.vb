@@ -239,7 +239,7 @@ Partial Public Class Aloglist
             End If
 
             Dim mydata As New torvelin.dbonet.DbAccess()
-            Dim YanyiCount As Integer = 0
+            Dim deleted As Integer = 0
             mydata.Open()
             mydata.StartTransaction()
 
@@ -250,30 +250,30 @@ Partial Public Class Aloglist
                 If (Dbutton.Checked = True) Then
                     mydata.Exec_SqlOrOledbCommand("delete From [adlog] where d_id=" & hidid & SQL)
 
-                    YanyiCount = YanyiCount + 1
+                    deleted = deleted + 1
                 End If
             Next
 
             mydata.Close()
 
-            If YanyiCount > 0 Then
-                db.AdminOPlog(MangeName, "", "管理日志,删除选中日志:" & YanyiCount & "个")
-                db.Ershi(Page, "成功删除选中日志:" & YanyiCount & "个")
+            If deleted > 0 Then
+                db.AdminOPlog(MangeName, "", "管理日志,删除选中日志:" & deleted & "个")
+                db.Alert(Page, "成功删除选中日志:" & deleted & "个")
             Else
-                db.Ershi(Page, "至少选择一项.")
+                db.Alert(Page, "至少选择一项.")
             End If
         ElseIf czzt = "2" Then
             If db.sqlit(TextBoxshuzhi.Text) = "" Then
-                db.Ershi(Page, "请在输入框中输入软件识别码.")
+                db.Alert(Page, "请在输入框中输入软件识别码.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
             If db.pdRjqx(db.sqlit(TextBoxshuzhi.Text)) = False Then
-                db.Ershi(Page, "无权限操作此软件.")
+                db.Alert(Page, "无权限操作此软件.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
@@ -284,19 +284,19 @@ Partial Public Class Aloglist
             mydata.Close()
 
             db.AdminOPlog(MangeName, db.sqlit(TextBoxshuzhi.Text), "管理日志,删除此软件的所有日志")
-            db.Ershi(Page, "成功删除软件识别码为[" & db.sqlit(TextBoxshuzhi.Text) & "]的所有日志.")
+            db.Alert(Page, "成功删除软件识别码为[" & db.sqlit(TextBoxshuzhi.Text) & "]的所有日志.")
         ElseIf czzt = "3" Then
             If db.sqlit(TextBoxshuzhi.Text) = "" Then
-                db.Ershi(Page, "请在输入框中输入操作账号.")
+                db.Alert(Page, "请在输入框中输入操作账号.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
             If db.pdRjqx(db.sqlit(DropDownListrj.SelectedValue)) = False Then
-                db.Ershi(Page, "无权限操作此软件.")
+                db.Alert(Page, "无权限操作此软件.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
@@ -307,12 +307,12 @@ Partial Public Class Aloglist
             mydata.Close()
 
             db.AdminOPlog(MangeName, db.sqlit(DropDownListrj.SelectedValue), "管理日志,删除操作账号为[" & db.sqlit(TextBoxshuzhi.Text) & "]的所有日志")
-            db.Ershi(Page, "成功删除操作账号为[" & db.sqlit(TextBoxshuzhi.Text) & "],所属软件为[" & db.sqlit(DropDownListrj.SelectedValue) & "]的所有日志.")
+            db.Alert(Page, "成功删除操作账号为[" & db.sqlit(TextBoxshuzhi.Text) & "],所属软件为[" & db.sqlit(DropDownListrj.SelectedValue) & "]的所有日志.")
         ElseIf czzt = "4" Then
             If db.pdRjqx(db.sqlit(DropDownListrj.SelectedValue)) = False Then
-                db.Ershi(Page, "无权限操作此软件.")
+                db.Alert(Page, "无权限操作此软件.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
@@ -323,12 +323,12 @@ Partial Public Class Aloglist
             mydata.Close()
 
             db.AdminOPlog(MangeName, db.sqlit(DropDownListrj.SelectedValue), "管理日志,删除过期日志")
-            db.Ershi(Page, "成功删除过期日志,所属软件为[" & db.sqlit(DropDownListrj.SelectedValue) & "]的所有日志.")
+            db.Alert(Page, "成功删除过期日志,所属软件为[" & db.sqlit(DropDownListrj.SelectedValue) & "]的所有日志.")
         ElseIf czzt = "5" Then
             If Not (db.pdzt = 1) Then
-                db.Ershi(Page, "无权限执行此操作.")
+                db.Alert(Page, "无权限执行此操作.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
@@ -339,12 +339,12 @@ Partial Public Class Aloglist
             mydata.Close()
 
             db.AdminOPlog(MangeName, "", "管理日志,清空所有软件的全部日志")
-            db.Ershi(Page, "成功清空所有软件的全部日志.")
+            db.Alert(Page, "成功清空所有软件的全部日志.")
         ElseIf czzt = "6" Then
             If Not (db.pdzt = 1) Then
-                db.Ershi(Page, "无权限执行此操作.")
+                db.Alert(Page, "无权限执行此操作.")
 
-                db.Cyok(Page)
+                db.Reload(Page)
                 Exit Sub
             End If
 
@@ -357,12 +357,12 @@ Partial Public Class Aloglist
             mydata.Close()
 
             db.AdminOPlog(MangeName, "", "管理日志,重建日志列表")
-            db.Ershi(Page, "成功重建日志列表.")
+            db.Alert(Page, "成功重建日志列表.")
         Else
-            db.Ershi(Page, "请选择操作方式.")
+            db.Alert(Page, "请选择操作方式.")
         End If
 
-        db.Cyok(Page)
+        db.Reload(Page)
     End Sub
 
 

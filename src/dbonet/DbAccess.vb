@@ -101,11 +101,11 @@ Namespace dbonet
             CoreAdminLog(user, softCode, mark)
         End Sub
 
-        Public Sub Ershi(ByVal page As Page, ByVal message As String)
+        Public Sub Alert(ByVal page As Page, ByVal message As String)
             CoreAlert(page, message)
         End Sub
 
-        Public Sub Cyok(ByVal page As Page)
+        Public Sub Reload(ByVal page As Page)
             CoreReload(page)
         End Sub
     End Class
